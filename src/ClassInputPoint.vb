@@ -52,19 +52,33 @@ Public Class ClassInputPoint
 
     ''' <summary>
     ''' The codes are not contiguous, and values between the listed groups are not members.
+    ''' The bounds that the range tests name stand on the bounds of their groups: HD_HDMI..HD_SDI
+    ''' without feedback, VGA..DVI with feedback, IP_RGB2..IP_Video distributed, IP_CAMERA1 cameras.
+    ''' Feedback images come from IP_NEWMOINITOR up to FunctionLCK; zone inputs lie above the cameras.
     ''' </summary>
     Public Enum InputPortType
         H_AV4 = &H1
+        HD_HDMI = H_AV4
         H_VGA4 = &H2
         H_HDMI4 = &H3
         H_DP2 = &H4
+        HD_SDI = H_DP2
+        IP_NEWMOINITOR = &H8
         IP_CAMERA4 = &H10
+        IP_CAMERA1 = IP_CAMERA4
         HI_AV4 = &H20
+        VGA = HI_AV4
         HI_VGA4 = &H21
         HI_HDMI4 = &H22
+        DVI = HI_HDMI4
         IP_AV = &H40
+        IP_RGB2 = IP_AV
         IP_VGA = &H41
         IP_HDMI = &H42
+        IP_Video = IP_HDMI
+        IP_NICCON_ZONEA = &H50
+        IP_NICCON_ZONEC = &H52
+        FunctionLCK = &H60
         MI_MAX = &H7F
     End Enum
     <System.ComponentModel.DisplayName("输入类型")>

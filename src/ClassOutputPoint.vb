@@ -17,9 +17,17 @@ Public Class ClassOutputPoint
         End Set
     End Property
 
+    ''' <summary>
+    ''' NVRMicro..NVRSmall and ActData_HDMI..EncoderDVI are compared with an input's Type: they
+    ''' stand on the distributed inputs (IP_AV..IP_HDMI) and the inputs with feedback (HI_AV4..HI_HDMI4).
+    ''' </summary>
     Enum OutputPortType
         H_HDMI2 = &H90
         IP_HDMI = &H80
+        NVRMicro = ClassInputPoint.InputPortType.IP_AV
+        NVRSmall = ClassInputPoint.InputPortType.IP_HDMI
+        ActData_HDMI = ClassInputPoint.InputPortType.HI_AV4
+        EncoderDVI = ClassInputPoint.InputPortType.HI_HDMI4
         Out_MAX = &HFFFF
     End Enum
 

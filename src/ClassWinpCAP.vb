@@ -768,6 +768,32 @@ Public Class ClassWinpCAP
     End Sub
 
     ''' <summary>
+    ''' Fills the spare last element with one input and appends a new spare one, so InputPoints(i)
+    ''' is the i-th input added and InputPointCount stays one more than the inputs. MACs(0-5) is the
+    ''' main MAC and MACs(6-11) the sub MAC. The buffer and bitmap take the feedback size.
+    ''' </summary>
+    Public Sub AddInputPoint(ByVal Type As ClassInputPoint.InputPortType, ByVal FeedBackSize As ClassInputPoint.InputFeedBackSizeType, ByVal MACs() As Byte)
+        Dim SizeX() As Integer = {240, 480, 640, 1920}
+        Dim SizeY() As Integer = {135, 270, 360, 1080}
+        Dim aPoint As WinCapInputPorts
+        aPoint.Type = Type
+        aPoint.FeedBackSize = FeedBackSize
+        aPoint.FeedBackSizeX = SizeX(FeedBackSize)
+        aPoint.FeedBackSizeY = SizeY(FeedBackSize)
+        ReDim aPoint.MACAddr(5), aPoint.SubMACAddr(5), aPoint.MulticastMainMACAddr(5), aPoint.MulticastSubMACAddr(5)
+        Array.Copy(MACs, 0, aPoint.MACAddr, 0, 6)
+        Array.Copy(MACs, 6, aPoint.SubMACAddr, 0, 6)
+        ReDim aPoint.ImageBuffer(aPoint.FeedBackSizeX * aPoint.FeedBackSizeY * 3 - 1)
+        aPoint.mWriteableBitmaps = New System.Windows.Media.Imaging.WriteableBitmap(aPoint.FeedBackSizeX, aPoint.FeedBackSizeY, 96, 96, System.Windows.Media.PixelFormats.Bgr24, Nothing)
+        aPoint.mRect = New System.Windows.Int32Rect(0, 0, aPoint.FeedBackSizeX, aPoint.FeedBackSizeY)
+        aPoint.mTransForm = New System.Windows.Media.ScaleTransform
+        aPoint.mCurPortConnect = True
+        aPoint.mPrePortConnect = True
+        InputPoints(InputPoints.Length - 1) = aPoint
+        ReDim Preserve InputPoints(InputPoints.Length)
+    End Sub
+
+    ''' <summary>
     ''' Loads three stock images from the working directory. The copy assumes 4 bytes per pixel and
     ''' 1920-byte rows, which is 480 × 270 pixels in 518,400 bytes. The loops keep the first three
     ''' of every four bytes, giving 388,800 bytes (129,600 pixels) per image.

@@ -145,6 +145,13 @@ Partial Public Class ImageWin
         End Set
     End Property
 
+    ''' <summary>
+    ''' Menu indexes of ContentMenu_Click: the menu and buttons raise 0-3, 5-10 and &HFFFF; LayerTop takes the free 4.
+    ''' </summary>
+    Public Enum CMenuIndex As Integer
+        LayerTop = 4
+    End Enum
+
     Public Enum enumWinState As Integer
         Win_Maximum = 0
         Win_Normal = 1

@@ -48,7 +48,7 @@ Partial Public Class WinIPC
             unitnode.YPos = 0.0
             If ip + port < 256 Then
                 ' Pause so each key taken from the clock differs from the one before.
-                Threading.Thread.Sleep(1)
+                System.Threading.Thread.Sleep(1)
                 unitnode.Key = "T" & Now.ToFileTime.ToString
                 unitnode.IPAddr = head & (ip + port).ToString
 

@@ -19,7 +19,7 @@ Module WinpCap
     Public Function get_alldevs_num() As Integer
     End Function
     <DllImport("NetCore.dll", EntryPoint:="send_packet", CharSet:=CharSet.Ansi, CallingConvention:=CallingConvention.Cdecl)>
-    Public Function send_packet(<MarshalAs(UnmanagedType.LPArray)> ByVal s_message() As Byte, <MarshalAs(UnmanagedType.LPArray)> ByVal size As Integer) As Integer
+    Public Function send_packet(<MarshalAs(UnmanagedType.LPArray)> ByVal s_message() As Byte, <MarshalAs(UnmanagedType.I4)> ByVal size As Integer) As Integer
     End Function
     ''' <summary>
     ''' No buffer length is passed, so r_message must be large enough for anything the library

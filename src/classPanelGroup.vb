@@ -61,6 +61,7 @@ Public Class classPanelGroup
 
     Public Enum enumPanelID
         Odin
+        Ralnebex = Odin
         Foxconn
         GuangFengDLP
         YangMingDLP

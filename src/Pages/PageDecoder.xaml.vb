@@ -48,7 +48,7 @@ Partial Public Class PageDecoder
     Private Sub PageDecoder_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         If (CurIPCLists IsNot Nothing) Then
             If (CurIPCLists.IPCRootNode IsNot Nothing)
-                For i As Integer = 0 To CurIPCLists.IPCRootNode.Count - 1
+                For i As Integer = 0 To CurIPCLists.IPCRootNode.ChildNodes.Count - 1
                     Dim mNode = New AdvTreeNode()
                     Dim inode = mNode
                     mNode.Header = (CType(CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Description").Value, String))
