@@ -134,8 +134,24 @@ Partial Public Class PageMain
         End If
     End Sub
 
+    ''' <summary>
+    ''' Powers the panels selected on the wall (a drag on the empty wall) on or off. Each panel
+    ''' group with a selection sends one range, its corners packed as (row &lt;&lt; 4) + column like
+    ''' the whole-wall frame's &amp;H11.
+    ''' </summary>
     Public Sub SelectScreenPower(PowerOn As Boolean)
-
+        Dim tPanels As New List(Of PanelBackground)
+        Dim StartRow, StartCol, EndRow, EndCol As Integer
+        If mPanelBacks IsNot Nothing Then
+            tPanels.AddRange(mPanelBacks)
+        Else
+            tPanels.Add(mCurPanelBack)
+        End If
+        For Each tPanel As PanelBackground In tPanels
+            If tPanel.GetSelectPanels(StartRow, StartCol, EndRow, EndCol) Then
+                PowerOnOff(PowerOn, 1, CByte((StartRow << 4) + StartCol), CByte((EndRow << 4) + EndCol))
+            End If
+        Next
     End Sub
 
 
@@ -438,7 +454,7 @@ Partial Public Class PageMain
                     tNode.IsSelected = True
                     tNode.BringIntoView()
 
-                    sv.ScrollToVerticalOffset(i)
+                    sv.ScrollToVerticalOffset(i * LIST_SOURCE_HEIGHT)
                     Exit For
                 End If
             Next
@@ -666,4 +682,159 @@ Partial Public Class PageMain
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Shows or hides the LED caption image on every wall panel: LED.png, which WinLED writes, at
+    ''' the LED size kept in CurGlobalConfigure.
+    ''' </summary>
+    Public Sub SetLEDOnOff(OnOff As Boolean)
+        Dim tPanels As New List(Of PanelBackground)
+        Dim tImage As System.Windows.Media.Imaging.BitmapImage = Nothing
+        Dim tFile As String = Environment.CurrentDirectory & "\LED.png"
+        If OnOff AndAlso File.Exists(tFile) Then
+            ' OnLoad reads the file at once, so WinLED can write it again while it is shown.
+            tImage = New System.Windows.Media.Imaging.BitmapImage
+            tImage.BeginInit()
+            tImage.CacheOption = System.Windows.Media.Imaging.BitmapCacheOption.OnLoad
+            tImage.UriSource = New Uri(tFile, UriKind.Absolute)
+            tImage.EndInit()
+        End If
+        If mPanelBacks IsNot Nothing Then
+            tPanels.AddRange(mPanelBacks)
+        Else
+            tPanels.Add(mCurPanelBack)
+        End If
+        For Each tPanel As PanelBackground In tPanels
+            If OnOff Then
+                tPanel.LEDSource = tImage
+                tPanel.LEDSizeX = CurGlobalConfigure.LEDSizeX
+                tPanel.LEDSizeY = CurGlobalConfigure.LEDSizeY
+            End If
+            tPanel.SetLEDOnOff(OnOff)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Manufacturing input test: closes all windows and opens the input at InputPoints position
+    ''' Index over the whole wall of the current panel group. Returns the next position, 0 after
+    ''' the last input, so each press shows the next input.
+    ''' </summary>
+    Public Function OpenQuickWindow(Index As Integer) As Integer
+        If curExternal.InputPoints.Count = 0 Then Return 0
+        If Index >= curExternal.InputPoints.Count Then Index = 0
+        OpenTestWindow(curExternal.InputPoints(Index).Index - 1, 0, 0, mCurPanelBack.Rows, mCurPanelBack.Cols)
+        Return (Index + 1) Mod curExternal.InputPoints.Count
+    End Function
+
+    ''' <summary>
+    ''' Manufacturing panel test: closes all windows and opens the last pressed local input on
+    ''' panel Index (counted row by row) of the current panel group alone. Returns the next panel,
+    ''' 0 after the last.
+    ''' </summary>
+    Public Function OpenPanelQuickWindow(Index As Integer) As Integer
+        If Index >= mCurPanelBack.PanelCount Then Index = 0
+        OpenTestWindow(mCurPanelBack.SourceWinIndex, Index \ mCurPanelBack.Cols, Index Mod mCurPanelBack.Cols, 1, 1)
+        Return (Index + 1) Mod mCurPanelBack.PanelCount
+    End Function
+
+    ''' <summary>
+    ''' Closes all windows, then opens one window of Input (0-based, as Window.Input) covering Rows
+    ''' x Cols panels of mCurPanelBack from its panel (Row, Col), both 0-based. The window is
+    ''' recorded, reported and sent to the device as a dropped source is (WinSizePosChanged Para 0).
+    ''' </summary>
+    Private Sub OpenTestWindow(Input As Integer, Row As Integer, Col As Integer, Rows As Integer, Cols As Integer)
+        Dim tWindow As New ClassWindows.Window
+        Dim SizeX As Integer = 1920
+        Dim SizeY As Integer = 1080
+        Dim FirstRow, FirstCol, Shift As Integer
+        If mCurPanelBack.PanelResolution = 0 Then
+            SizeX = 1366
+            SizeY = 768
+        End If
+        ' The group's first panel, 1-based, as PanelBackground.SetPanelVirtualPos reads StartCode.
+        If mCurPanelBack.Hor5Address Then
+            FirstCol = mCurPanelBack.StartCode And &H1F
+            FirstRow = mCurPanelBack.StartCode >> 5
+            Shift = 5
+        Else
+            FirstCol = mCurPanelBack.StartCode And &HF
+            FirstRow = mCurPanelBack.StartCode >> 4
+            Shift = 4
+        End If
+        tWindow.Left = (FirstCol - 1 + Col) * SizeX
+        tWindow.Top = (FirstRow - 1 + Row) * SizeY
+        tWindow.Width = Cols * SizeX
+        tWindow.Height = Rows * SizeY
+        tWindow.LeftTop = ((FirstRow + Row) << Shift) + FirstCol + Col
+        tWindow.RightBottom = ((FirstRow + Row + Rows - 1) << Shift) + FirstCol + Col + Cols - 1
+        tWindow.Input = Input
+        CloseAllWindow(True)
+        Dim tImageWin As ImageWin = mCurPanelBack.AddWindow(tWindow, True)
+        tImageWin.Active = True
+        mCurPanelBack.ActiveWindow = tImageWin
+        mPanelBack_WinSizePosChanged(tImageWin, 0)
+    End Sub
+
+    Private Sub BtnPartWindowAdjustment_Click(sender As Object, e As RoutedEventArgs) Handles BtnPartWindowAdjustment.Click
+        If mPartWinAdjsutExpend Then
+            mPartWinAdjustment.Height = 1
+        Else
+            mPartWinAdjustment.Height = 167
+        End If
+        mPartWinAdjsutExpend = Not mPartWinAdjsutExpend
+    End Sub
+
+    ''' <summary>
+    ''' Applies the part spinners to the active window. While ChePartWin is unchecked, checking it
+    ''' applies them (ChePartWin_Checked).
+    ''' </summary>
+    Private Sub BtnPartSetWin_Click(sender As Object, e As RoutedEventArgs) Handles BtnPartSetWin.Click
+        If ChePartWin.IsChecked Then
+            SetPartWindow(True)
+        Else
+            ChePartWin.IsChecked = True
+        End If
+    End Sub
+
+    Private Sub ChePartWin_Checked(sender As Object, e As RoutedEventArgs) Handles ChePartWin.Checked
+        SetPartWindow(True)
+    End Sub
+
+    Private Sub ChePartWin_Unchecked(sender As Object, e As RoutedEventArgs) Handles ChePartWin.Unchecked
+        SetPartWindow(False)
+    End Sub
+
+    ''' <summary>
+    ''' The part window is the piece of the source frame (1920x1080 units) that the active window
+    ''' shows. On, it is taken from NumPartHPos/VPos/HSize/VSize; off, the full frame is sent. The
+    ''' window record keeps it in frame units (PartWindow*Data) and in window pixels, from which
+    ''' PanelBackground.AddWindow restores it, and the windows are saved.
+    ''' </summary>
+    Private Sub SetPartWindow(PartOn As Boolean)
+        Dim tImageWin As ImageWin = mCurPanelBack.ActiveWindow
+        If tImageWin Is Nothing Then Exit Sub
+        Dim index As Int32 = GetWindowIndexByID(tImageWin.WinID)
+        If index < 0 Then Exit Sub
+        Dim tWindow As ClassWindows.Window = CurWindows.WindowList(index)
+        If PartOn Then
+            tWindow.PartWindowLeftData = NumPartHPos.Value
+            tWindow.PartWindowTopData = NumPartVPos.Value
+            tWindow.PartWindowSizeXData = NumPartHSize.Value
+            tWindow.PartWindowSizeYData = NumPartVSize.Value
+            ' The reverse of the &HFFFF conversion in mPanelBack_ImageContentMenuClick.
+            tImageWin.PartWindowLeft = NumPartHPos.Value / 1920 * tImageWin.Width
+            tImageWin.PartWindowTop = NumPartVPos.Value / 1080 * tImageWin.Height
+            tImageWin.PartWindowSizeX = NumPartHSize.Value / 1920 * tImageWin.Width
+            tImageWin.PartWindowSizeY = NumPartVSize.Value / 1080 * tImageWin.Height
+            tWindow.PartWindowLeft = tImageWin.PartWindowLeft
+            tWindow.PartWindowTop = tImageWin.PartWindowTop
+            tWindow.PartWindowSizeX = tImageWin.PartWindowSizeX
+            tWindow.PartWindowSizeY = tImageWin.PartWindowSizeY
+            curExternal.SetOutputCardPartWindow(tWindow.WinID, tWindow.PartWindowLeftData, tWindow.PartWindowTopData, tWindow.PartWindowSizeXData, tWindow.PartWindowSizeYData)
+        Else
+            curExternal.SetOutputCardPartWindow(tWindow.WinID, 0, 0, 1920, 1080)
+        End If
+        tWindow.HasPartWindow = PartOn
+        tImageWin.PartWindowVisible = PartOn
+        CurWindows.SaveWindows(Nothing)
+    End Sub
 End Class

@@ -638,4 +638,86 @@ Partial Public Class PageMain
         Return False
     End Function
 
+    ''' <summary>
+    ''' A client saved the current layout as scene ClientTag. The service has already added the
+    ''' scene to CurScenes.SceneList, or renamed the one with that number. As MenuAddScene_Click
+    ''' does, the device stores the scene and the thumbnail, layout and decoder files are written;
+    ''' the scene tree gets the tile at the scene's place, or its tile is refreshed.
+    ''' </summary>
+    Public Sub Client_AddScene()
+        Dim i As Integer
+        For i = 0 To CurScenes.SceneList.Count - 1
+            If CurScenes.SceneList(i).SceneNo = ClientTag Then Exit For
+        Next
+        If i = CurScenes.SceneList.Count Then Return
+        Dim mScene As ClassScenes.Scene = CurScenes.SceneList(i)
+        mScene.Picture = "\Scene\" & (10000 + mScene.SceneNo).ToString & ".png"
+        curExternal.AddScene(mScene.SceneNo)
+        Dim mSourceImage As System.Windows.Media.Imaging.RenderTargetBitmap = mCurPanelBack.SaveWindowsAsImage(mScene.Picture)
+        CurWindows.SaveWindows(Environment.CurrentDirectory & "\Scene\" & (10000 + mScene.SceneNo).ToString & ".bin")
+        If curDecoder IsNot Nothing Then
+            curDecoder.SaveDecoders(Environment.CurrentDirectory & "\Scene\Dec" & (10000 + mScene.SceneNo).ToString & ".bin")
+        End If
+        ' Tiles and SceneList keep the same order, so a new scene's tile is the one past the end.
+        If i < SourceSceneArea.Items.Count Then
+            Dim mSceneControl As ControlScene = SourceSceneArea.Items(i)
+            mSceneControl.Description = mScene.Name
+            mSceneControl.Source = mSourceImage
+        Else
+            Dim mSceneControl As New ControlScene
+            mSceneControl.Description = mScene.Name
+            mSceneControl.Frequency = mScene.Frequency
+            mSceneControl.Width = 240
+            mSceneControl.SceneNo = mScene.SceneNo
+            mSceneControl.Source = mSourceImage
+            mSceneControl.SceneType = "云图"
+            AddHandler mSceneControl.PreviewMouseDown, AddressOf mSceneControl_PreviewMouseDown
+            SourceSceneArea.Items.Add(mSceneControl)
+        End If
+        CurScenes.SaveScenes()
+    End Sub
+
+    ''' <summary>
+    ''' A client deleted scene ClientTag, which the service has already removed from
+    ''' CurScenes.SceneList. Its tile goes, the device deletes it, and its files are removed.
+    ''' </summary>
+    Public Sub Client_DelScene()
+        For i = 0 To SourceSceneArea.Items.Count - 1
+            Dim mSceneControl As ControlScene = SourceSceneArea.Items(i)
+            If mSceneControl.SceneNo = ClientTag Then
+                mSceneControl.Source = Nothing
+                SourceSceneArea.Items.RemoveAt(i)
+                curExternal.DelScene(ClientTag)
+                For Each mFile As String In {"\Scene\" & (10000 + ClientTag).ToString & ".png", "\Scene\" & (10000 + ClientTag).ToString & ".bin", "\Scene\Dec" & (10000 + ClientTag).ToString & ".bin"}
+                    If File.Exists(Environment.CurrentDirectory & mFile) Then File.Delete(Environment.CurrentDirectory & mFile)
+                Next
+                CurScenes.SaveScenes()
+                Exit For
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A client called scene ClientTag: as MenuRunScene_Click, the scene runs, its call count
+    ''' grows and its decoder file loads on a worker thread. Nothing runs while a decoder file is
+    ''' still loading.
+    ''' </summary>
+    Public Sub Client_CallScene()
+        If ClassDecoder.LoadCompeleted = False Then Return
+        For i = 0 To SourceSceneArea.Items.Count - 1
+            Dim mSceneControl As ControlScene = SourceSceneArea.Items(i)
+            If mSceneControl.SceneNo = ClientTag Then
+                CallScene(ClientTag)
+                CurScenes.SceneList(i).Frequency += 1
+                CurScenes.SaveScenes()
+                mSceneControl.Frequency += 1
+                If curDecoder IsNot Nothing Then
+                    decoderscenePath = Environment.CurrentDirectory & "\Scene\Dec" & (10000 + ClientTag).ToString & ".bin"
+                    Dim t1 As New Thread(AddressOf CallDecodeScene)
+                    t1.Start()
+                End If
+                Exit For
+            End If
+        Next
+    End Sub
 End Class

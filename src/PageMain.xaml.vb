@@ -16,7 +16,7 @@ Partial Public Class PageMain
     Private mPreListIndex As Integer = -1 'Remember the previous list index selection
     Private mSelWindowIndex As UInt32 = &HFFFF
     Private mAdjustWinPosSize As Boolean = True 'When the winPosSize is changed internal set it to false ,else set it to true
-    Private mDispatchTimer As New System.Windows.Threading.DispatcherTimer() 'Used to refresh rect area
+    Private WithEvents mDispatchTimer As New System.Windows.Threading.DispatcherTimer() 'Used to refresh rect area
     Public SceneAdvTree As New AdvTree
     Public SourceSceneArea As New AdvTreeNode() With {.Header = "云图预案", .FontSize = 14}
     Private mSceneRecycleExpend As Boolean = True
@@ -48,19 +48,19 @@ Partial Public Class PageMain
     ''' <summary>
     ''' Only IPC entries get an image header and the mouse-down handler; other entries show their
     ''' description as plain text. Each entry needs Type, Name and Description attributes, and IPC
-    ''' entries also IpArr.
+    ''' entries also IpAddr.
     ''' </summary>
     Public Function FillAdvTree(ByRef mAdvTree As AdvTree) As Boolean
         Try
             If CurIPCLists.IPCRootNode Is Nothing Then Return False
-            For i As Int32 = 0 To CurIPCLists.IPCRootNode.Count - 1
+            For i As Int32 = 0 To CurIPCLists.IPCRootNode.ChildNodes.Count - 1
                 Dim NewNode As New AdvTreeNode
                 NewNode.Tag = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Type").Value
                 NewNode.Name = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Name").Value
                 If NewNode.Tag = "IPC" Then
                     Dim mCurImage As New SourceWin()
                     mCurImage.MainText = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Description").Value
-                    mCurImage.ContentText = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("IpArr").Value
+                    mCurImage.ContentText = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("IpAddr").Value
                     mCurImage.Width = 240
                     mCurImage.Height = 54
                     mCurImage.Tag = "IPC"
@@ -533,5 +533,195 @@ Partial Public Class PageMain
                 End If
             End If
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Press on a source tile (left or right), before SourceWin starts its drag. The pressed node
+    ''' becomes the selected source, and every wall panel is told what a drop of it means to
+    ''' mIWCanvas_Drop: type 0 a local input (SourceWinIndex its 0-based input, Source the tile's
+    ''' picture as drop preview), 1 an IP camera, 4 a matrix input (whose own handler has set
+    ''' curMatrixIndex and curMatrixInputIndex first).
+    ''' </summary>
+    Private Sub mSelAdvTreeNode_PreviewMouseDown(sender As Object, e As MouseButtonEventArgs)
+        Dim tNode As AdvTreeNode = CType(sender, AdvTreeNode)
+        Dim tSourceWin As SourceWin = TryCast(tNode.Header, SourceWin)
+        Dim tPanels As New List(Of PanelBackground)
+
+        ' The field moves to the new node before it is selected, so the old node's Unselected no
+        ' longer reaches mSelAdvTreeNode_Unselected; its tile is switched off here.
+        If tNode IsNot mSelAdvTreeNode Then
+            If mSelAdvTreeNode IsNot Nothing AndAlso TypeOf mSelAdvTreeNode.Header Is SourceWin Then
+                CType(mSelAdvTreeNode.Header, SourceWin).WinActive = False
+            End If
+            mSelAdvTreeNode = tNode
+        End If
+        curSelAdvtreeNode = tNode
+        If tSourceWin IsNot Nothing Then tSourceWin.WinActive = True
+        tNode.IsSelected = True
+
+        If mPanelBacks IsNot Nothing Then
+            tPanels.AddRange(mPanelBacks)
+        Else
+            tPanels.Add(mCurPanelBack)
+        End If
+        For Each tPanel As PanelBackground In tPanels
+            If "IPC".Equals(tNode.Tag) Then
+                tPanel.SourceWinType = 1
+            ElseIf "Matrix".Equals(tNode.Tag) Then
+                tPanel.SourceWinType = 4
+            Else
+                ' Local input: Tag is its position in InputPoints.
+                tPanel.SourceWinType = 0
+                tPanel.SourceWinIndex = CUInt(curExternal.InputPoints(CInt(tNode.Tag)).Index - 1)
+                If tSourceWin IsNot Nothing Then tPanel.Source = TryCast(tSourceWin.Source, BitmapSource)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Keeps curSelAdvtreeNode and the tile's WinActive in step with the selection of the last
+    ''' pressed source node, also when the keyboard moves the selection.
+    ''' </summary>
+    Private Sub mSelAdvTreeNode_Selected(sender As Object, e As RoutedEventArgs) Handles mSelAdvTreeNode.Selected
+        ' Selected bubbles; only the node itself counts, not a child of it.
+        If e.OriginalSource IsNot mSelAdvTreeNode Then Exit Sub
+        curSelAdvtreeNode = mSelAdvTreeNode
+        If TypeOf mSelAdvTreeNode.Header Is SourceWin Then CType(mSelAdvTreeNode.Header, SourceWin).WinActive = True
+    End Sub
+
+    Private Sub mSelAdvTreeNode_Unselected(sender As Object, e As RoutedEventArgs) Handles mSelAdvTreeNode.Unselected
+        If e.OriginalSource IsNot mSelAdvTreeNode Then Exit Sub
+        If TypeOf mSelAdvTreeNode.Header Is SourceWin Then CType(mSelAdvTreeNode.Header, SourceWin).WinActive = False
+        curSelAdvtreeNode = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' Raised by both trees; only the source tree needs it. It keeps sv, the tree's scroll viewer
+    ''' that BtnSearch_Click scrolls, and tells the capture which local inputs to decode: those
+    ''' whose tile is in view, and those shown in a wall window.
+    ''' </summary>
+    Private Sub sinal_ScrollChanged(sender As Object, e As ScrollChangedEventArgs)
+        If sender IsNot mNetSignal OrElse Not TypeOf e.OriginalSource Is ScrollViewer Then Exit Sub
+        sv = CType(e.OriginalSource, ScrollViewer)
+        If CurWinpCAP Is Nothing Then Exit Sub
+        Dim tNodes As ItemCollection
+        If mLocalRootNode IsNot Nothing Then
+            tNodes = mLocalRootNode.Items
+        Else
+            tNodes = mNetSignal.Items
+        End If
+        For Each tItem As Object In tNodes
+            Dim tNode As AdvTreeNode = TryCast(tItem, AdvTreeNode)
+            If tNode Is Nothing OrElse Not IsNumeric(tNode.Tag) Then Continue For
+            Dim tTile As SourceWin = TryCast(tNode.Header, SourceWin)
+            Dim p As Integer = CInt(tNode.Tag)
+            Dim tShown As Boolean = False
+            If tTile IsNot Nothing AndAlso tTile.IsVisible Then
+                Dim tTop As Double = tTile.TranslatePoint(New Point(0, 0), sv).Y
+                tShown = (tTop + LIST_SOURCE_HEIGHT > 0) AndAlso (tTop < sv.ActualHeight)
+            End If
+            If Not tShown Then
+                For Each tWindow As ClassWindows.Window In CurWindows.WindowList
+                    If tWindow.Input = curExternal.InputPoints(p).Index - 1 Then
+                        tShown = True
+                        Exit For
+                    End If
+                Next
+            End If
+            CurWinpCAP.setInputDisplayed(p, tShown)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Editing an input needs admin rights; the matrix rolling settings also need a matrix input
+    ''' to be the selected source, since WinMatrixRcycle works on curMatrixIndex.
+    ''' </summary>
+    Private Sub ContextMenu_Loaded(sender As Object, e As RoutedEventArgs)
+        menuModifyOverLapText.IsEnabled = CurUsers.AdminAuthorization
+        menuModifyDesText.IsEnabled = CurUsers.AdminAuthorization
+        menuMatrixReycleSet.IsEnabled = CurUsers.AdminAuthorization AndAlso curSelAdvtreeNode IsNot Nothing AndAlso "Matrix".Equals(curSelAdvtreeNode.Tag)
+    End Sub
+
+    ''' <summary>
+    ''' Closes every window of the selected local input on every panel, each as its close button
+    ''' would (fixed windows stay).
+    ''' </summary>
+    Private Sub CloseAllInput_Click(sender As Object, e As RoutedEventArgs)
+        Dim tNode As AdvTreeNode = TryCast(mNetSignal.SelectedItem, AdvTreeNode)
+        Dim tImageWin As ImageWin = Nothing
+        Dim tPanels As New List(Of PanelBackground)
+        If tNode Is Nothing OrElse Not IsNumeric(tNode.Tag) Then Exit Sub
+        Dim tInput As Integer = curExternal.InputPoints(CInt(tNode.Tag)).Index - 1
+        If mPanelBacks IsNot Nothing Then
+            tPanels.AddRange(mPanelBacks)
+        Else
+            tPanels.Add(mCurPanelBack)
+        End If
+        ' A copy is walked, because Para 2 removes the window from CurWindows.WindowList.
+        For Each tWindow As ClassWindows.Window In New List(Of ClassWindows.Window)(CurWindows.WindowList)
+            If tWindow.Input = tInput AndAlso Not tWindow.WinFixed Then
+                For Each tPanel As PanelBackground In tPanels
+                    If tPanel.FindImageWin(tWindow.WinID, tImageWin) Then
+                        mPanelBack_WinSizePosChanged(tImageWin, 2)
+                        tPanel.CloseWindow(tWindow.WinID, True)
+                        Exit For
+                    End If
+                Next
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Edits the overlay text of the selected local input and downloads it to the controller.
+    ''' </summary>
+    Private Sub menuModifyOverLapText_Click(sender As Object, e As RoutedEventArgs) Handles menuModifyOverLapText.Click
+        Dim tNode As AdvTreeNode = TryCast(mNetSignal.SelectedItem, AdvTreeNode)
+        If tNode Is Nothing OrElse Not IsNumeric(tNode.Tag) Then Exit Sub
+        Dim p As Integer = CInt(tNode.Tag)
+        Dim mWinInput As New WinInput
+        If classServer.LanguageChiness Then
+            mWinInput.Title = "修改"
+            mWinInput.Message = "请输入叠加文字"
+        Else
+            mWinInput.Title = "Modify"
+            mWinInput.Message = "Please Input The Overlay Text"
+        End If
+        mWinInput.Text = curExternal.InputPoints(p).OverLapText
+        mWinInput.ShowDialog()
+        ' Empty input leaves the text unchanged.
+        If mWinInput.Text <> "" Then
+            curExternal.InputPoints(p).OverLapText = mWinInput.Text
+            CType(tNode.Header, SourceWin).ContentText = mWinInput.Text
+            curExternal.OverTextDownload(curExternal.InputPoints(p).Index - 1, mWinInput.Text)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Edits the name of the selected local input, shown on its tile and as the caption of the
+    ''' windows opened from now on.
+    ''' </summary>
+    Private Sub menuModifyDesText_Click(sender As Object, e As RoutedEventArgs) Handles menuModifyDesText.Click
+        Dim tNode As AdvTreeNode = TryCast(mNetSignal.SelectedItem, AdvTreeNode)
+        If tNode Is Nothing OrElse Not IsNumeric(tNode.Tag) Then Exit Sub
+        Dim p As Integer = CInt(tNode.Tag)
+        Dim mWinInput As New WinInput
+        If classServer.LanguageChiness Then
+            mWinInput.Title = "修改"
+            mWinInput.Message = "请输入信号名称"
+        Else
+            mWinInput.Title = "Modify"
+            mWinInput.Message = "Please Input The Input Name"
+        End If
+        mWinInput.Text = curExternal.InputPoints(p).Name
+        mWinInput.ShowDialog()
+        If mWinInput.Text <> "" Then
+            curExternal.InputPoints(p).Name = mWinInput.Text
+            CType(tNode.Header, SourceWin).MainText = mWinInput.Text
+        End If
+    End Sub
+
+    Private Sub menuMatrixReycleSet_Click(sender As Object, e As RoutedEventArgs) Handles menuMatrixReycleSet.Click
+        Dim mWinMatrixRcycle As New WinMatrixRcycle
+        mWinMatrixRcycle.ShowDialog()
     End Sub
 End Class

@@ -15,7 +15,6 @@ Imports ClassOdinMatrixs
 Partial Public Class PageMain
     Inherits System.Windows.Controls.Page
 
-    Private Property mPanelBacks As List(Of PanelBackground)
 
     ''' <summary>
     ''' Copies each ImageWin's UserZIndex back into CurWindows.WindowList, matching windows by
@@ -83,6 +82,7 @@ Partial Public Class PageMain
                     mSourceSceneControl.SceneNo = mScene.SceneNo
                     mSourceSceneControl.Source = mSourceImage
                     mSourceSceneControl.SceneType = "云图"
+                    AddHandler mSourceSceneControl.PreviewMouseDown, AddressOf mSceneControl_PreviewMouseDown
                     Me.SourceSceneArea.Items.Add(mSourceSceneControl)
                     CurScenes.AddScene(mScene)
                     PicFile = Environment.CurrentDirectory & "\Scene\" & (10000 + mScene.SceneNo).ToString & ".bin"
@@ -196,8 +196,8 @@ Partial Public Class PageMain
                     Call ShowMetroDlg("Modify Scene", "No Window", "Sure", Nothing)
                 End If
             End If
-        ElseIf mTreeNode Is MatrixSceneArea Then
-            Dim mSourceScene As ControlScene = SourceSceneArea.Items(index)
+        ElseIf mTreeNode IsNot Nothing Then
+            ' A matrix scene: mTreeNode is its matrix's node under MatrixSceneArea.
             Try
                 ' Sends a write command for the matrix scene at this position. A bad position
                 ' raises an exception, and the user is then asked to pick a scene.
@@ -579,4 +579,68 @@ Partial Public Class PageMain
             End If
         Next
     End Function
+
+    ''' <summary>
+    ''' Press on a scene tile, left or right: its tree item becomes the selected scene, so the scene
+    ''' menu acts on the tile under the mouse (a right press alone selects no tree item).
+    ''' </summary>
+    Private Sub mSceneControl_PreviewMouseDown(sender As Object, e As MouseButtonEventArgs)
+        Dim tItem As DependencyObject = CType(sender, DependencyObject)
+        mCurSceneWin = CType(sender, ControlScene)
+        Do While tItem IsNot Nothing AndAlso Not TypeOf tItem Is TreeViewItem
+            tItem = System.Windows.Media.VisualTreeHelper.GetParent(tItem)
+        Loop
+        If tItem IsNot Nothing Then CType(tItem, TreeViewItem).IsSelected = True
+        sceneIsSelected = True
+    End Sub
+
+    ''' <summary>
+    ''' Overwriting a scene or a matrix scene needs admin rights, like deleting and renaming
+    ''' (mListScenes_ContextMenuOpening).
+    ''' </summary>
+    Private Sub ContextMenu_Loaded_1(sender As Object, e As RoutedEventArgs)
+        MenuReplaceScene.IsEnabled = CurUsers.AdminAuthorization
+        MenuSaveMatrixScene.IsEnabled = CurUsers.AdminAuthorization
+    End Sub
+
+    ''' <summary>
+    ''' Makes the matrix store its present switching as the selected matrix scene.
+    ''' </summary>
+    Private Sub MenuSaveMatrixScene_Click(sender As Object, e As RoutedEventArgs) Handles MenuSaveMatrixScene.Click
+        If TypeOf mListScenes.SelectedItem Is ControlScene AndAlso Not SourceSceneArea.Items.Contains(mListScenes.SelectedItem) Then
+            ProcessBatch(False, CType(mListScenes.SelectedItem, ControlScene).SceneNo)
+        Else
+            If classServer.LanguageChiness Then
+                Call ShowMetroDlg("警告：", "请先选择需要替换的预案", "确定", Nothing)
+            Else
+                Call ShowMetroDlg("Warnning：", "Please Select The Scene First", "Sure", Nothing)
+            End If
+        End If
+    End Sub
+
+    Private Sub MenuSceneSoryByFrequency_Click(sender As Object, e As RoutedEventArgs) Handles MenuSceneSoryByFrequency.Click
+        SortScenes(CurScenes.SceneList.OrderByDescending(Function(mScene) mScene.Frequency).ToList())
+    End Sub
+
+    Private Sub MenuSceneSoryByIndex_Click(sender As Object, e As RoutedEventArgs) Handles MenuSceneSoryByIndex.Click
+        SortScenes(CurScenes.SceneList.OrderBy(Function(mScene) mScene.SceneNo).ToList())
+    End Sub
+
+    ''' <summary>
+    ''' Puts the scenes in the given order. Each scene moves together with its tile, because the
+    ''' scene menus take a tile's place in SourceSceneArea as its place in CurScenes.SceneList.
+    ''' The order is saved.
+    ''' </summary>
+    Private Sub SortScenes(ByVal mOrder As List(Of ClassScenes.Scene))
+        For i = 0 To mOrder.Count - 1
+            Dim j As Integer = CurScenes.SceneList.IndexOf(mOrder(i))
+            If j <> i Then
+                CurScenes.SceneList.Move(j, i)
+                Dim mSceneControl As Object = SourceSceneArea.Items(j)
+                SourceSceneArea.Items.RemoveAt(j)
+                SourceSceneArea.Items.Insert(i, mSceneControl)
+            End If
+        Next
+        CurScenes.SaveScenes()
+    End Sub
 End Class

@@ -12,6 +12,13 @@ Imports DevComponents.WPF.Metro.AppUIStudio
 Partial Public Class PanelBackground
     Inherits UserControl
 
+    ''' <summary>
+    ''' The Para of WinSizePosChanged, as PageMain reads it: 0 is create, 3 the fixed flag, 4 a spinner refresh.
+    ''' </summary>
+    Public Enum WindowOperationMode
+        enumPosSizeChanged = 1
+        enumClose = 2
+    End Enum
 
     ''' <summary>
     ''' Minimum distance, in canvas pixels, kept between a dragged edge and the opposite edge.
@@ -2186,13 +2193,100 @@ Private Const BGirdSizeY As Integer = 18
 
     End Sub
 
-    Private Sub mIWCanvas_MouseLeftButtonDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs) Handles mIWCanvas.MouseLeftButtonDown
+    ''' <summary>
+    ''' Panel selection: a drag on the empty wall selects every panel the dragged rectangle
+    ''' touches. mSelectRect shows it until CloseSelectRect; mSelRow0..mSelCol1 are its first and
+    ''' last panel, 0-based within this wall. PageMain.SelectScreenPower powers those panels.
+    ''' </summary>
+    Private mSelectRect As New Rectangle With {.Stroke = Brushes.Orange, .StrokeThickness = 2, .Fill = New SolidColorBrush(Color.FromArgb(48, 255, 165, 0)), .IsHitTestVisible = False, .Visibility = Visibility.Collapsed}
+    Private mSelecting As Boolean = False
+    Private mSelRow0, mSelCol0, mSelRow1, mSelCol1 As Integer
 
+    Private Sub mIWCanvas_MouseLeftButtonDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs) Handles mIWCanvas.MouseLeftButtonDown
+        ' Only a press on the bare canvas starts a selection; a press on a window moves it.
+        If e.Source Is mIWCanvas Then
+            mSelStart = e.GetPosition(mIWCanvas)
+            ' CloseAllWindow clears the canvas children, so the rectangle is put back when needed.
+            If Not mIWCanvas.Children.Contains(mSelectRect) Then mIWCanvas.Children.Add(mSelectRect)
+            Canvas.SetZIndex(mSelectRect, Integer.MaxValue)
+            mSelectRect.SetValue(Canvas.LeftProperty, mSelStart.X)
+            mSelectRect.SetValue(Canvas.TopProperty, mSelStart.Y)
+            mSelectRect.Width = 0
+            mSelectRect.Height = 0
+            mSelectRect.Visibility = Visibility.Visible
+            mSelecting = True
+            mIWCanvas.CaptureMouse()
+        End If
     End Sub
 
+    Private Sub mIWCanvas_SelectMouseMove(ByVal sender As Object, ByVal e As MouseEventArgs) Handles mIWCanvas.MouseMove
+        If Not mSelecting Then Exit Sub
+        If e.LeftButton = MouseButtonState.Released Then
+            EndSelectRect()
+            Exit Sub
+        End If
+        ' The mouse is captured, so it may be outside the wall; the rectangle stays on it.
+        Dim tPos As Point = e.GetPosition(mIWCanvas)
+        tPos.X = Math.Max(0, Math.Min(tPos.X, mIWCanvas.ActualWidth))
+        tPos.Y = Math.Max(0, Math.Min(tPos.Y, mIWCanvas.ActualHeight))
+        mSelectRect.SetValue(Canvas.LeftProperty, Math.Min(mSelStart.X, tPos.X))
+        mSelectRect.SetValue(Canvas.TopProperty, Math.Min(mSelStart.Y, tPos.Y))
+        mSelectRect.Width = Math.Abs(tPos.X - mSelStart.X)
+        mSelectRect.Height = Math.Abs(tPos.Y - mSelStart.Y)
+    End Sub
+
+    Private Sub mIWCanvas_MouseLeftButtonUp(ByVal sender As Object, ByVal e As MouseButtonEventArgs) Handles mIWCanvas.MouseLeftButtonUp
+        EndSelectRect()
+    End Sub
+
+    ''' <summary>
+    ''' Ends the drag: the selection grows to the whole panels it touches. A click without a drag
+    ''' selects nothing.
+    ''' </summary>
+    Private Sub EndSelectRect()
+        If Not mSelecting Then Exit Sub
+        mSelecting = False
+        mIWCanvas.ReleaseMouseCapture()
+        If (mSelectRect.Width < 4 AndAlso mSelectRect.Height < 4) OrElse mPGSizeX = 0 Then
+            CloseSelectRect()
+            Exit Sub
+        End If
+        Dim tLeft As Double = Canvas.GetLeft(mSelectRect)
+        Dim tTop As Double = Canvas.GetTop(mSelectRect)
+        mSelCol0 = CInt(Math.Floor(tLeft / mPGSizeX))
+        mSelRow0 = CInt(Math.Floor(tTop / mPGSizeY))
+        mSelCol1 = CInt(Math.Min(Math.Floor((tLeft + mSelectRect.Width - 1) / mPGSizeX), mCols - 1))
+        mSelRow1 = CInt(Math.Min(Math.Floor((tTop + mSelectRect.Height - 1) / mPGSizeY), mRows - 1))
+        mSelectRect.SetValue(Canvas.LeftProperty, CDbl(mSelCol0 * mPGSizeX))
+        mSelectRect.SetValue(Canvas.TopProperty, CDbl(mSelRow0 * mPGSizeY))
+        mSelectRect.Width = (mSelCol1 - mSelCol0 + 1) * mPGSizeX
+        mSelectRect.Height = (mSelRow1 - mSelRow0 + 1) * mPGSizeY
+    End Sub
+
+    ''' <summary>
+    ''' Gives the selected panels as 1-based wall rows and columns, offset by this group's first
+    ''' panel as StartCode holds it (SetPanelVirtualPos). False when no selection is shown.
+    ''' </summary>
+    Public Function GetSelectPanels(ByRef StartRow As Integer, ByRef StartCol As Integer, ByRef EndRow As Integer, ByRef EndCol As Integer) As Boolean
+        Dim FirstRow, FirstCol As Integer
+        If mSelecting OrElse mSelectRect.Visibility <> Visibility.Visible OrElse Not mIWCanvas.Children.Contains(mSelectRect) Then Return False
+        If Hor5Address Then
+            FirstCol = mStartCode And &H1F
+            FirstRow = mStartCode >> 5
+        Else
+            FirstCol = mStartCode And &HF
+            FirstRow = mStartCode >> 4
+        End If
+        StartRow = FirstRow + mSelRow0
+        StartCol = FirstCol + mSelCol0
+        EndRow = FirstRow + mSelRow1
+        EndCol = FirstCol + mSelCol1
+        Return True
+    End Function
+
     Public Sub CloseSelectRect()
-
-
+        mSelecting = False
+        mSelectRect.Visibility = Visibility.Collapsed
     End Sub
 
 End Class
