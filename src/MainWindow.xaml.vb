@@ -177,7 +177,7 @@ Class MainWindow
                     For aCout = 0 To 5
                         CurWinpCAP.IntranetInputUse(aCout) = curExternal.IntranetInputUse(aCout)
                         CurWinpCAP.NIXWinpCAPIndex(aCout) = curExternal.NIXWinpCAPIndex(aCout)
-                        CurWinpCAP.InPutPorts(aCout) = curExternal.Input_Port(aCout)
+                        CurWinpCAP.NIXPorts(aCout) = curExternal.Input_Port(aCout)
                     Next
                     If (CurWinpCAP.InitWinpCap(False) = True) Then CurWinpCAP.Connected = True
                 End If
@@ -714,14 +714,26 @@ Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' Reconnects only when not connected, and the socket worker is reset first.
+    ''' Reconnects only when not connected, and the socket worker is reset first. The toolbar
+    ''' Connect button does the same.
     ''' </summary>
-    Private Sub menuConnect_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles menuConnect.Click
+    Private Sub menuConnect_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles menuConnect.Click, BtnConnect.Click
         If (curExternal IsNot Nothing) Then
             If (curExternal.ExternalConnected = False) Then
                 curExternal.ResetSocketBGWorker()
                 curExternal.Connect()
             End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Closes the controller link. mNETConnected is cleared first, so UpdateTime does not take
+    ''' the closed link for a lost one and connect again; Connect opens it again.
+    ''' </summary>
+    Private Sub menuDisconnect_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles menuDisconnect.Click
+        If (curExternal IsNot Nothing) Then
+            mNETConnected = False
+            curExternal.ResetSocketBGWorker()
         End If
     End Sub
 

@@ -203,6 +203,7 @@ Partial Public Class PageMain
         ' Reached after success, after an error and after a missing file, so a failed load never
         ' leaves the run menu blocked.
         ClassDecoder.LoadCompeleted = True
+        If waitWindow IsNot Nothing Then waitWindow.Dispatcher.BeginInvoke(New Action(AddressOf waitWindow.Close))
         Return True
     End Function
     ''' <summary>
@@ -335,6 +336,8 @@ Partial Public Class PageMain
                         CurScenes.SaveScenes()
                         mControlScene.Frequency += 1
                         'decoder
+                        waitWindow = New WinWaite
+                        waitWindow.Show()
                         If curdecoder Is Nothing Then
                             ShowMetroDlg("警告", "curdecoder不存在", "确定", Nothing)
                             If waitWindow IsNot Nothing Then
