@@ -1,4 +1,4 @@
-#If _MyType <> "Empty" Then
+﻿#If _MyType <> "Empty" Then
 
 Namespace My
     ''' <summary>
@@ -71,12 +71,11 @@ Namespace My
         End Property
 
         ''' <summary>
-        ''' The MyGroupCollection attribute ties every System.Windows.Window type in the project to
-        ''' this class. Create__Instance__ serves as the getter and Dispose__Instance__ as the
+        ''' Every System.Windows.Window type in the project has a field and a property below.
+        ''' Create__Instance__ serves as the getter and Dispose__Instance__ as the
         ''' setter for Nothing. A window type added here needs a field and a property that follow
         ''' the same pattern as the ones below.
         ''' </summary>
-        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
         <Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
         <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1812:AvoidUninstantiatedInternalClasses")> _
         Friend NotInheritable Class MyWindows
