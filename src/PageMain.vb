@@ -51,7 +51,6 @@ Partial Public Class PageMain
 
 #Region "UI  Common use"
 
-    Private WithEvents mDispatchTimer As DispatcherTimer
     Private mLocalRootNode As AdvTreeNode
     Private waitWindow As winWaite
 
@@ -79,10 +78,6 @@ Partial Public Class PageMain
 
     Public curSelAdvtreeNode As AdvTreeNode
 
-    Friend WithEvents mListScenes As AdvTree
-
-
-    Friend WithEvents mContain As TransitioningSelector
     Private sv As ScrollViewer
     Private mScrollViews As List(Of ScrollViewer)
 
@@ -94,57 +89,6 @@ Partial Public Class PageMain
 
 
     Private sceneIsSelected As Boolean  '记录当前是否有场景被鼠标选定
-
-#Region "Controls"
-
-    Friend WithEvents GridMain As System.Windows.Controls.Grid
-    Friend WithEvents cdSignal As System.Windows.Controls.ColumnDefinition
-    Friend WithEvents ImagePre As System.Windows.Controls.Image
-    Friend WithEvents mGridSplitter As System.Windows.Controls.GridSplitter
-    Friend WithEvents mNetSignal As AdvTree
-    Friend WithEvents menuModifyOverLapText As System.Windows.Controls.MenuItem
-    Friend WithEvents menuModifyDesText As System.Windows.Controls.MenuItem
-    Friend WithEvents menuMatrixReycleSet As System.Windows.Controls.MenuItem
-    Friend WithEvents CloseAllInput As System.Windows.Controls.MenuItem
-    Friend WithEvents menuModifyResolution As System.Windows.Controls.MenuItem
-    Friend WithEvents mTxtSearch As System.Windows.Controls.TextBox
-    Friend WithEvents BtnSearch As System.Windows.Controls.Button
-    Friend WithEvents BtnSceneRecycle As System.Windows.Controls.Button
-    Friend WithEvents mBorderRecycle As System.Windows.Controls.Border
-    Friend WithEvents NumSceneInternal As NumericSpinner
-    Friend WithEvents NumSceneTimes As NumericSpinner
-    Friend WithEvents BtnStartRecycle As System.Windows.Controls.Button
-    Friend WithEvents cmScene As System.Windows.Controls.ContextMenu
-    Friend WithEvents MenuDelScene As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuRunScene As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuRenameScene As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuAddScene As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuReplaceScene As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuSaveMatrixScene As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuSceneSoryByFrequency As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuSceneSoryByIndex As System.Windows.Controls.MenuItem
-    Friend WithEvents BtnWindowAdjustment As System.Windows.Controls.Button
-    Friend WithEvents mWinAdjustment As System.Windows.Controls.Border
-    Friend WithEvents NumHPos As NumericSpinner
-    Friend WithEvents NumVPos As NumericSpinner
-    Friend WithEvents NumHSize As NumericSpinner
-    Friend WithEvents NumVSize As NumericSpinner
-    Friend WithEvents BtnSetWin As System.Windows.Controls.Button
-    Friend WithEvents BtnPartWindowAdjustment As System.Windows.Controls.Button
-    Friend WithEvents mPartWinAdjustment As System.Windows.Controls.Border
-    Friend WithEvents NumPartHPos As NumericSpinner
-    Friend WithEvents NumPartVPos As NumericSpinner
-    Friend WithEvents NumPartHSize As NumericSpinner
-    Friend WithEvents NumPartVSize As NumericSpinner
-    Friend WithEvents BtnPartSetWin As System.Windows.Controls.Button
-    Friend WithEvents ChePartWin As System.Windows.Controls.CheckBox
-    Friend WithEvents BtnPanelSet As System.Windows.Controls.Button
-    Friend WithEvents mBorderPanel As System.Windows.Controls.Border
-    Friend WithEvents mSlider As System.Windows.Controls.Slider
-    Friend WithEvents mSnopGrid As System.Windows.Controls.CheckBox
-    Friend WithEvents mSliderOpacity As System.Windows.Controls.Slider
-
-#End Region
 
     Private Sub InitWinpCAPData()
         Try
@@ -303,6 +247,8 @@ Partial Public Class PageMain
             If Not SourceOnly Then
                 SourceSceneArea.Header = FindResource("YUNTUSCENE").ToString()
                 mListScenes.Items.Add(SourceSceneArea)
+                ' Filled again on every InitPageMain, so the old tiles go first.
+                SourceSceneArea.Items.Clear()
                 For tmp As Integer = 0 To ModuleGL.CurScenes.SceneList.Count - 1
                     Dim sceneControl As New ControlScene
                     Dim sceneBmi As New BitmapImage
@@ -398,6 +344,74 @@ Partial Public Class PageMain
             Next
 
         End If
+    End Sub
+
+#End Region
+
+#Region "Matrix Tree"
+
+    ''' <summary>
+    ''' Adds each shown matrix to the source tree, its inputs as source tiles (Tag "Matrix"), and
+    ''' its scenes to a node of its own under MatrixSceneArea in the scene tree. Pressing an input
+    ''' sets curMatrixIndex and curMatrixInputIndex (0-based) before mSelAdvTreeNode_PreviewMouseDown
+    ''' runs; pressing a scene sets curMatrixIndex, which the scene menus use with the scene's
+    ''' position in its node.
+    ''' </summary>
+    Private Sub FillMatrixTree(ByVal mAdvTree As AdvTree)
+        ' FillSourceSignal(True) leaves the scene tree as it is, so the old matrix scenes go first.
+        If MatrixSceneArea IsNot Nothing Then mListScenes.Items.Remove(MatrixSceneArea)
+        MatrixSceneArea = New AdvTreeNode With {.FontSize = 14}
+        If ModuleGL.classServer.LanguageChiness Then
+            MatrixSceneArea.Header = "矩阵预案"
+        Else
+            MatrixSceneArea.Header = "Matrix Scene"
+        End If
+
+        For tmp As Integer = 0 To ModuleGL.curMatrixs.curMatrixs.Count - 1
+            Dim aMatrix = ModuleGL.curMatrixs.curMatrixs(tmp)
+            If Not aMatrix.Show Then Continue For
+            Dim matrixIndex As Integer = tmp
+            Dim matrixNode As New AdvTreeNode With {.Header = aMatrix.MatrixName}
+            For inputIndex As Integer = 0 To aMatrix.MatrixInput.Count - 1
+                Dim matrixInputIndex As Integer = inputIndex
+                Dim matrixSourceWin As New SourceWin
+                matrixSourceWin.Width = 240
+                matrixSourceWin.Height = 54
+                If ModuleGL.classServer.LanguageChiness Then
+                    matrixSourceWin.MainText = "输入" & (inputIndex + 1).ToString()
+                Else
+                    matrixSourceWin.MainText = "Input " & (inputIndex + 1).ToString()
+                End If
+                matrixSourceWin.ContentText = aMatrix.MatrixName
+                ' No input of the controller: a double-click opens nothing.
+                matrixSourceWin.InputIndex = -1
+                Dim inputNode As New AdvTreeNode With {.Header = matrixSourceWin, .Tag = "Matrix"}
+                AddHandler inputNode.PreviewMouseDown, Sub(sender As Object, e As MouseButtonEventArgs)
+                                                           ModuleGL.curMatrixIndex = matrixIndex
+                                                           ModuleGL.curMatrixInputIndex = matrixInputIndex
+                                                       End Sub
+                AddHandler inputNode.PreviewMouseDown, AddressOf mSelAdvTreeNode_PreviewMouseDown
+                matrixNode.Items.Add(inputNode)
+            Next
+            mAdvTree.Items.Add(matrixNode)
+
+            Dim sceneNode As New AdvTreeNode With {.Header = aMatrix.MatrixName}
+            For Each aScene In aMatrix.Scene
+                Dim sceneControl As New ControlScene
+                sceneControl.SceneType = "矩阵"
+                sceneControl.SceneNo = aScene.SceneNo
+                sceneControl.Description = aScene.SceneName
+                sceneControl.Width = 240
+                AddHandler sceneControl.PreviewMouseDown, Sub(sender As Object, e As MouseButtonEventArgs)
+                                                              ModuleGL.curMatrixIndex = matrixIndex
+                                                          End Sub
+                AddHandler sceneControl.PreviewMouseDown, AddressOf mSceneControl_PreviewMouseDown
+                sceneNode.Items.Add(sceneControl)
+            Next
+            MatrixSceneArea.Items.Add(sceneNode)
+        Next
+
+        If MatrixSceneArea.Items.Count > 0 Then mListScenes.Items.Add(MatrixSceneArea)
     End Sub
 
 #End Region
