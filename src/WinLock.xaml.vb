@@ -13,6 +13,7 @@ Public Class WinLock
         Dlg.ShowDialog()
         ' The window closes only after a successful login; cancelling leaves it open.
         If CurGlobalConfigure.bLoginSuccess Then
+            CurGlobalConfigure.bLocked = False
             Me.Close()
         End If
     End Sub
