@@ -190,13 +190,13 @@ Module ModuleGL
         Catch ex As Exception
         End Try
     End Sub
-    Private Sub curExternal_DataSended(ByVal strMessage As String)
+    Private Sub curExternal_DataSended(ByVal strMessage As String) Handles curExternal.DataSended
         If mListMessage IsNot Nothing Then
             strMg = strMessage
             mListMessage.Dispatcher.Invoke(New Action(AddressOf AddListMessage))
         End If
     End Sub
-    Private Sub curExternal_PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
+    Private Sub curExternal_PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs) Handles curExternal.PropertyChanged
         Try
             If e.PropertyName = "Connected" Then
                 If curExternal.ExternalConnected = True Then
@@ -232,12 +232,12 @@ Module ModuleGL
             ModuleGL.ShowMetroDlg("Warnning", ex.StackTrace & ex.Message & "        property", "OK")
         End Try
     End Sub
-    Private Sub CurSwitcher_DataSended(ByVal StrMessage As String)
+    Private Sub CurSwitcher_DataSended(ByVal StrMessage As String) Handles CurSwitcher.DataSended
         If mListMessage IsNot Nothing Then
             mListMessage.Items.Add(StrMessage)
         End If
     End Sub
-    Private Sub CurSwitcher_PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
+    Private Sub CurSwitcher_PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs) Handles CurSwitcher.PropertyChanged
         If e.PropertyName = "Connected" Then
             FindNICName()
         End If
@@ -267,8 +267,8 @@ Module ModuleGL
     End Sub
     Private mTempTxtMsg As String
     Private mTempListMsg As String
-    Private Sub CurSwitcher_SwitchReceiveMsg(ByVal strMsg As String)
-        If mShowMessage = True Then
+    Private Sub CurSwitcher_SwitchReceiveMsg(ByVal strMsg As String) Handles CurSwitcher.SwitchReceiveMsg
+        If mShowMessage = True And mTxtMessage IsNot Nothing Then
             mTempTxtMsg = strMsg
             mTxtMessage.Dispatcher.Invoke(New Action(AddressOf AddText))
         End If
@@ -1058,6 +1058,7 @@ Module ModuleGL
             End If
         Next
         If itemScene = CurScenes.SceneList.Count Then
+            mScene.Name = strName
             CurScenes.SceneList.Add(mScene)
         End If
         If mPageMain IsNot Nothing Then
@@ -1744,7 +1745,7 @@ Module ModuleGL
             Set(ByVal value As Integer)
                 If _EnlargeTime <> value Then
                     _EnlargeTime = value
-                    NotifyPropertyChanged("EnlargeTime")
+                    NotifyPropertyChanged("EnlargeTimes")
                 End If
 
             End Set
