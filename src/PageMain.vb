@@ -255,9 +255,9 @@ Partial Public Class PageMain
                     sceneControl.Description = ModuleGL.CurScenes.SceneList(tmp).Name
                     sceneControl.Frequency = ModuleGL.CurScenes.SceneList(tmp).Frequency
                     sceneControl.Width = 240
-                    sceneControl.Selected = ModuleGL.CurScenes.SceneList(tmp).Checked
                     sceneControl.SceneNo = ModuleGL.CurScenes.SceneList(tmp).SceneNo
                     sceneControl.SceneType = "云图"
+                    sceneControl.Selected = ModuleGL.CurScenes.SceneList(tmp).Checked
                     sceneBmi.BeginInit()
                     ' OnLoad reads the whole file during EndInit, so the scene picture is not
                     ' held open afterwards.

@@ -500,7 +500,7 @@ Public Module ModuleWSQDecoder
         ''' Invalid".
         ''' </summary>
         Public Function WSQSetNetPara(ByVal UserID As Integer, ByVal ip As String, ByVal mask As String, ByVal gate As String, ByVal port As Integer, ByVal dns As String) As Integer
-            Dim ip1, mask1, gate1, dns1 As UInt64
+            Dim ip1, mask1, gate1, dns1 As Integer
             If ip = "" Then
                 ip1 = 0
             Else
@@ -512,7 +512,7 @@ Public Module ModuleWSQDecoder
                         a2 = Byte.Parse(temp1(1))
                         a3 = Byte.Parse(temp1(2))
                         a4 = Byte.Parse(temp1(3))
-                        ip1 = a4 * 256 * 256 * 256 + a3 * 256 * 256 + a2 * 256 + a1
+                        ip1 = (CInt(a4) << 24) Or (CInt(a3) << 16) Or (CInt(a2) << 8) Or a1
                     Catch ex As Exception
                         Throw New Exception("IP Address Invalid")
                     End Try
@@ -531,7 +531,7 @@ Public Module ModuleWSQDecoder
                         a2 = Byte.Parse(temp1(1))
                         a3 = Byte.Parse(temp1(2))
                         a4 = Byte.Parse(temp1(3))
-                        mask1 = a4 * 256 * 256 * 256 + a3 * 256 * 256 + a2 * 256 + a1
+                        mask1 = (CInt(a4) << 24) Or (CInt(a3) << 16) Or (CInt(a2) << 8) Or a1
                     Catch ex As Exception
                         Throw New Exception("IP Address Invalid")
                     End Try
@@ -550,7 +550,7 @@ Public Module ModuleWSQDecoder
                         a2 = Byte.Parse(temp1(1))
                         a3 = Byte.Parse(temp1(2))
                         a4 = Byte.Parse(temp1(3))
-                        gate1 = a4 * 256 * 256 * 256 + a3 * 256 * 256 + a2 * 256 + a1
+                        gate1 = (CInt(a4) << 24) Or (CInt(a3) << 16) Or (CInt(a2) << 8) Or a1
                     Catch ex As Exception
                         Throw New Exception("IP Address Invalid")
                     End Try
@@ -570,7 +570,7 @@ Public Module ModuleWSQDecoder
                         a2 = Byte.Parse(temp1(1))
                         a3 = Byte.Parse(temp1(2))
                         a4 = Byte.Parse(temp1(3))
-                        dns1 = a4 * 256 * 256 * 256 + a3 * 256 * 256 + a2 * 256 + a1
+                        dns1 = (CInt(a4) << 24) Or (CInt(a3) << 16) Or (CInt(a2) << 8) Or a1
                     Catch ex As Exception
                         Throw New Exception("IP Address Invalid")
                     End Try

@@ -150,6 +150,7 @@ Public Class PageMatrix2
         FixedProtecol.IsChecked = curMatrixs.curMatrixs(selectindex).MatrixDefinedBySystem
         InputCount.Value = curMatrixs.curMatrixs(selectindex).MatrixInput.Count
         InPutNo.Items.Clear()
+        curin = New ObservableCollection(Of Integer)
         ' InputCount is set first because it bounds this loop; the list shows labels 1..n while
         ' curin holds the stored values by 0-based index.
         For i = 0 To InputCount.Value - 1
@@ -162,6 +163,7 @@ Public Class PageMatrix2
         CheInputBit.IsChecked = curMatrixs.curMatrixs(selectindex).MatrixInputBit
         OutputCount.Value = curMatrixs.curMatrixs(selectindex).MatrixOutput.Count
         OutPutNo.Items.Clear()
+        curout = New ObservableCollection(Of OutPut)
         For i = 0 To OutputCount.Value - 1
             OutPutNo.Items.Add(i + 1)
             curout.Add(curMatrixs.curMatrixs(selectindex).MatrixOutput(i))
