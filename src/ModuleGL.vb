@@ -1127,8 +1127,8 @@ Module ModuleGL
         For itembyte As Integer = 0 To mbytes.Length - 1
             SendTCPData(8 + itembyte) = mbytes(itembyte)
         Next
-        SendTCPData(4) = Byte.Parse(((9 + mbytes.Length) Mod 256))
-        SendTCPData(5) = Byte.Parse(((9 + mbytes.Length) \ 256))
+        SendTCPData(4) = Byte.Parse(((10 + mbytes.Length) Mod 256))
+        SendTCPData(5) = Byte.Parse(((10 + mbytes.Length) \ 256))
 
         SendTCPData(mbytes.Length + 8) = 0
         SendTCPData(mbytes.Length + 9) = 0

@@ -1,0 +1,119 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports Xunit
+
+''' <summary>
+''' The remote-client service, started with the calls of MainWindow_Loaded under WITH_SERVER and
+''' bound to 127.0.0.1 (UDP 1700, TCP 1500 + slot). It runs on an instance of its own: ModuleGL's
+''' DeviceRegistered handler on mClassTCPMessage loads ClassWinpCAP (WPF types), which on Linux
+''' ends the slot's worker before it accepts; and its ReceivedCms handler writes every frame to
+''' mListMessage, a WPF ListBox, so the replies to client commands are not tested here.
+''' The service has no stop: it is started once and runs until the tests end.
+''' </summary>
+Public Class RemoteClientTests
+    Private Shared mService As ClassTCPUDPMessage
+
+    Private Shared Function StartService() As ClassTCPUDPMessage
+        ' Its workers never end: started under xunit's context, the test would wait for them.
+        Dim aContext As SynchronizationContext = SynchronizationContext.Current
+        SynchronizationContext.SetSynchronizationContext(Nothing)
+        Dim aService As New ClassTCPUDPMessage
+        aService.LocalIPAddr = "127.0.0.1"
+        aService.WorkAsServerMode = True
+        aService.InitalizeUDPTCP()
+        SynchronizationContext.SetSynchronizationContext(aContext)
+        Thread.Sleep(300)
+        Return aService
+    End Function
+
+    ''' <summary>Registers as a PC client over UDP and returns the server's reply.</summary>
+    Private Shared Function Register() As Byte()
+        If mService Is Nothing Then mService = StartService()
+        Using aUdp As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            aUdp.Client.ReceiveTimeout = 2000
+            Dim aRequest() As Byte = {&H4F, &H64, &H69, &H6E, 16, 0, 0, ModuleGL.ClientType.enumPC, 0, 0, 0, 0, 0, 0, 0, 0}
+            For aTry As Integer = 1 To 3
+                aUdp.Send(aRequest, aRequest.Length, New IPEndPoint(IPAddress.Loopback, 1700))
+                Try
+                    Dim aFrom As New IPEndPoint(IPAddress.Any, 0)
+                    Return aUdp.Receive(aFrom)
+                Catch ex As SocketException
+                End Try
+            Next
+        End Using
+        Throw New TimeoutException("no registration reply")
+    End Function
+
+    ''' <summary>Connects to the TCP port of a registration reply; returns when the slot has the client.</summary>
+    Private Shared Function Connect(ByVal Reply() As Byte) As TcpClient
+        Dim aPort As Integer = Reply(11) Or (CInt(Reply(12)) << 8)
+        Dim aClient As New TcpClient()
+        aClient.Connect(IPAddress.Loopback, aPort)
+        aClient.GetStream().ReadTimeout = 3000
+        Dim aUntil As Date = Now.AddSeconds(3)
+        Do Until mService.mTCPMessage(aPort - 1500).Connected OrElse Now > aUntil
+            Thread.Sleep(20)
+        Loop
+        Assert.True(mService.mTCPMessage(aPort - 1500).Connected)
+        Return aClient
+    End Function
+
+    <Fact>
+    Public Sub RegistrationGivesATcpSlotWhoseFramesRaiseReceivedCms()
+        Using New TestFolder()
+            Dim aReply() As Byte = Register()
+            Dim aPort As Integer = aReply(11) Or (CInt(aReply(12)) << 8)
+            Assert.InRange(aPort, 1500, 1504)
+            Assert.Equal(New Byte() {&H4F, &H64, &H69, &H6E, &H10, 0, 0, 127, 0, 0, 1, aPort And 255, aPort >> 8, 0, 0, 0}, aReply)
+            Dim aGot As String = Nothing
+            Dim aDone As New ManualResetEventSlim()
+            Dim aHandler As ClassTCPUDPMessage.ReceivedCmsEventHandler =
+                Sub(Index, Length, Paras)
+                    aGot = Index & ":" & BitConverter.ToString(Paras, 0, Length)
+                    aDone.Set()
+                End Sub
+            AddHandler mService.ReceivedCms, aHandler
+            Try
+                Using aClient As TcpClient = Connect(aReply)
+                    ' GET_SCENELIST: "Odin", length 8, command 14, closing 00.
+                    aClient.GetStream().Write(New Byte() {&H4F, &H64, &H69, &H6E, 8, 0, &H14, 0}, 0, 8)
+                    Assert.True(aDone.Wait(3000))
+                End Using
+            Finally
+                RemoveHandler mService.ReceivedCms, aHandler
+            End Try
+            Assert.Equal((aPort - 1500) & ":4F-64-69-6E-08-00-14-00", aGot)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Scene notices reach the connected client as whole frames: the length field counts every
+    ''' byte sent, so the next frame starts where it says.
+    ''' </summary>
+    <Fact>
+    Public Sub SceneNoticesAreSentToTheConnectedClient()
+        Using New TestFolder()
+            Dim aOld As ClassTCPUDPMessage = ModuleGL.mClassTCPMessage
+            Using aClient As TcpClient = Connect(Register())
+                ModuleGL.mClassTCPMessage = mService
+                Try
+                    ModuleGL.Service_AddScene(New ClassScenes.Scene With {.SceneNo = 3, .Name = "Hall"})
+                    ModuleGL.Service_ReNameScene(3, "Gate")
+                Finally
+                    ModuleGL.mClassTCPMessage = aOld
+                End Try
+                Dim aFrames(27) As Byte
+                Dim aRead As Integer = 0
+                Do While aRead < aFrames.Length
+                    Dim aCount As Integer = aClient.GetStream().Read(aFrames, aRead, aFrames.Length - aRead)
+                    If aCount = 0 Then Exit Do
+                    aRead += aCount
+                Loop
+                ' "Odin", length 14, SCENE_ADD (50) or SCENE_RENAME (52), scene 3, the name, its 00, closing 00.
+                Assert.Equal(New Byte() {&H4F, &H64, &H69, &H6E, 14, 0, &H50, 3, &H48, &H61, &H6C, &H6C, 0, 0,
+                                         &H4F, &H64, &H69, &H6E, 14, 0, &H52, 3, &H47, &H61, &H74, &H65, 0, 0}, aFrames)
+            End Using
+        End Using
+    End Sub
+End Class
