@@ -53,15 +53,16 @@ Class Application
             Return
         End If
 
-        ' The first-run set-up; its Finish clears ShowWizard.
-        If CurGlobalConfigure.ShowWizard Then
-            Dim aWizard As New WindowWizard
-            aWizard.ShowDialog()
-        End If
-
         mMainWin = New MainWindow
         Me.MainWindow = mMainWin
         Me.ShutdownMode = ShutdownMode.OnMainWindowClose
         mMainWin.Show()
+
+        ' The first-run set-up, once MainWindow has loaded (the Panel Structure page downloads only
+        ' then), opened as Settings > Wizard opens it; its Finish clears ShowWizard.
+        If CurGlobalConfigure.ShowWizard Then
+            mMainWin.Dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.ApplicationIdle,
+                New Action(Sub() mMainWin.BtnWizard.RaiseEvent(New RoutedEventArgs(MenuItem.ClickEvent))))
+        End If
     End Sub
 End Class

@@ -1059,6 +1059,7 @@ Module ModuleGL
         Next
         If itemScene = CurScenes.SceneList.Count Then
             mScene.Name = strName
+            mScene.Picture = "\Scene\" & (10000 + mScene.SceneNo).ToString & ".png"
             CurScenes.SceneList.Add(mScene)
         End If
         If mPageMain IsNot Nothing Then

@@ -637,7 +637,7 @@ Partial Public Class PageMain
                                             If tInputPoint.Index = NewSource + 1 Then
                                                 Sender.InputIndex = NewSource
                                                 Sender.Caption = tInputPoint.Name
-                                                Sender.Source = CurWinpCAP.GetWriteableBitmap(InputIndex)
+                                                If CurWinpCAP IsNot Nothing Then Sender.Source = CurWinpCAP.GetWriteableBitmap(InputIndex)
                                                 Exit For
                                             End If
                                             InputIndex += 1
@@ -662,7 +662,7 @@ Partial Public Class PageMain
                                         If tInputPoint1.Index = NewSource + 1 Then
                                             Sender.InputIndex = NewSource
                                             Sender.Caption = tInputPoint1.Name
-                                            Sender.Source = CurWinpCAP.GetWriteableBitmap(InputIndex)
+                                            If CurWinpCAP IsNot Nothing Then Sender.Source = CurWinpCAP.GetWriteableBitmap(InputIndex)
                                             Exit For
                                         End If
                                         InputIndex += 1

@@ -635,8 +635,8 @@ Partial Public Class PageMain
                 Next
             Else
                 mCurPanelBack.CloseAllWindow()
-                curExternal.ProcessWindow(ClassExternal.WindowOperation.enumCloseAll, Nothing)
             End If
+            curExternal.ProcessWindow(ClassExternal.WindowOperation.enumCloseAll, Nothing)
         End If
         Return False
     End Function

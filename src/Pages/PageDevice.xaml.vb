@@ -311,6 +311,7 @@ Class PagePoints
                 Try
                     curExternal.SaveExternal()
                     mStartDetect = False
+                    curExternal.ExternalBusy = False
                     BtnCheck.IsEnabled = True
                     If curExternal.BackImgOn Then curExternal.SetInputCardImageOnOff(65535, True)
                     curExternal.DataReceived = False

@@ -123,7 +123,9 @@ Module Program
                 Send(HeartBeat, {0})
             Case DeviceType
                 Dim aFlags As Integer = 0
-                If mInputs.Any(Function(c) c >= &H20 AndAlso c <= &H22) Then aFlags = aFlags Or 1
+                ' Feedback images come from the codes IP_NEWMOINITOR (08) up to FunctionLCK (60):
+                ' cameras, cards with feedback and distributed inputs, all read by the capture.
+                If mInputs.Any(Function(c) c >= &H8 AndAlso c < &H60) Then aFlags = aFlags Or 1
                 If mInputs.Contains(&H10) Then aFlags = aFlags Or 2
                 If mInputs.Any(Function(c) c >= &H40 AndAlso c <= &H42) Then aFlags = aFlags Or 4
                 Send(DeviceType, {mType, CByte(aFlags)})
