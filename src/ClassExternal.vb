@@ -163,6 +163,7 @@ Public Class ClassExternal
     Public Property FeedbackImageExist As Boolean
     Public Property BackImgOn As Boolean
     Public Property HasSetTrialTime As Boolean
+    ''' <summary>Preview mode: ProcessWindow and ChangeWinSource send nothing until it is off.</summary>
     Public Property PreMode As Boolean
     Public Property ExternalBusy As Boolean
     Public Property DataReceived As Boolean
@@ -660,6 +661,7 @@ Public Class ClassExternal
     ''' Create and Move send the window's place; Close sends its WinID; CloseAll takes Nothing.
     ''' </summary>
     Public Function ProcessWindow(ByVal mAction As WindowOperation, ByVal mWindow As ImageWin) As Boolean
+        If PreMode Then Return True
         Select Case mAction
             Case WindowOperation.enumCreate, WindowOperation.enumMove
                 Dim aCode As enumFrame = enumFrame.WindowCreate
@@ -677,6 +679,7 @@ Public Class ClassExternal
     End Function
     ''' <summary>NewSource is 0-based.</summary>
     Public Function ChangeWinSource(ByVal WinID As Integer, ByVal NewSource As Integer) As Boolean
+        If PreMode Then Return True
         Return SendCommand(enumFrame.WindowSource, New Byte() {Hi(WinID), Lo(WinID), Hi(NewSource), Lo(NewSource)}, True)
     End Function
     Public Sub QuickOpenWindows(ByVal InputIndex As Integer)

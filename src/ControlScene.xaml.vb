@@ -103,6 +103,17 @@ Public Class ControlScene
             Next
         End If
         _mutex.ReleaseMutex()
+        KeepChecked(False)
+    End Sub
+
+    ''' <summary>
+    ''' A scene tile's tick is its scene's Checked, which Scenelist.bin keeps; matrix scenes keep none.
+    ''' </summary>
+    Private Sub KeepChecked(ByVal Value As Boolean)
+        If _type <> "云图" Then Exit Sub
+        For Each aScene As ClassScenes.Scene In CurScenes.SceneList
+            If aScene.SceneNo = Me.SceneNo Then aScene.Checked = Value
+        Next
     End Sub
 
     ''' <summary>
@@ -127,6 +138,7 @@ Public Class ControlScene
             RecycleList.Add(oItem)
         End If
         _mutex.ReleaseMutex()
+        KeepChecked(True)
     End Sub
 
 End Class

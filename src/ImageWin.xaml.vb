@@ -321,8 +321,10 @@ Partial Public Class ImageWin
     '*****************************点击各种按键**************************************
 
     Private Sub MenuContentButton_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuContentButton.Click
-        ' The item's Tag string becomes the Integer menu index, e.g. "2" for closing all pictures.
+        ' The item's Tag string becomes the Integer menu index, e.g. "2" for the rolling channels;
+        ' handled here, so a submenu child's click does not bubble up to its parent as index 0.
         RaiseEvent ContentMenu_Click(Me, WinID, sender.tag)
+        e.Handled = True
     End Sub
 
 #Region "Capture按键"
@@ -713,7 +715,7 @@ Partial Public Class ImageWin
                     Dim selExternalInput As ClassInputPoint
                     For Each selExternalInput In curExternal.InputPoints
                         If selExternalInput.Index = DoubleSource Then
-                            Me.InputIndex = DoubleSource
+                            Me.InputIndex = DoubleSource - 1
                             Me.Caption = selExternalInput.Name
                             Me.Source = CurWinpCAP.GetWriteableBitmap(selIndex)
                             Exit For
@@ -721,9 +723,9 @@ Partial Public Class ImageWin
                         selIndex += 1
                     Next
                     ' The window record is updated and saved even when no input point matched.
-                    selWin.Input = DoubleSource
+                    selWin.Input = DoubleSource - 1
                     CurWindows.SaveWindows(Nothing)
-                    ' ChangeWinSource gets DoubleSource - 1, one below the Index matched above.
+                    ' Input, InputIndex and ChangeWinSource are 0-based, one below the Index matched above.
                     curExternal.ChangeWinSource(WinID, DoubleSource - 1)
                     Exit For
                 End If

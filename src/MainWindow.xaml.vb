@@ -397,12 +397,14 @@ Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' Closes every window on the controller, then creates them again from CurWindows. Nothing
-    ''' happens while disconnected.
+    ''' Closes every window on the controller, then creates them again from CurWindows, also in
+    ''' preview mode, which stays as it was. Nothing happens while disconnected.
     ''' </summary>
     Private Sub ReleasePre()
         Dim aWindow As New ImageWin
         If curExternal.ExternalConnected = True Then
+            Dim aPreMode As Boolean = curExternal.PreMode
+            curExternal.PreMode = False
             curExternal.ProcessWindow(ClassExternal.WindowOperation.enumCloseAll, Nothing)
             Dim aCount As Integer = 0
             For b As Integer = 0 To CurWindows.WindowList.Count - 1
@@ -425,6 +427,7 @@ Class MainWindow
                     aCount = 0
                 End If
             Next
+            curExternal.PreMode = aPreMode
         End If
     End Sub
     Private Sub btnRelasePreView_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnRelasePreView.Click

@@ -354,7 +354,7 @@ Partial Public Class PageMain
             mCurPanelBack.GetLastWindow()
             mCurPanelBack.RefreshWinLayers()
         End If
-
+        RefreshInputDisplayed()
     End Sub
     Private Sub PageMain_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
         If CurWinpCAP IsNot Nothing Then CurWinpCAP.WinCapReceiveData = False

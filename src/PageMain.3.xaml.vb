@@ -444,7 +444,7 @@ Partial Public Class PageMain
                         CallDecodeScene(decoderscenePath)
                         recyIndex += 1
                     Else
-                        ProcessBatch(False, RecycleList(recyIndex).SceneNo)
+                        ProcessBatch(True, RecycleList(recyIndex).SceneNo)
                         recyIndex += 1
                     End If
                     mSceneInternal = NumSceneInternal.Value

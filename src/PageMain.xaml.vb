@@ -421,6 +421,9 @@ Partial Public Class PageMain
         If Para = 0 Then
             Dim mWindow As New ClassWindows.Window
             mCurImage.Caption = curExternal.InputPoints(index).Name
+            ' IPCMode and picture as LoadWindows gives them.
+            If curExternal.InputPoints(index).Type = ClassInputPoint.InputPortType.IP_CAMERA4 Then mCurImage.IPCMode = True
+            If CurWinpCAP IsNot Nothing AndAlso index < CurWinpCAP.InputPointCount Then mCurImage.Source = CurWinpCAP.GetWriteableBitmap(index)
             mWindow.Index = index
             mWindow.Input = mCurImage.InputIndex
             mWindow.Left = mCurImage.VirtualRect.X
@@ -597,13 +600,22 @@ Partial Public Class PageMain
 
     ''' <summary>
     ''' Raised by both trees; only the source tree needs it. It keeps sv, the tree's scroll viewer
-    ''' that BtnSearch_Click scrolls, and tells the capture which local inputs to decode: those
-    ''' whose tile is in view, and those shown in a wall window.
+    ''' that BtnSearch_Click scrolls, and has the capture's flags worked out again.
     ''' </summary>
     Private Sub sinal_ScrollChanged(sender As Object, e As ScrollChangedEventArgs)
         If sender IsNot mNetSignal OrElse Not TypeOf e.OriginalSource Is ScrollViewer Then Exit Sub
         sv = CType(e.OriginalSource, ScrollViewer)
+        RefreshInputDisplayed()
+    End Sub
+
+    ''' <summary>
+    ''' Tells the capture which inputs to decode: those whose tile is in view, and those shown in a
+    ''' wall window. The capture reads a card's flag from its first input (zone inputs stand alone,
+    ''' other cards take four places), so that flag is set while any input of the card is shown.
+    ''' </summary>
+    Private Sub RefreshInputDisplayed()
         If CurWinpCAP Is Nothing Then Exit Sub
+        Dim tShownAt(curExternal.InputPoints.Count - 1) As Boolean
         Dim tNodes As ItemCollection
         If mLocalRootNode IsNot Nothing Then
             tNodes = mLocalRootNode.Items
@@ -614,21 +626,19 @@ Partial Public Class PageMain
             Dim tNode As AdvTreeNode = TryCast(tItem, AdvTreeNode)
             If tNode Is Nothing OrElse Not IsNumeric(tNode.Tag) Then Continue For
             Dim tTile As SourceWin = TryCast(tNode.Header, SourceWin)
-            Dim p As Integer = CInt(tNode.Tag)
-            Dim tShown As Boolean = False
-            If tTile IsNot Nothing AndAlso tTile.IsVisible Then
+            If sv IsNot Nothing AndAlso tTile IsNot Nothing AndAlso tTile.IsVisible Then
                 Dim tTop As Double = tTile.TranslatePoint(New Point(0, 0), sv).Y
-                tShown = (tTop + LIST_SOURCE_HEIGHT > 0) AndAlso (tTop < sv.ActualHeight)
+                tShownAt(CInt(tNode.Tag)) = (tTop + LIST_SOURCE_HEIGHT > 0) AndAlso (tTop < sv.ActualHeight)
             End If
-            If Not tShown Then
-                For Each tWindow As ClassWindows.Window In CurWindows.WindowList
-                    If tWindow.Input = curExternal.InputPoints(p).Index - 1 Then
-                        tShown = True
-                        Exit For
-                    End If
-                Next
-            End If
-            CurWinpCAP.setInputDisplayed(p, tShown)
+        Next
+        For p As Integer = 0 To tShownAt.Length - 1
+            For Each tWindow As ClassWindows.Window In CurWindows.WindowList
+                If tWindow.Input = curExternal.InputPoints(p).Index - 1 Then tShownAt(p) = True
+            Next
+            If tShownAt(p) AndAlso curExternal.InputPoints(p).Type < ClassInputPoint.InputPortType.IP_NICCON_ZONEA Then tShownAt(p - p Mod 4) = True
+        Next
+        For p As Integer = 0 To tShownAt.Length - 1
+            CurWinpCAP.setInputDisplayed(p, tShownAt(p))
         Next
     End Sub
 

@@ -465,6 +465,7 @@ Partial Public Class PageMain
                 mSceneControl.Description = mWinInput.Text
                 ' Index is the item's position within its matrix child node.
                 curMatrixs.curMatrixs(curMatrixIndex).Scene(index).SceneName = mWinInput.Text
+                curMatrixs.WriteMatrixData()
             End If
         End If
     End Sub

@@ -674,15 +674,15 @@ Private Const BGirdSizeY As Integer = 18
     End Function
 
     ''' <summary>
-    ''' mRect is in virtual pixels relative to the wall's own origin; no panel origin is subtracted,
-    ''' unlike AddWindow. Always returns False.
+    ''' mRect is in absolute virtual pixels, as VirtualRect holds them, so the panel origin is
+    ''' subtracted before scaling, as in AddWindow. Always returns False.
     ''' </summary>
     Public Function SetCurrentWin(ByVal mRect As Rect) As Boolean
          If Not mSelImageWindow Is Nothing Then
             Dim mWidth As Integer
             Dim mHeight As Integer
-            Dim TmpLeft As Double = (mPGSizeX * mRect.X)
-            Dim TmpTop As Double = (mPGSizeY * mRect.Y)
+            Dim TmpLeft As Double = (mPGSizeX * (mRect.X - mPanelStartVirtualX))
+            Dim TmpTop As Double = (mPGSizeY * (mRect.Y - mPanelStartVirtualY))
             TmpLeft = (TmpLeft / mPSizeX)
             TmpTop = (TmpTop / mPSizeY)
             mWidth = ((mPGSizeX * mRect.Width) / mPSizeX)
