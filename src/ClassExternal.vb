@@ -120,6 +120,10 @@ Public Class ClassExternal
 
     Private Const ANSWER_TIMEOUT As Integer = 1000
     Private Const CONNECT_TIMEOUT As Integer = 2000
+    Private Const RETRY_WAIT As Integer = 1000
+    ' ProgressChanged codes of the receive worker besides 0, a frame.
+    Private Const LINK_UP As Integer = 1
+    Private Const LINK_LOST As Integer = 2
     Private Const MAX_DATA_PIECE As Integer = 240
     Private Const INPUTS_PER_CARD As Integer = 4
 
@@ -286,38 +290,53 @@ Public Class ClassExternal
 
 #Region "Link"
     ''' <summary>
-    ''' Opens the link chosen by Select_Port and starts receiving. Returns False when the
-    ''' controller cannot be reached.
+    ''' Opens the link chosen by Select_Port and starts the worker that receives on it. Returns False
+    ''' when the controller cannot be reached; the worker then tries again every RETRY_WAIT ms, as
+    ''' it does after the link is lost, until it is reached or ResetSocketBGWorker stops it.
     ''' </summary>
     Public Function Connect() As Boolean
         If mExternalConnected Then Return True
         If mReceiveBGWorker IsNot Nothing Then ResetSocketBGWorker()
-        Dim aLink As Object
-        Try
-            If Select_Port = enumClassPortType.PORT_RS232 Then
-                aLink = OpenSerial()
-                mSerialLink = aLink
-            Else
-                Dim aSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-                Dim aResult As IAsyncResult = aSocket.BeginConnect(RemoteIpAddr, RemotePort, Nothing, Nothing)
-                If Not aResult.AsyncWaitHandle.WaitOne(CONNECT_TIMEOUT) Then
-                    aSocket.Close()
-                    Return False
-                End If
-                aSocket.EndConnect(aResult)
-                mSocket = aSocket
-                aLink = aSocket
-            End If
-        Catch ex As Exception
-            Return False
-        End Try
+        Dim aLink As Object = OpenLink()
         mReceiveBGWorker = New BackgroundWorker
         mReceiveBGWorker.WorkerSupportsCancellation = True
         mReceiveBGWorker.WorkerReportsProgress = True
         mReceiveBGWorker.RunWorkerAsync(aLink)
-        SetConnected(True)
+        If aLink Is Nothing Then Return False
+        TakeLink(aLink)
         Return True
     End Function
+
+    ''' <summary>Opens the link chosen by Select_Port; Nothing when it cannot be opened.</summary>
+    Private Function OpenLink() As Object
+        Dim aSocket As Socket = Nothing
+        Try
+            If Select_Port = enumClassPortType.PORT_RS232 Then Return OpenSerial()
+            aSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            Dim aResult As IAsyncResult = aSocket.BeginConnect(RemoteIpAddr, RemotePort, Nothing, Nothing)
+            If Not aResult.AsyncWaitHandle.WaitOne(CONNECT_TIMEOUT) Then
+                aSocket.Close()
+                Return Nothing
+            End If
+            aSocket.EndConnect(aResult)
+            Return aSocket
+        Catch ex As Exception
+            If aSocket IsNot Nothing Then aSocket.Close()
+            Return Nothing
+        End Try
+    End Function
+
+    Private Sub TakeLink(ByVal Link As Object)
+        If TypeOf Link Is Socket Then mSocket = CType(Link, Socket) Else mSerialLink = Link
+        SetConnected(True)
+    End Sub
+
+    Private Shared Sub CloseLink(ByVal Link As Object)
+        Try
+            If TypeOf Link Is Socket Then CType(Link, Socket).Close() Else CloseSerial(Link)
+        Catch ex As Exception
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Stops the receive worker and closes the link, so that Connect starts afresh.
@@ -368,29 +387,43 @@ Public Class ClassExternal
 
     Private Sub mReceiveBGWorker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles mReceiveBGWorker.DoWork
         Dim aWorker As BackgroundWorker = CType(sender, BackgroundWorker)
+        Dim aLink As Object = e.Argument
         Dim aBytes(1023) As Byte
         Dim aReceived As New List(Of Byte)
         Dim aLength As Integer
         Do While Not aWorker.CancellationPending
+            If aLink Is Nothing Then
+                Thread.Sleep(RETRY_WAIT)
+                If Not aWorker.CancellationPending Then aLink = OpenLink()
+                If aLink IsNot Nothing Then aWorker.ReportProgress(LINK_UP, aLink)
+                Continue Do
+            End If
             Try
-                If TypeOf e.Argument Is Socket Then
-                    aLength = ReadSocket(CType(e.Argument, Socket), aBytes)
+                If TypeOf aLink Is Socket Then
+                    aLength = ReadSocket(CType(aLink, Socket), aBytes)
                 Else
-                    aLength = ReadSerial(e.Argument, aBytes)
+                    aLength = ReadSerial(aLink, aBytes)
                 End If
             Catch ex As Exception
-                Exit Do
+                aLength = -1
             End Try
-            If aLength < 0 Then Exit Do
+            If aLength < 0 Then
+                CloseLink(aLink)
+                aLink = Nothing
+                aReceived.Clear()
+                aWorker.ReportProgress(LINK_LOST)
+                Continue Do
+            End If
             For i As Integer = 0 To aLength - 1
                 aReceived.Add(aBytes(i))
             Next
             TakeFrames(aReceived, aWorker)
         Loop
+        If aLink IsNot Nothing Then CloseLink(aLink)
     End Sub
 
     ''' <summary>
-    ''' A worker that ends by itself lost its link. A worker already replaced by
+    ''' A worker ends by itself only on an error of its own. A worker already replaced by
     ''' ResetSocketBGWorker no longer raises this event.
     ''' </summary>
     Private Sub mReceiveBGWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles mReceiveBGWorker.RunWorkerCompleted
@@ -398,7 +431,16 @@ Public Class ClassExternal
     End Sub
 
     Private Sub mReceiveBGWorker_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles mReceiveBGWorker.ProgressChanged
-        ParseReply(CType(e.UserState, Byte()))
+        Select Case e.ProgressPercentage
+            Case LINK_UP
+                TakeLink(e.UserState)
+            Case LINK_LOST
+                mSocket = Nothing
+                mSerialLink = Nothing
+                SetConnected(False)
+            Case Else
+                ParseReply(CType(e.UserState, Byte()))
+        End Select
     End Sub
 
     ''' <summary>

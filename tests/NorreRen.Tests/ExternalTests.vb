@@ -13,7 +13,7 @@ Public Class ExternalTests
     Private Class Controller
         Implements IDisposable
         Public ReadOnly External As New ClassExternal
-        Private ReadOnly mListener As New TcpListener(IPAddress.Loopback, 0)
+        Public ReadOnly mListener As New TcpListener(IPAddress.Loopback, 0)
         Public ReadOnly Client As Socket
         Public Result As Boolean
 
@@ -182,6 +182,24 @@ Public Class ExternalTests
             aController.Client.Close()
             WaitFor(Function() Not aController.External.ExternalConnected)
             Assert.Contains("Connected", aNames)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ControllerThatComesBackIsReachedAgain()
+        Using aController As New Controller()
+            aController.mListener.Stop()
+            aController.Client.Close()
+            WaitFor(Function() Not aController.External.ExternalConnected)
+            Dim aListener As New TcpListener(IPAddress.Loopback, aController.External.RemotePort)
+            aListener.Start()
+            Try
+                WaitFor(Function() aListener.Pending())
+                aListener.AcceptSocket().Send(Frame(&H60, 1, 0))
+                WaitFor(Function() aController.External.ExternalConnected And aController.External.HeartBeatOK)
+            Finally
+                aListener.Stop()
+            End Try
         End Using
     End Sub
 
