@@ -28,8 +28,8 @@ Public Class PagePanelStructure
         NumVer.Value = CurPanelGroup.PanelGroup(Index).Row
         TxtName.Text = CurPanelGroup.PanelGroup(Index).Description
         mChe5Addr.IsChecked = Not CurPanelGroup.PanelGroup(Index).HorAddress4
-        ' A brand index at or past the last item leaves the current selection unchanged.
-        If CurPanelGroup.PanelGroup(Index).PanelBrand < (ComBrand.Items.Count - 1) Then
+        ' A brand index past the last item leaves the current selection unchanged.
+        If CurPanelGroup.PanelGroup(Index).PanelBrand < ComBrand.Items.Count Then
             ComBrand.SelectedIndex = CurPanelGroup.PanelGroup(Index).PanelBrand
         End If
         ComResolution.SelectedIndex = CurPanelGroup.PanelGroup(Index).panelResolution
@@ -176,6 +176,7 @@ Public Class PagePanelStructure
                 mRow = ((j - outputLast) \ CurPanelGroup.PanelGroup(i).Col())
                 mRow = mrowStart + mRow
                 mCol = mColStart + mCol
+                curExternal.OutputPoints(j).Resolution = CurPanelGroup.PanelGroup(i).panelResolution
                 If CurPanelGroup.PanelGroup(i).HorAddress4 Then
                     curExternal.OutputPoints(j).PanelID = (mRow << 4) + mCol
                 Else

@@ -12,8 +12,6 @@ Public Class AdvGrid
 
     Public Sub New()
         AutoGenerateColumns = True
-        CanUserAddRows = False
-        CanUserDeleteRows = False
     End Sub
 
     Protected Overrides Sub OnAutoGeneratingColumn(e As DataGridAutoGeneratingColumnEventArgs)
