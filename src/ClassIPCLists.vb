@@ -100,15 +100,15 @@ Public Class ClassIPCLists
                         mXMLWriter.WriteStartElement("区域" & ii.ToString)
                     End If
                     ' Each UTF-16 unit is checked on its own. Any unit that IsLegalXmlChar
-                    ' rejects, such as control character 0x01, becomes "_".
+                    ' rejects, such as control character 0x01, becomes "_". The writer escapes
+                    ' the rest.
                     For iii = 0 To strTemp.Length - 1
                         Dim mchar As String = strTemp.Substring(iii, 1)
                         If Not IsLegalXmlChar(mchar) Then
                             strOut += "_"
                         Else
-                            strOut += System.Security.SecurityElement.Escape(mchar)
+                            strOut += mchar
                         End If
-                        strOut = System.Security.SecurityElement.Escape(strOut)
                     Next
                     ' These attribute names must match the ones read in LoadIPCLists and
                     ' FillIPCList.
@@ -203,9 +203,8 @@ Public Class ClassIPCLists
                     If Not IsLegalXmlChar(mChar) Then
                         strOut += "_"
                     Else
-                        strOut += System.Security.SecurityElement.Escape(mChar)
+                        strOut += mChar
                     End If
-                    strOut = System.Security.SecurityElement.Escape(strOut)
                 Next
                 mXMLWriter.WriteAttributeString("Description", strOut)
                 mXMLWriter.WriteAttributeString("Name", mItemNode.Name)
