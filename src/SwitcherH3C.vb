@@ -238,10 +238,11 @@ Public Class SwitcherH3C
 
     ''' <summary>
     ''' The multicast MAC of stream SubStream (0 main, 1 sub) of input number InputNo, in the
-    ''' xxxx-xxxx-xxxx form: 0100-5e7f-xxxx with xxxx = InputNo * 2 + SubStream.
+    ''' xxxx-xxxx-xxxx form: 0100-5f7f-xxxx with xxxx = InputNo * 2 + SubStream. H3C switches refuse
+    ''' static multicast entries in 0100-5exx-xxxx and 3333-xxxx-xxxx.
     ''' </summary>
     Private Function MultiCastMACAddr(ByVal InputNo As Integer, ByVal SubStream As Integer) As String
-        Return "0100-5e7f-" & (InputNo * 2 + SubStream).ToString("x4")
+        Return "0100-5f7f-" & (InputNo * 2 + SubStream).ToString("x4")
     End Function
 
     ''' <summary>

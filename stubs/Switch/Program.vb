@@ -3,8 +3,9 @@
 ' Usage: Switch <port> [user] [password]   (listens on 127.0.0.1; user and password default to admin)
 ' It asks for the login, refuses a wrong one, keeps the static multicast entries that
 ' "mac-address multicast <mac> interface <if> vlan <v>" adds and "undo mac-address multicast <mac>
-' [interface <if>] vlan <v>" removes, lists them on "display mac-address multicast", prints every
-' line to the console and answers each line with its prompt.
+' [interface <if>] vlan <v>" removes (refusing MACs in 0100-5exx-xxxx and 3333-xxxx-xxxx, as H3C
+' switches do), lists them on "display mac-address multicast", prints every line to the console and
+' answers each line with its prompt.
 
 Imports System.IO
 Imports System.Net
@@ -94,6 +95,7 @@ Module Program
             Next
         End If
         If aAdd And aInterfaces.Count = 0 Then Return " % Incomplete command found at '^' position." & vbCrLf
+        If aAdd And (aKey.StartsWith("0100-5e") Or aKey.StartsWith("3333-")) Then Return " % Wrong parameter found at '^' position." & vbCrLf
         SyncLock mEntries
             If aAdd Then
                 If Not mEntries.ContainsKey(aKey) Then mEntries(aKey) = New SortedSet(Of String)

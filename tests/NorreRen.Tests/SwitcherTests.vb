@@ -103,7 +103,7 @@ Public Class SwitcherTests
     End Sub
 
     ' MainWindow_Loaded: each stream of each IP input gets its own multicast MAC, in the form
-    ' MACToBytes reads, with the multicast bit set.
+    ' MACToBytes reads, with the multicast bit set, outside the ranges H3C switches refuse.
     <Fact>
     Public Sub AddInputPort_GivesDistinctMulticastMACs()
         Using New TestFolder()
@@ -120,6 +120,7 @@ Public Class SwitcherTests
                 ModuleGL.MACToBytes(aMAC, aBytes)
                 Assert.Equal(aMAC.Replace("-", ""), String.Concat(aBytes.Select(Function(b) b.ToString("x2"))), ignoreCase:=True)
                 Assert.Equal(1, aBytes(0) And 1)
+                Assert.False(aMAC.StartsWith("0100-5e") Or aMAC.StartsWith("3333-"), aMAC)
             Next
         End Using
     End Sub
