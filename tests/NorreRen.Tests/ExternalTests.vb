@@ -181,7 +181,7 @@ Public Class ExternalTests
             AddHandler aController.External.PropertyChanged, Sub(s, e) aNames.Add(e.PropertyName)
             aController.Client.Close()
             WaitFor(Function() Not aController.External.ExternalConnected)
-            Assert.Contains("Connected", aNames)
+            WaitFor(Function() aNames.Contains("Connected"))
         End Using
     End Sub
 
