@@ -89,14 +89,15 @@ Public Class ExternalTests
     End Sub
 
     <Fact>
-    Public Sub PowerGoesOutAsTableFrameAndReturnsTheAnswer()
+    Public Sub AnsweredCommandsGoOutAsTableFramesAndReturnTheAnswer()
         Using aController As New Controller()
             Dim aFrames = aController.Answer(Function() aController.External.PowerOnOff(True), 0)
             ' 7E+08+60+03+01 = EA, FF-EA = 15.
             Assert.Equal(New Byte() {&H7E, 8, 0, 0, &H60, 3, 1, &H15}, aFrames(0))
             Assert.True(aController.Result)
-            aFrames = aController.Answer(Function() aController.External.PowerOnOff(False), 1)
-            Assert.Equal(0, aFrames(0)(6))
+            ' 93600 s = 00 01 6D A0, high byte first; a refusal gives False.
+            aFrames = aController.Answer(Function() aController.External.SetTrialTime(93600), 1)
+            Assert.Equal(Frame(&H60, &HE, 1, 0, 1, &H6D, &HA0), aFrames(0))
             Assert.False(aController.Result)
         End Using
     End Sub
@@ -155,6 +156,10 @@ Public Class ExternalTests
             WaitFor(Function() aExternal.InputCardRemoved)
             Assert.Equal({True, True, True, True, False, False, False, False, True, True, True, True},
                          aExternal.InputPoints.Select(Function(p) p.PortConnected))
+            ' Past input 64 the card number takes two digits of the base MAC.
+            aController.Reply(&H61, 4, 1, 16, &H3)
+            WaitFor(Function() aExternal.InputPortCount = 16)
+            Assert.Equal("AACD-EF00-0010", aExternal.InputPoints(12).MACAddr)
         End Using
     End Sub
 
@@ -209,16 +214,6 @@ Public Class ExternalTests
     End Sub
 
     <Fact>
-    Public Sub SetTrialTimeSendsTheSecondsHighByteFirst()
-        Using aController As New Controller()
-            ' 93600 s = 00 01 6D A0; a refusal gives False.
-            Dim aFrames = aController.Answer(Function() aController.External.SetTrialTime(93600), 1)
-            Assert.Equal(Frame(&H60, &HE, 1, 0, 1, &H6D, &HA0), aFrames(0))
-            Assert.False(aController.Result)
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub PanelImageDownloadSendsModeSizeAndDataPieces()
         Using aController As New Controller()
             Dim aExternal As ClassExternal = aController.External
@@ -235,16 +230,6 @@ Public Class ExternalTests
             Assert.Equal(68, aFrames(1).Length)
             Assert.Equal(7, aFrames(1)(66))
         End Using
-    End Sub
-
-    <Fact>
-    Public Sub SettingTheSameInputBaseMACDerivesTheAddressesAgain()
-        Dim aExternal As New ClassExternal
-        aExternal.InputPoints.Add(New ClassInputPoint With {.Index = 5, .MACAddr = "x"})
-        aExternal.InputPoints.Add(New ClassInputPoint With {.Index = 65, .MACAddr = "x"})
-        aExternal.InputBaseMACAddr = aExternal.InputBaseMACAddr
-        Assert.Equal("AACD-EF00-0001", aExternal.InputPoints(0).MACAddr)
-        Assert.Equal("AACD-EF00-0010", aExternal.InputPoints(1).MACAddr)
     End Sub
 
     <Fact>

@@ -173,8 +173,7 @@ Public Class MatrixTests
     Public Sub BuiltInMatrixGetsTheFFFrame()
         Dim aMatrix As New Matrixs.Matrix With {.MatrixDefinedBySystem = True, .MatrixType = 2}
         Dim aSent = SentToController(Sub() aMatrix.ExecuteArrayCommand(SwitchCmd(3, 1, 2), 4, 2))
-        Dim aAt = Find(aSent, Hex("FF 08 02 02 03 01 02"))
-        Assert.NotEqual(-1, aAt)
-        Assert.True(aAt + 7 < aSent.Length, "checksum byte")
+        ' The checksum is FF less the low byte of the sum before it: FF+08+02+02+03+01+02 = 111, FF-11 = EE.
+        Assert.NotEqual(-1, Find(aSent, Hex("FF 08 02 02 03 01 02 EE")))
     End Sub
 End Class

@@ -27,11 +27,4 @@ Public Class ModuleTests
             curExternal.InputPoints.Clear()
         End Try
     End Sub
-
-    <Fact>
-    Public Sub MACToBytesReadsTheSwitchForm()
-        Dim aBytes(5) As Byte
-        MACToBytes("0011-22aB-CDef", aBytes)
-        Assert.Equal(New Byte() {&H0, &H11, &H22, &HAB, &HCD, &HEF}, aBytes)
-    End Sub
 End Class

@@ -48,27 +48,20 @@ Public Class UsersTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub OperatorHasNoAdminRight()
-        Using New TestFolder()
-            Dim aUsers As New ClassUsers
-            aUsers.UserList.Add(New ClassUsers.User With {.Name = "op", .Password = "1", .Level = ClassUsers.UserLevel.User_Operator})
-            Assert.True(aUsers.Login("op", "1"))
-            Assert.True(aUsers.OperatorAuthorization)
-            Assert.False(aUsers.AdminAuthorization)
-            Assert.False(aUsers.LoginAsOdin)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub FactoryLevelSetsLoginAsOdin()
-        Using New TestFolder()
-            Dim aUsers As New ClassUsers
-            aUsers.UserList.Add(New ClassUsers.User With {.Name = "f", .Password = "f", .Level = ClassUsers.UserLevel.User_Factory})
-            Assert.True(aUsers.Login("f", "f"))
-            Assert.True(aUsers.LoginAsOdin)
-            Assert.True(aUsers.AdminAuthorization)
-        End Using
+    ''' <summary>
+    ''' The level rule: Admin and above get the admin right, Factory alone the Tools menu. The levels
+    ''' go as their stored values (Operator 0, Admin 1, Factory 2): xunit's discovery does not list
+    ''' rows whose data are enums of the program.
+    ''' </summary>
+    <Theory>
+    <InlineData(0, False, False)>
+    <InlineData(1, True, False)>
+    <InlineData(2, True, True)>
+    Public Sub EachLevelGivesItsRights(ByVal Level As Integer, ByVal Admin As Boolean, ByVal Odin As Boolean)
+        Dim aUsers As New ClassUsers
+        aUsers.UserList.Add(New ClassUsers.User With {.Name = "u", .Password = "1", .Level = CType(Level, ClassUsers.UserLevel)})
+        Assert.True(aUsers.Login("u", "1"))
+        Assert.Equal({True, Admin, Odin}, {aUsers.OperatorAuthorization, aUsers.AdminAuthorization, aUsers.LoginAsOdin})
     End Sub
 
     <Fact>
