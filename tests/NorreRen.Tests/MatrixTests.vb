@@ -28,7 +28,7 @@ Public Class MatrixTests
     ''' pass-through on/off frame (7E 08 00 00 60 04 xx CS) with done, and returns every byte the
     ''' controller received.
     ''' </summary>
-    Private Shared Function SentToController(ByVal Send As Action) As Byte()
+    Friend Shared Function SentToController(ByVal Send As Action) As Byte()
         Dim aListener As New TcpListener(IPAddress.Loopback, 0)
         aListener.Start()
         Try
@@ -76,7 +76,7 @@ Public Class MatrixTests
         Return -1
     End Function
 
-    Private Shared Function Hex(ByVal Text As String) As Byte()
+    Friend Shared Function Hex(ByVal Text As String) As Byte()
         Return Text.Split(" "c).Select(Function(t) Convert.ToByte(t, 16)).ToArray()
     End Function
 

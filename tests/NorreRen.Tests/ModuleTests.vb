@@ -1,7 +1,8 @@
 Imports Xunit
 
 ''' <summary>
-''' ModuleGL's rules that the window, switch and capture jobs rest on.
+''' ModuleGL's rules that the window, switch and capture jobs rest on, and its jobs that reach the
+''' controller through curExternal (a listener of the test, see MatrixTests.SentToController).
 ''' </summary>
 Public Class ModuleTests
 
@@ -25,6 +26,52 @@ Public Class ModuleTests
             Assert.Equal(InputType.Input_Unknown, GetInputType(aTypes.Length))
         Finally
             curExternal.InputPoints.Clear()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The brand of the first panel group picks the panels' power frames, sent inside the RS232
+    ''' pass-through on (60 04 01) and off (60 04 00), each answered by the controller. Brands go as
+    ''' their values (Ralnebex 0, GuangFengDLP 2, YangMingDLP 3), as in UsersTests.
+    ''' </summary>
+    <Theory>
+    <InlineData(0, "D5 10 11 FF 01 09")>
+    <InlineData(2, "5A FF FF 00 10 00 01 00 00 00 00 00 00 00 11 5A 5A FF FF 00 10 00 01 00 00 00 00 00 00 00 11 5A")>
+    <InlineData(3, "02 04 FF FF 50 57 52 57 30 31 00 00 00 00 03")>
+    Public Sub PowerOnOffPanelsSendsTheBrandsFramesThroughRS232(ByVal Brand As Integer, ByVal Frames As String)
+        Dim aOld As classPanelGroup = CurPanelGroup.PanelGroup(0)
+        CurPanelGroup.PanelGroup(0) = New classPanelGroup With {.PanelBrand = CType(Brand, classPanelGroup.enumPanelID)}
+        Try
+            Dim aSent() As Byte = MatrixTests.SentToController(Sub() PowerOnOffPanels(True))
+            Assert.Equal(MatrixTests.Hex("7E 08 00 00 60 04 01 14 " & Frames & " 7E 08 00 00 60 04 00 15"), aSent)
+        Finally
+            CurPanelGroup.PanelGroup(0) = aOld
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' DownConfigureAll: the address form (64 03, 00 for 5-bit columns), one 64 04 frame per panel
+    ''' (count, position, PanelID, resolution), then the panels' background image on (61 05 FFFF 01).
+    ''' </summary>
+    <Fact>
+    Public Sub DownConfigureAllSendsAddressesPanelsAndImageOn()
+        Dim aOld As classPanelGroup = CurPanelGroup.PanelGroup(0)
+        CurPanelGroup.PanelGroup(0) = New classPanelGroup With {.Col = 2, .Row = 1, .HorAddress4 = False}
+        curExternal.OutputPoints.Add(New ClassOutputPoint With {.PanelID = &H11, .Resolution = ClassOutputPoint.OutputResolutionType.Resolution_1920_1080})
+        curExternal.OutputPoints.Add(New ClassOutputPoint With {.PanelID = &H12, .Resolution = ClassOutputPoint.OutputResolutionType.Resolution_1366_768})
+        curExternal.BackImgOn = True
+        Try
+            Using New TestFolder()
+                Dim aDone As Boolean
+                Dim aSent() As Byte = MatrixTests.SentToController(Sub() aDone = DownConfigureAll())
+                Assert.True(aDone)
+                Assert.Equal(MatrixTests.Hex("7E 08 00 00 64 03 00 12 7E 0B 00 00 64 04 02 01 11 01 F9 7E 0B 00 00 64 04 02 02 12 00 F8 " &
+                                             "7E 0A 00 00 61 05 FF FF 01 12"), aSent)
+            End Using
+        Finally
+            curExternal.BackImgOn = False
+            curExternal.OutputPoints.Clear()
+            CurPanelGroup.PanelGroup(0) = aOld
         End Try
     End Sub
 End Class

@@ -116,4 +116,36 @@ Public Class RemoteClientTests
             End Using
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A window opened on the wall reaches the connected client as WINDOW_ADD (40): WinID, input
+    ''' position, Z order, input, one source with no camera name, the group, the place and the
+    ''' panels it covers, low byte first. The length counts every byte sent.
+    ''' </summary>
+    <Fact>
+    Public Sub WindowNoticeIsSentToTheConnectedClient()
+        Dim aOld As ClassTCPUDPMessage = ModuleGL.mClassTCPMessage
+        ModuleGL.curExternal.InputPoints.Add(New ClassInputPoint With {.Index = 1, .Type = ClassInputPoint.InputPortType.H_HDMI4})
+        Try
+            Using aClient As TcpClient = Connect(Register())
+                ModuleGL.mClassTCPMessage = mService
+                ModuleGL.Service_AddWindow(New ClassWindows.Window With {.WinID = &H102, .Index = 0, .UserZIndex = 3, .Input = 0, .PanelGroupID = 1,
+                    .Left = &H180, .Top = &H10, .Width = &H280, .Height = &H1E0, .LeftTop = &H11, .RightBottom = &H22})
+                Dim aFrame(32) As Byte
+                Dim aRead As Integer = 0
+                Do While aRead < aFrame.Length
+                    Dim aCount As Integer = aClient.GetStream().Read(aFrame, aRead, aFrame.Length - aRead)
+                    If aCount = 0 Then Exit Do
+                    aRead += aCount
+                Loop
+                Assert.Equal(New Byte() {&H4F, &H64, &H69, &H6E, 33, 0, &H40, 2, 1, 0, 0, 3, 0, 0, 1, 0, 0, 1, 0,
+                                         &H80, 1, &H10, 0, &H80, 2, &HE0, 1, &H11, 0, &H22, 0}, aFrame.Take(31))
+                ' Byte 31 is not written: it keeps what the shared send buffer held.
+                Assert.Equal(0, aFrame(32))
+            End Using
+        Finally
+            ModuleGL.mClassTCPMessage = aOld
+            ModuleGL.curExternal.InputPoints.Clear()
+        End Try
+    End Sub
 End Class
