@@ -59,6 +59,18 @@ Public Class RemoteClientTests
         Return aClient
     End Function
 
+    ''' <summary>The first Count bytes the client receives (fewer if the service closes).</summary>
+    Private Shared Function ReadBytes(ByVal Client As TcpClient, ByVal Count As Integer) As Byte()
+        Dim aBytes(Count - 1) As Byte
+        Dim aRead As Integer = 0
+        Do While aRead < Count
+            Dim aCount As Integer = Client.GetStream().Read(aBytes, aRead, Count - aRead)
+            If aCount = 0 Then Exit Do
+            aRead += aCount
+        Loop
+        Return aBytes
+    End Function
+
     <Fact>
     Public Sub RegistrationGivesATcpSlotWhoseFramesRaiseReceivedCms()
         Using New TestFolder()
@@ -103,13 +115,7 @@ Public Class RemoteClientTests
                 Finally
                     ModuleGL.mClassTCPMessage = aOld
                 End Try
-                Dim aFrames(27) As Byte
-                Dim aRead As Integer = 0
-                Do While aRead < aFrames.Length
-                    Dim aCount As Integer = aClient.GetStream().Read(aFrames, aRead, aFrames.Length - aRead)
-                    If aCount = 0 Then Exit Do
-                    aRead += aCount
-                Loop
+                Dim aFrames() As Byte = ReadBytes(aClient, 28)
                 ' "Odin", length 14, SCENE_ADD (50) or SCENE_RENAME (52), scene 3, the name, its 00, closing 00.
                 Assert.Equal(New Byte() {&H4F, &H64, &H69, &H6E, 14, 0, &H50, 3, &H48, &H61, &H6C, &H6C, 0, 0,
                                          &H4F, &H64, &H69, &H6E, 14, 0, &H52, 3, &H47, &H61, &H74, &H65, 0, 0}, aFrames)
@@ -131,13 +137,7 @@ Public Class RemoteClientTests
                 ModuleGL.mClassTCPMessage = mService
                 ModuleGL.Service_AddWindow(New ClassWindows.Window With {.WinID = &H102, .Index = 0, .UserZIndex = 3, .Input = 0, .PanelGroupID = 1,
                     .Left = &H180, .Top = &H10, .Width = &H280, .Height = &H1E0, .LeftTop = &H11, .RightBottom = &H22})
-                Dim aFrame(32) As Byte
-                Dim aRead As Integer = 0
-                Do While aRead < aFrame.Length
-                    Dim aCount As Integer = aClient.GetStream().Read(aFrame, aRead, aFrame.Length - aRead)
-                    If aCount = 0 Then Exit Do
-                    aRead += aCount
-                Loop
+                Dim aFrame() As Byte = ReadBytes(aClient, 33)
                 Assert.Equal(New Byte() {&H4F, &H64, &H69, &H6E, 33, 0, &H40, 2, 1, 0, 0, 3, 0, 0, 1, 0, 0, 1, 0,
                                          &H80, 1, &H10, 0, &H80, 2, &HE0, 1, &H11, 0, &H22, 0}, aFrame.Take(31))
                 ' Byte 31 is not written: it keeps what the shared send buffer held.
