@@ -148,7 +148,7 @@ Public Class ClassIPCLists
                         End If
                     End If
 
-                    AddTree(mXMLWriter, mItemNode)
+                    If Not AddTree(mXMLWriter, mItemNode) Then Return False
                     mXMLWriter.WriteEndElement()
                 Next
             End If
@@ -158,6 +158,7 @@ Public Class ClassIPCLists
         Catch ex As Exception
             ShowMetroDlg("错误", ex.Message & ex.StackTrace, "确认")
             mXMLWriter.Close()
+            Return False
         End Try
 
         Return True
@@ -236,7 +237,7 @@ Public Class ClassIPCLists
                         Return False
                     End If
                 End If
-                AddTree(mXMLWriter, mItemNode)
+                If Not AddTree(mXMLWriter, mItemNode) Then Return False
                 mXMLWriter.WriteEndElement()
 
             Next

@@ -18,25 +18,27 @@ Public Class ClassScenes
 
     Public Function SaveScenes() As Boolean
         Dim bw As New System.IO.BinaryWriter(System.IO.File.Open(mExtFile, IO.FileMode.OpenOrCreate))
-        bw.Write(SceneList.Count)
-        For i As Integer = 0 To SceneList.Count - 1
-            ' Writes the list position, not the scene's Index, so a reload renumbers Index as 0,
-            ' 1, 2...
-            bw.Write(i)
-            bw.Write(SceneList(i).SceneNo)
-            bw.Write(SceneList(i).Frequency)
-            bw.Write(SceneList(i).Checked)
-            ' BinaryWriter.Write(String) throws on Nothing, so a missing Name is stored as an
-            ' empty string.
-            If SceneList(i).Name Is Nothing Then
-                SceneList(i).Name = ""
-            End If
-            bw.Write(SceneList(i).Name)
+        Try
+            bw.Write(SceneList.Count)
+            For i As Integer = 0 To SceneList.Count - 1
+                ' Writes the list position, not the scene's Index, so a reload renumbers Index as 0,
+                ' 1, 2...
+                bw.Write(i)
+                bw.Write(SceneList(i).SceneNo)
+                bw.Write(SceneList(i).Frequency)
+                bw.Write(SceneList(i).Checked)
+                ' BinaryWriter.Write(String) throws on Nothing, so a missing Name is stored as an
+                ' empty string.
+                If SceneList(i).Name Is Nothing Then
+                    SceneList(i).Name = ""
+                End If
+                bw.Write(SceneList(i).Name)
 
-            bw.Write(SceneList(i).Picture)
-        Next
-
-        bw.Close()
+                bw.Write(If(SceneList(i).Picture, ""))
+            Next
+        Finally
+            bw.Close()
+        End Try
         Return True
     End Function
 
@@ -54,29 +56,32 @@ Public Class ClassScenes
             Dim br As New System.IO.BinaryReader(System.IO.File.Open(mExtFile, IO.FileMode.Open))
             Dim i As Integer
 
-            SceneList.Clear()
-            Dim data_len As UInteger = br.ReadInt32()
-            If data_len > 0 Then
-                For i = 0 To data_len - 1
-                    SceneList.Add(New Scene() With {
-                                    .Index = br.ReadInt32(),
-                                    .SceneNo = br.ReadInt32(),
-                                    .Frequency = br.ReadInt32(),
-                                    .Checked = br.ReadBoolean(),
-                                    .Name = br.ReadString(),
-                                    .Picture = br.ReadString()
-                                    })
-                    ' Example: SceneNo 7 gives 10007.bin and 10007.png.
-                    Dim mExtBinFile As String = Environment.CurrentDirectory + "\Scene\" + (10000 + SceneList(SceneList.Count - 1).SceneNo).ToString() + ".bin"
-                    Dim mExtBmpFile As String = Environment.CurrentDirectory + "\Scene\" + (10000 + SceneList(SceneList.Count - 1).SceneNo).ToString() + ".png"
-                    ' A scene missing either file is dropped, so the loaded list can be shorter
-                    ' than the stored count.
-                    If Not System.IO.File.Exists(mExtBinFile) Or Not System.IO.File.Exists(mExtBmpFile) Then
-                        SceneList.RemoveAt(SceneList.Count - 1)
-                    End If
-                Next
-            End If
-            br.Close()
+            Try
+                SceneList.Clear()
+                Dim data_len As UInteger = br.ReadInt32()
+                If data_len > 0 Then
+                    For i = 0 To data_len - 1
+                        SceneList.Add(New Scene() With {
+                                        .Index = br.ReadInt32(),
+                                        .SceneNo = br.ReadInt32(),
+                                        .Frequency = br.ReadInt32(),
+                                        .Checked = br.ReadBoolean(),
+                                        .Name = br.ReadString(),
+                                        .Picture = br.ReadString()
+                                        })
+                        ' Example: SceneNo 7 gives 10007.bin and 10007.png.
+                        Dim mExtBinFile As String = Environment.CurrentDirectory + "\Scene\" + (10000 + SceneList(SceneList.Count - 1).SceneNo).ToString() + ".bin"
+                        Dim mExtBmpFile As String = Environment.CurrentDirectory + "\Scene\" + (10000 + SceneList(SceneList.Count - 1).SceneNo).ToString() + ".png"
+                        ' A scene missing either file is dropped, so the loaded list can be shorter
+                        ' than the stored count.
+                        If Not System.IO.File.Exists(mExtBinFile) Or Not System.IO.File.Exists(mExtBmpFile) Then
+                            SceneList.RemoveAt(SceneList.Count - 1)
+                        End If
+                    Next
+                End If
+            Finally
+                br.Close()
+            End Try
         Else
             Return False
         End If

@@ -125,11 +125,12 @@ Public Class ClassWindows
         If mFileName = Nothing Then
             mFileName = mExtFile
         End If
+        Dim br As System.IO.BinaryReader = Nothing
         Try
             If Not System.IO.File.Exists(mFileName) Then
                 Return False
             End If
-            Dim br As New System.IO.BinaryReader(System.IO.File.Open(mFileName, IO.FileMode.Open))
+            br = New System.IO.BinaryReader(System.IO.File.Open(mFileName, IO.FileMode.Open))
             Dim i, j As Integer
 
             mWindowList.Clear()
@@ -175,6 +176,7 @@ Public Class ClassWindows
             End If
             br.Close()
         Catch ex As Exception
+            If br IsNot Nothing Then br.Close()
             ' Shows the message and stack trace to the user, then reports failure.
             MsgBox(ex.Message + ex.StackTrace)
             Return False
@@ -207,49 +209,52 @@ Public Class ClassWindows
             Dim br As New System.IO.BinaryReader(System.IO.File.Open(mFileName, IO.FileMode.Open))
             Dim i, j As Integer
 
-            ' Clearing and adding to the ObservableCollection notifies any bound view for each
-            ' change.
-            WindowList.Clear()
-            Dim data_len As UInteger = br.ReadInt32()
-            If data_len > 0 Then
-                For i = 0 To data_len - 1
-                    WindowList.Add(New Window() With {
-                                    .WinID = br.ReadInt32(),
-                                    .Index = br.ReadInt32(),
-                                    .UserZIndex = br.ReadInt32(),
-                                    .Input = br.ReadInt32(),
-                                    .SubInput = br.ReadInt32(),
-                                    .PanelGroupID = br.ReadInt32(),
-                                    .Left = br.ReadInt32(),
-                                    .Top = br.ReadInt32(),
-                                    .Width = br.ReadInt32(),
-                                    .Height = br.ReadInt32(),
-                                    .LeftTop = br.ReadInt32(),
-                                    .RightBottom = br.ReadInt32(),
-                                    .WinFixed = br.ReadBoolean(),
-                                    .HasPartWindow = br.ReadBoolean(),
-                                    .PartWindowLeft = br.ReadDouble(),
-                                    .PartWindowTop = br.ReadDouble(),
-                                    .PartWindowSizeX = br.ReadDouble(),
-                                    .PartWindowSizeY = br.ReadDouble(),
-                                    .PartWindowLeftData = br.ReadDouble(),
-                                    .PartWindowTopData = br.ReadDouble(),
-                                    .PartWindowSizeXData = br.ReadDouble(),
-                                    .PartWindowSizeYData = br.ReadDouble(),
-                                    .RecycleSarted = False,
-                                    .RecycleInternal = br.ReadInt32(),
-                                    .URL = br.ReadString(),
-                                    .RecycleLists = New List(Of Integer)
-                                    })
-                    ' Index i matches the window just added because WindowList was cleared first.
-                    Dim ListCount As Integer = br.ReadInt32()
-                    For j = 0 To ListCount - 1
-                        WindowList(i).RecycleLists.Add(br.ReadInt32())
-                    Next
+            Try
+                ' Clearing and adding to the ObservableCollection notifies any bound view for each
+                ' change.
+                WindowList.Clear()
+                Dim data_len As UInteger = br.ReadInt32()
+                If data_len > 0 Then
+                    For i = 0 To data_len - 1
+                        WindowList.Add(New Window() With {
+                                        .WinID = br.ReadInt32(),
+                                        .Index = br.ReadInt32(),
+                                        .UserZIndex = br.ReadInt32(),
+                                        .Input = br.ReadInt32(),
+                                        .SubInput = br.ReadInt32(),
+                                        .PanelGroupID = br.ReadInt32(),
+                                        .Left = br.ReadInt32(),
+                                        .Top = br.ReadInt32(),
+                                        .Width = br.ReadInt32(),
+                                        .Height = br.ReadInt32(),
+                                        .LeftTop = br.ReadInt32(),
+                                        .RightBottom = br.ReadInt32(),
+                                        .WinFixed = br.ReadBoolean(),
+                                        .HasPartWindow = br.ReadBoolean(),
+                                        .PartWindowLeft = br.ReadDouble(),
+                                        .PartWindowTop = br.ReadDouble(),
+                                        .PartWindowSizeX = br.ReadDouble(),
+                                        .PartWindowSizeY = br.ReadDouble(),
+                                        .PartWindowLeftData = br.ReadDouble(),
+                                        .PartWindowTopData = br.ReadDouble(),
+                                        .PartWindowSizeXData = br.ReadDouble(),
+                                        .PartWindowSizeYData = br.ReadDouble(),
+                                        .RecycleSarted = False,
+                                        .RecycleInternal = br.ReadInt32(),
+                                        .URL = br.ReadString(),
+                                        .RecycleLists = New List(Of Integer)
+                                        })
+                        ' Index i matches the window just added because WindowList was cleared first.
+                        Dim ListCount As Integer = br.ReadInt32()
+                        For j = 0 To ListCount - 1
+                            WindowList(i).RecycleLists.Add(br.ReadInt32())
+                        Next
 
-                Next
-            End If
-            br.Close()
+                    Next
+                End If
+            Finally
+                br.Close()
+            End Try
         Else
             Return False
         End If

@@ -43,22 +43,25 @@ Public Class classPanelGroups
     Public Function SavePanels() As Boolean
 
         Dim fs As BinaryWriter = New BinaryWriter(File.Open(mPanelFile, FileMode.OpenOrCreate))
-        'write version
-        fs.Write(Version)
-        'write count
-        fs.Write(PanelGroup.Count)
-        Dim Index As Integer = 0
-        For Index = 0 To PanelGroup.Count - 1
-            fs.Write(PanelGroup(Index).Col)
-            fs.Write(PanelGroup(Index).Row)
-            fs.Write(PanelGroup(Index).StartCode)
-            fs.Write(PanelGroup(Index).HorAddress4)
-            fs.Write(CInt(PanelGroup(Index).panelResolution))
-            fs.Write(PanelGroup(Index).SingleImage)
-            fs.Write(CInt(PanelGroup(Index).PanelBrand))
-            fs.Write(PanelGroup(Index).Description)
-        Next
-        fs.Close()
+        Try
+            'write version
+            fs.Write(Version)
+            'write count
+            fs.Write(PanelGroup.Count)
+            Dim Index As Integer = 0
+            For Index = 0 To PanelGroup.Count - 1
+                fs.Write(PanelGroup(Index).Col)
+                fs.Write(PanelGroup(Index).Row)
+                fs.Write(PanelGroup(Index).StartCode)
+                fs.Write(PanelGroup(Index).HorAddress4)
+                fs.Write(CInt(PanelGroup(Index).panelResolution))
+                fs.Write(PanelGroup(Index).SingleImage)
+                fs.Write(CInt(PanelGroup(Index).PanelBrand))
+                fs.Write(PanelGroup(Index).Description)
+            Next
+        Finally
+            fs.Close()
+        End Try
         Return True
     End Function
 
@@ -78,33 +81,35 @@ Public Class classPanelGroups
 
         If File.Exists(mPanelFile) Then
             Dim fs As BinaryReader = New BinaryReader(File.Open(mPanelFile, FileMode.Open))
-            ' The list is cleared before the version is checked, so a file with a different
-            ' version leaves it empty and returns False.
-            PanelGroup.Clear()
-            Dim i As Integer
-            Dim lcount As UInteger
-            Dim lver As String = fs.ReadString()
-            If lver = Version Then
-                ' Written as a signed Int32 and read back as unsigned from the same four bytes.
-                lcount = fs.ReadUInt32
-                If lcount > 0 Then
-                    For i = 0 To lcount - 1
-                        PanelGroup.Add(New classPanelGroup() With {.Col = fs.ReadInt32(),
-                                                                   .Row = fs.ReadInt32(),
-                                                                   .StartCode = fs.ReadInt32(),
-                                                                   .HorAddress4 = fs.ReadBoolean(),
-                                                                   .panelResolution = fs.ReadInt32(),
-                                                                   .SingleImage = fs.ReadBoolean(),
-                                                                   .PanelBrand = fs.ReadInt32(),
-                                                                   .Description = fs.ReadString()
-                                                                   })
-                    Next
+            Try
+                ' The list is cleared before the version is checked, so a file with a different
+                ' version leaves it empty and returns False.
+                PanelGroup.Clear()
+                Dim i As Integer
+                Dim lcount As UInteger
+                Dim lver As String = fs.ReadString()
+                If lver = Version Then
+                    ' Written as a signed Int32 and read back as unsigned from the same four bytes.
+                    lcount = fs.ReadUInt32
+                    If lcount > 0 Then
+                        For i = 0 To lcount - 1
+                            PanelGroup.Add(New classPanelGroup() With {.Col = fs.ReadInt32(),
+                                                                       .Row = fs.ReadInt32(),
+                                                                       .StartCode = fs.ReadInt32(),
+                                                                       .HorAddress4 = fs.ReadBoolean(),
+                                                                       .panelResolution = fs.ReadInt32(),
+                                                                       .SingleImage = fs.ReadBoolean(),
+                                                                       .PanelBrand = fs.ReadInt32(),
+                                                                       .Description = fs.ReadString()
+                                                                       })
+                        Next
+                    End If
+                Else
+                    Return False
                 End If
+            Finally
                 fs.Close()
-            Else
-                fs.Close()
-                Return False
-            End If
+            End Try
         Else
             ' With no file, the list stays as it was, which after construction is the one default
             ' group.

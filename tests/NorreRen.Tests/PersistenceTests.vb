@@ -27,6 +27,21 @@ Public Class PersistenceTests
     End Sub
 
     <Fact>
+    Public Sub SceneWithoutPictureSavesAndLoadsBackWithAnEmptyOne()
+        Using aFolder As New TestFolder()
+            Dim aScenes As New ClassScenes
+            aScenes.AddScene(New ClassScenes.Scene With {.SceneNo = 7, .Name = "Hall"})
+            Assert.True(aScenes.SaveScenes())
+            File.WriteAllBytes(aFolder.Path & "\Scene\10007.bin", {})
+            File.WriteAllBytes(aFolder.Path & "\Scene\10007.png", {})
+
+            Dim aLoaded As New ClassScenes
+            Assert.True(aLoaded.LoadScenes())
+            Assert.Equal("", Assert.Single(aLoaded.SceneList).Picture)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WindowsLoadBackWithTheirRecycleList()
         Using New TestFolder()
             Dim aWindows As New ClassWindows
