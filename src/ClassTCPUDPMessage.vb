@@ -28,7 +28,7 @@ Public Class ClassTCPUDPMessage
                     For i As Integer = 0 To mRecSize - 1
                         MessageString &= Hex(mRecBytes(i)) & " "
                     Next
-                    mMessageBGWorker.ReportProgress(mRecSize)
+                    mMessageBGWorker.ReportProgress(mRecSize, mRecBytes.Clone())
                 End If
                 System.Threading.Thread.Sleep(10)
             Loop
@@ -39,7 +39,7 @@ Public Class ClassTCPUDPMessage
 
         Public Event ReceivedCms(ByVal TCPIndex As Integer, ByVal Length As Integer, ByVal mParas() As Byte)
         Private Sub mMessageBGWorker_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles mMessageBGWorker.ProgressChanged
-            RaiseEvent ReceivedCms(0, mRecSize, mRecBytes)
+            RaiseEvent ReceivedCms(0, e.ProgressPercentage, e.UserState)
         End Sub
 
         Public Function SendTCPData(ByVal mBytes() As Byte, ByVal Start As Integer, ByVal Size As Integer) As Boolean
@@ -61,6 +61,7 @@ Public Class ClassTCPUDPMessage
 
         Public Sub New(ByVal tcpClient As TcpClient)
             mTCPClient = tcpClient
+            mTCPStream = tcpClient.GetStream()
             mMessageBGWorker = New BackgroundWorker
             mMessageBGWorker.WorkerSupportsCancellation = True
             mMessageBGWorker.WorkerReportsProgress = True
@@ -178,7 +179,7 @@ Public Class ClassTCPUDPMessage
                             For i As Integer = 0 To mRecSize - 1
                                 MessageString &= Hex(mRecBytes(i)) & " "
                             Next
-                            mMessageBGWorker.ReportProgress(mRecSize)
+                            mMessageBGWorker.ReportProgress(mRecSize, mRecBytes.Clone())
                         End If
                         System.Threading.Thread.Sleep(10)
                     Loop
@@ -189,6 +190,7 @@ Public Class ClassTCPUDPMessage
                     mConnected = False
                     System.Threading.Thread.Sleep(1)
                 Catch ex As Exception
+                    If CType(sender, BackgroundWorker).CancellationPending Then Exit Do
                     Try
                         mTCPListener.Start()
                     Catch ev As Exception
@@ -199,7 +201,7 @@ Public Class ClassTCPUDPMessage
         End Sub
 
         Private Sub mMessageBGWorker_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles mMessageBGWorker.ProgressChanged
-            RaiseEvent ReceiveCmds(Me, mRecSize, mRecBytes)
+            RaiseEvent ReceiveCmds(Me, e.ProgressPercentage, e.UserState)
         End Sub
 
         Public Function SendTCPData(ByVal mBytes() As Byte, ByVal Start As Integer, ByVal Size As Integer) As Boolean

@@ -97,7 +97,7 @@ Module ModuleGL
                 ClassLED = binaryFormatter.Deserialize(myStream)
                 myStream.Close()
             Catch ex As Exception
-                myStream.Close()
+                If myStream IsNot Nothing Then myStream.Close()
                 Return
             End Try
         Else
@@ -106,7 +106,7 @@ Module ModuleGL
                 myStream = New FileStream(LEDFile, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                 myStream.Close()
             Catch ex As Exception
-                myStream.Close()
+                If myStream IsNot Nothing Then myStream.Close()
                 Return
             End Try
         End If
@@ -119,7 +119,7 @@ Module ModuleGL
             binaryFormatter.Serialize(myStream, ClassLED)
             myStream.Close()
         Catch ex As Exception
-            myStream.Close()
+            If myStream IsNot Nothing Then myStream.Close()
             Return
         End Try
     End Sub
@@ -743,8 +743,8 @@ Module ModuleGL
         Next
         SendTCPData(lengthToSend) = 0
         lengthToSend += 1
-        SendTCPData(4) = lengthToSend
-        SendTCPData(5) = 0
+        SendTCPData(4) = lengthToSend And &HFF
+        SendTCPData(5) = lengthToSend >> 8
         Return mClassTCPMessage.SendTCPData(TCPIndex, SendTCPData, 0, lengthToSend)
     End Function
     Private Function FillWindowBuffer(ByRef Buff() As Byte, ByVal Offset As Integer, ByVal CurWin As ClassWindows.Window) As Integer
@@ -1202,7 +1202,6 @@ Module ModuleGL
             itemPara += 2
             mwin.Input = curExternal.InputPoints(mwin.Index).Index - 1
             itemPara += 1
-            If curExternal.InputPoints(mwin.Index).Type >= ClassInputPoint.InputPortType.IP_CAMERA1 Then
                 mCameraSourceLength = CType(mParas(itemPara), Integer)
                 If mCameraSourceLength > CamrierSource.Length Then
                     Return False
@@ -1264,9 +1263,10 @@ Module ModuleGL
                     End If
                 End If
                 If curExternal.InputPoints(mwin.Index).Type = ClassInputPoint.InputPortType.IP_CAMERA4 Then
-                    DecoderIndex = (mwin.Index + 1) \ 4 + 1
+                    DecoderIndex = mwin.Index \ 4 + 1
                     DecoderOffSet = mwin.Index Mod 4
                     If curDecoder IsNot Nothing Then
+                        mDecoder = curDecoder.WSQDecoders.Count
                         For itemDecoder = 0 To curDecoder.WSQDecoders.Count - 1
                             If curDecoder.WSQDecoders(itemDecoder).Position = DecoderIndex Then
                                 mDecoder = itemDecoder
@@ -1291,7 +1291,6 @@ Module ModuleGL
                         End If
                     End If
                 End If
-            End If
         End If
         Return True
     End Function

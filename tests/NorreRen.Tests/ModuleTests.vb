@@ -74,4 +74,17 @@ Public Class ModuleTests
             CurPanelGroup.PanelGroup(0) = aOld
         End Try
     End Sub
+
+    ''' <summary>
+    ''' An LED file that cannot be opened (here a folder of that name) leaves ClassLED as it is:
+    ''' reading and writing return without an exception.
+    ''' </summary>
+    <Fact>
+    Public Sub LedFileThatCannotBeOpenedIsLeftAlone()
+        Using New TestFolder()
+            IO.Directory.CreateDirectory(LEDFile)
+            ReadLedScene()
+            WriteLedScene()
+        End Using
+    End Sub
 End Class

@@ -100,6 +100,69 @@ Public Class RemoteClientTests
     End Sub
 
     ''' <summary>
+    ''' Each frame reaches ReceivedCms with its own bytes: a frame read while the handler of the
+    ''' one before still runs does not change what that handler holds.
+    ''' </summary>
+    <Fact>
+    Public Sub FramesReadWhileAHandlerRunsKeepTheirBytes()
+        Dim aGot As New List(Of String)
+        Dim aSecond As New ManualResetEventSlim()
+        Dim aDone As New CountdownEvent(2)
+        Dim aHandler As ClassTCPUDPMessage.ReceivedCmsEventHandler =
+            Sub(Index, Length, Paras)
+                If Paras(7) = 2 Then aSecond.Set() Else aSecond.Wait(3000)
+                SyncLock aGot
+                    aGot.Add(BitConverter.ToString(Paras, 0, Length))
+                End SyncLock
+                aDone.Signal()
+            End Sub
+        Using aClient As TcpClient = Connect(Register())
+            AddHandler mService.ReceivedCms, aHandler
+            Try
+                ' SCENE_RUN of scene 1, then of scene 2.
+                aClient.GetStream().Write(New Byte() {&H4F, &H64, &H69, &H6E, 9, 0, &H53, 1, 0}, 0, 9)
+                Thread.Sleep(200)
+                aClient.GetStream().Write(New Byte() {&H4F, &H64, &H69, &H6E, 9, 0, &H53, 2, 0}, 0, 9)
+                Assert.True(aDone.Wait(3000))
+            Finally
+                RemoveHandler mService.ReceivedCms, aHandler
+            End Try
+        End Using
+        Assert.Equal({"4F-64-69-6E-09-00-53-01-00", "4F-64-69-6E-09-00-53-02-00"}, aGot.OrderBy(Function(x) x))
+    End Sub
+
+    ''' <summary>A MyTcpClient reads and writes on the stream of the client it is given.</summary>
+    <Fact>
+    Public Sub MyTcpClientReadsAndSendsOnItsClient()
+        Dim aListener As New TcpListener(IPAddress.Loopback, 0)
+        aListener.Start()
+        Try
+            Using aPeer As New TcpClient()
+                aPeer.Connect(IPAddress.Loopback, CType(aListener.LocalEndpoint, IPEndPoint).Port)
+                aPeer.GetStream().ReadTimeout = 3000
+                ' Its worker reads until the peer closes: started outside xunit's context, as in StartService.
+                Dim aContext As SynchronizationContext = SynchronizationContext.Current
+                SynchronizationContext.SetSynchronizationContext(Nothing)
+                Dim aClient As New ClassTCPUDPMessage.MyTcpClient(aListener.AcceptTcpClient())
+                SynchronizationContext.SetSynchronizationContext(aContext)
+                Dim aGot As String = Nothing
+                Dim aDone As New ManualResetEventSlim()
+                AddHandler aClient.ReceivedCms, Sub(Index, Length, Paras)
+                                                    aGot = BitConverter.ToString(Paras, 0, Length)
+                                                    aDone.Set()
+                                                End Sub
+                aPeer.GetStream().Write(New Byte() {1, 2, 3}, 0, 3)
+                Assert.True(aDone.Wait(3000))
+                Assert.Equal("01-02-03", aGot)
+                Assert.True(aClient.SendTCPData(New Byte() {4, 5}, 0, 2))
+                Assert.Equal(New Byte() {4, 5}, ReadBytes(aPeer, 2))
+            End Using
+        Finally
+            aListener.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Scene notices reach the connected client as whole frames: the length field counts every
     ''' byte sent, so the next frame starts where it says.
     ''' </summary>
