@@ -37,7 +37,8 @@ Public Class ControlScene
                         End If
                     Next
                 End If
-                If Not isExistItem Then
+                ' For False the Unchecked handler has already taken the entry out.
+                If value And Not isExistItem Then
                     Dim oItem As New ReycleItem
                     oItem.SceneNo = Me.SceneNo
                     oItem.type = _type

@@ -260,11 +260,11 @@ Partial Public Class ImageWin
                     mSelWinHTPoint_IMCanvas.X = e.GetPosition(sender).X
                     mSelWinHTPoint_IMCanvas.Y = e.GetPosition(sender).Y
                 End If
-                ' Read later by CloseIPC_Click to pick a sub-window; only a left press updates it,
-                ' so a right-click that opens the menu leaves the earlier point.
-                mouseDownX = e.GetPosition(Me).X
-                mouseDownY = e.GetPosition(Me).Y
             End If
+            ' Read later by CloseIPC_Click to pick a sub-window; any press updates it, so the
+            ' right-click that opens the menu gives the point of the sub-window to close.
+            mouseDownX = e.GetPosition(Me).X
+            mouseDownY = e.GetPosition(Me).Y
         Catch ex As Exception
             ' Any error shows a modal box with message and stack trace, and the press does nothing
             ' more.
@@ -774,7 +774,7 @@ Partial Public Class ImageWin
                                 curDecoder.CloseDecoderInput(selDecoderNum, selVideoChannel + 1, 0)
                             ElseIf selConfig.SplitMode = 4 Then
                                 ' The tile is split into a 2×2 grid and the cell is picked from
-                                ' the last left-button press; e.g. a 400×300 tile pressed at (250,
+                                ' the last press; e.g. a 400×300 tile pressed at (250,
                                 ' 100) gives cells of 200×150, column 1, row 0, sub-window 1.
                                 Dim selSubWstOFFSET_X As Integer = Me.ActualWidth / 2
                                 Dim selSubHstOFFSET_Y As Integer = Me.ActualHeight / 2

@@ -349,8 +349,10 @@ Partial Public Class PageMain
                             ' started.
                             Dim decoderscenePath = Environment.CurrentDirectory & "\Scene\Dec" & (10000 + mControlScene.SceneNo).ToString & ".bin"
                             ' The local above shadows this field. The worker thread reads the
-                            ' field, so it is assigned before Start.
+                            ' field, so it is assigned before Start; the flag is cleared here so a
+                            ' second run is refused before the worker has started.
                             Me.decoderscenePath = decoderscenePath
+                            ClassDecoder.LoadCompeleted = False
                             Dim t1 As New Thread(AddressOf CallDecodeScene)
                             t1.Start()
                         End If
@@ -435,13 +437,17 @@ Partial Public Class PageMain
             If (mRecycleCount Or mRecycleMode) AndAlso RecycleList.Count > 0 AndAlso mSceneInternal Then
                 mSceneInternal -= 1
                 If mSceneInternal = 0 Then
-                    ' Entries of type "云图" run the scene and load its decoder file within this
-                    ' tick, without the LoadCompeleted check. Other entries go through
-                    ' ProcessBatch.
+                    ' Entries of type "云图" run the scene and, as MenuRunScene_Click does, load
+                    ' its decoder file on a worker thread unless a load is still running. Other
+                    ' entries go through ProcessBatch.
                     If RecycleList(recyIndex).type = "云图" Then
                         CallScene(RecycleList(recyIndex).SceneNo)
-                        Dim decoderscenePath = Environment.CurrentDirectory & "\Scene\Dec" & (10000 + RecycleList(recyIndex).SceneNo).ToString & ".bin"
-                        CallDecodeScene(decoderscenePath)
+                        If ClassDecoder.LoadCompeleted And curDecoder IsNot Nothing Then
+                            decoderscenePath = Environment.CurrentDirectory & "\Scene\Dec" & (10000 + RecycleList(recyIndex).SceneNo).ToString & ".bin"
+                            ClassDecoder.LoadCompeleted = False
+                            Dim t1 As New Thread(AddressOf CallDecodeScene)
+                            t1.Start()
+                        End If
                         recyIndex += 1
                     Else
                         ProcessBatch(True, RecycleList(recyIndex).SceneNo)
@@ -716,6 +722,7 @@ Partial Public Class PageMain
                 mSceneControl.Frequency += 1
                 If curDecoder IsNot Nothing Then
                     decoderscenePath = Environment.CurrentDirectory & "\Scene\Dec" & (10000 + ClientTag).ToString & ".bin"
+                    ClassDecoder.LoadCompeleted = False
                     Dim t1 As New Thread(AddressOf CallDecodeScene)
                     t1.Start()
                 End If

@@ -171,8 +171,8 @@ Partial Public Class PageMain
                 If GetInputType(tmp) = InputType.Input_IP Then
                     ' The last two hex digits of an IP input's MAC decide visibility. For
                     ' "…:3B", 0x3B = 59 is odd, so the input is skipped. For "…:3A", 58 is
-                    ' shown. A tail that is not hex makes CInt throw, and the empty catch then
-                    ' abandons the rest of the fill.
+                    ' shown. A tail that is not hex makes CInt throw, and the catch below then
+                    ' reports it and abandons the rest of the fill.
                     Dim macTail As String = Right(ModuleGL.curExternal.InputPoints(tmp).MACAddr, 2)
                     Dim macValue As Integer = CInt("&h" & macTail)
                     If (macValue And 1) <> 0 Then Continue For
@@ -229,7 +229,8 @@ Partial Public Class PageMain
                 If mPanelBacks IsNot Nothing Then
                     For Each panelBack As PanelBackground In mPanelBacks
                         ' The first input's Index is taken as one-based, so Index 1 gives
-                        ' window 0. An Index of 0 makes CUInt(-1) throw.
+                        ' window 0. An Index of 0 makes CUInt(-1) throw, which the catch below
+                        ' reports.
                         panelBack.SourceWinIndex = CUInt(ModuleGL.curExternal.InputPoints(0).Index - 1)
                         If ModuleGL.CurWinpCAP IsNot Nothing Then
                             panelBack.Source = ModuleGL.CurWinpCAP.InputPoints(0).mWriteableBitmaps
@@ -272,9 +273,10 @@ Partial Public Class PageMain
                 Next
             End If
         Catch ex As Exception
+            MsgBox(ex.Message & ex.StackTrace)
         End Try
 
-        ' This step runs even if the signal or scene fill above failed silently.
+        ' This step runs even if the signal or scene fill above failed.
         Try
             If ModuleGL.CurIPCLists IsNot Nothing Then
                 FillAdvTree(mNetSignal)

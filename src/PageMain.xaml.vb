@@ -38,8 +38,9 @@ Partial Public Class PageMain
         InitializeComponent()
         ' 在 InitializeComponent() 调用之后添加任何初始化。
         If (CurPanelGroup.PanelGroup.Count > 1) Then
-            ' These lists exist only with more than one panel group; mPanelBacks being Nothing
-            ' marks single-group mode elsewhere in this page.
+            ' These lists are made here only with more than one panel group (LoadPanelBacks makes
+            ' mScrollViews for a single group); mPanelBacks being Nothing marks single-group mode
+            ' elsewhere in this page.
             mPanelBacks = New List(Of PanelBackground)
             mScrollViews = New List(Of ScrollViewer)
         End If
@@ -171,6 +172,7 @@ Partial Public Class PageMain
         mCurPanelBack.WinOpacity = CurGlobalConfigure.WinOpacity
         mCurPanelBack.Hor5Address = Not CurPanelGroup.PanelGroup(0).HorAddress4
         mCurPanelBack.StartCode = CurPanelGroup.PanelGroup(0).StartCode
+        mScrollViews = New List(Of ScrollViewer)
         mScrollViews.Add(mScrollView1)
     End Sub
     ''' <summary>
@@ -402,13 +404,13 @@ Partial Public Class PageMain
         Dim mCurImage As ImageWin = sender
         Dim mRet As Boolean = True
         ' InputPoints Index is 1-based while InputIndex is 0-based; if no port matches, index ends
-        ' at InputPortCount and the device step further down is skipped.
+        ' at InputPortCount, a create is dropped and the device step further down is skipped.
         For index = 0 To curExternal.InputPortCount - 1
             If curExternal.InputPoints(index).Index = mCurImage.InputIndex + 1 Then
                 Exit For
             End If
         Next
-        If index = -1 Then Exit Sub
+        If index = curExternal.InputPortCount And Para = 0 Then Exit Sub
         'Para=2 WinClose :Para=1 WinMove Para=0 WinCreate
         If Para < 2 Or Para = 4 Then
             mAdjustWinPosSize = False
@@ -466,9 +468,9 @@ Partial Public Class PageMain
                 CurWindows.WindowList(i).RightBottom = mCurImage.RightBottom
                 CurWindows.WindowList(i).UserZIndex = mCurImage.UserZIndex
                 Service_MoveWindow(CurWindows.WindowList(i))
+                CurWindows.WindowList(i).InsideScene = IsWinInsideScene(CurWindows.WindowList(i))
+                mCurImage.InsideScene = CurWindows.WindowList(i).InsideScene
             End If
-            CurWindows.WindowList(i).InsideScene = IsWinInsideScene(CurWindows.WindowList(i))
-            mCurImage.InsideScene = CurWindows.WindowList(i).InsideScene
         ElseIf Para = 2 Then
             Dim i As Int32
             For i = 0 To CurWindows.WindowList.Count - 1

@@ -87,6 +87,8 @@ Partial Public Class SourceWin
 
             ' Taken relative to the window root, the same frame the move handler uses.
             m_DragStartPoint = e.GetPosition(Nothing)
+            ' A press inside the tile ends any press carried in from outside.
+            mIsMouseDownBeforeEnter = False
 
         End If
     End Sub
