@@ -50,10 +50,18 @@ Public Class PageDebug
                 bufmp = ""
             End If
             ' Each space-separated token is read as hex, so "0A 1F" gives Buff(0)=&H0A,
-            ' Buff(1)=&H1F and p=2. Under On Error Resume Next, a bad or empty token leaves
-            ' its byte at 0 while p still advances. The empty token between two spaces is one
-            ' such case.
+            ' Buff(1)=&H1F and p=2. The empty token between two spaces is skipped, and a token
+            ' that is not a hex byte is reported and nothing is sent.
+            If strTmp = "" Then Continue Do
             Buff(p) = CByte("&h" + strTmp)
+            If Err.Number <> 0 Then
+                If classServer.LanguageChiness Then
+                    ShowMetroDlg(FindResource("ERROR").ToString, "输入的必须为十六进制数", "确定", Nothing)
+                Else
+                    ShowMetroDlg("Error", "Please Input Hex Number", "Sure", Nothing)
+                End If
+                Exit Sub
+            End If
             p = p + 1
         Loop
         ' Only the first p bytes count, and nothing is sent for an empty box.

@@ -62,8 +62,8 @@ Partial Public Class PageDecoder
             End If
         End If
 
-        ' The binding's Source is the CurIPCLists instance present at load, and the same Binding
-        ' object is reused whenever the grid is rebound.
+        ' The binding's Source is the CurIPCLists instance present at load (or the one the page
+        ' creates later), and the same Binding object is reused whenever the grid is rebound.
         mIPCBinding.Source = CurIPCLists
         mIPCBinding.Path = new PropertyPath("IPCLists")
 
@@ -158,6 +158,7 @@ Partial Public Class PageDecoder
     Private Sub BtnAddCamera_Click(sender As Object, e As RoutedEventArgs) Handles BtnAddCamera.Click
         If (CurIPCLists Is Nothing) Then
             CurIPCLists = New ClassIPCLists
+            mIPCBinding = New Binding("IPCLists") With {.Source = CurIPCLists}
         End If
 
         Dim Dlg As New WinIPC()
@@ -175,11 +176,15 @@ Partial Public Class PageDecoder
         Dim mCameras = curDecoder.GetCameras
         If (CurIPCLists Is Nothing) Then
             CurIPCLists = New ClassIPCLists
+            mIPCBinding = New Binding("IPCLists") With {.Source = CurIPCLists}
+            BindingOperations.SetBinding(Me.AdvGridIPC, DevComponents.WPF.Controls.AdvTabularControl.ItemsSourceProperty, mIPCBinding)
         End If
 
         If (mCameras IsNot Nothing) Then
             For i As Integer = 0 To mCameras.Count - 1
                 Dim sArray As String() = mCameras(i).ip.Split("."c)
+                ' Missing parts are read as empty ones, which become 192 below.
+                If sArray.Length < 4 Then sArray = (mCameras(i).ip + "...").Split("."c)
 
                 For j As Integer = 0 To 3
                     Try
@@ -397,7 +402,7 @@ Partial Public Class PageDecoder
 
         If InputStr <> "" Then
             ' IsNumeric accepts decimals and CInt rounds them, so "80.6" is stored as port 81.
-            If IsNumeric(InputStr)
+            If IsNumeric(InputStr) AndAlso CDbl(InputStr) >= 0 AndAlso CDbl(InputStr) <= 65535
                 InputPort = CInt (InputStr)
                 Dim iStart = AdvGridIPC.IndexFromItem(AdvGridIPC.SelectedItems.First)
                 Dim iStop = AdvGridIPC.IndexFromItem(AdvGridIPC.SelectedItems.Last)

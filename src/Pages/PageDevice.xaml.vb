@@ -276,6 +276,7 @@ Class PagePoints
                 End While
 
                 mExternalTypeCheck = True
+                curExternal.DataReceived = False
                 curExternal.GetDeviceType()
                 mCheckTick = 0
             ElseIf mIpCardAddrCheck Then
@@ -292,7 +293,7 @@ Class PagePoints
                         mStartInputTick = mStartInputTick + 1
                     End If
                 End While
-                If mStartInputTick = curExternal.InputPoints.Count Then
+                If mStartInputTick >= curExternal.InputPoints.Count Then
 
                     mIpCardAddrCheck = False
                     mExternalTypeCheck = True
@@ -306,8 +307,8 @@ Class PagePoints
 
             ElseIf mExternalTypeCheck Then
                 ' Last stage: save the results, end detection and restore the input card images if
-                ' BackImgOn is set. If SaveExternal throws, the catch ignores it and these steps
-                ' are skipped.
+                ' BackImgOn is set. If SaveExternal throws, detection ends with the error shown and
+                ' the images are not restored.
                 Try
                     curExternal.SaveExternal()
                     mStartDetect = False
@@ -316,7 +317,19 @@ Class PagePoints
                     If curExternal.BackImgOn Then curExternal.SetInputCardImageOnOff(65535, True)
                     curExternal.DataReceived = False
                 Catch ex As Exception
+                    mStartDetect = False
+                    curExternal.ExternalBusy = False
+                    BtnCheck.IsEnabled = True
+                    If classServer.LanguageChiness Then
+                        ShowMetroDlg("出错", ex.Message, "确定")
+                    Else
+                        ShowMetroDlg("Error", ex.Message, "OK")
+                    End If
                 End Try
+            Else
+                ' A reply with no stage waiting, such as the first tick's device type, is dropped so
+                ' the next tick sends the input-card request.
+                curExternal.DataReceived = False
             End If
         End If
     End Sub

@@ -8,7 +8,7 @@ Public Class PageMatrix2
     Private curout As New ObservableCollection(Of OutPut)
     Private curin As New ObservableCollection(Of Integer)
 
-    Private Sub TextBox_Pasting(sender As Object, e As DataObjectCopyingEventArgs)
+    Private Sub TextBox_Pasting(sender As Object, e As DataObjectPastingEventArgs)
         If (e.DataObject.GetDataPresent(GetType(String))) Then
             Dim pastetext As String = e.DataObject.GetData(GetType(String))
             If Not IsNumeric(pastetext) Then
@@ -54,7 +54,8 @@ Public Class PageMatrix2
 
 
     ''' <summary>
-    ''' Runs on every load, so the combo boxes are filled again each time the page is shown.
+    ''' Runs on every load, so the combo boxes are cleared and filled again each time the page is
+    ''' shown.
     ''' </summary>
     Private Sub Page_Loaded(sender As Object, e As System.Windows.RoutedEventArgs)
         Try
@@ -65,12 +66,15 @@ Public Class PageMatrix2
             CmdLenErr.Visibility = Windows.Visibility.Hidden
             CSTypeErr.Visibility = Windows.Visibility.Hidden
 
+            ComMatrix.Items.Clear()
+            ComMatrixType.Items.Clear()
             ComMatrixType.Items.Add("示例视频矩阵")
             ComMatrixType.Items.Add("示例模拟矩阵")
             ComMatrixType.Items.Add("示例数字矩阵")
             ComMatrixType.Items.Add("其他厂家矩阵")
             ' Position is what gets stored: MatrixCSMethod 0 means sum and 1 means XOR, so keep
             ' this order.
+            CSFunction.Items.Clear()
             CSFunction.Items.Add("求和")
             CSFunction.Items.Add("XOR")
             ' ComMatrix items run parallel to curMatrixs by index; delete, add and select all rely
@@ -83,6 +87,7 @@ Public Class PageMatrix2
 
             ' The selected position is stored as OutType, so the order of these two entries
             ' matters.
+            OutPutType.Items.Clear()
             OutPutType.Items.Add("大屏")
             OutPutType.Items.Add("云图")
 
@@ -112,12 +117,14 @@ Public Class PageMatrix2
             FixedProtecol.IsChecked = False
             InputCount.Value = 0
             InPutNo.Items.Clear()
+            curin = New ObservableCollection(Of Integer)
             CheInputStart.IsChecked = False
             InputAndValue.Value = 255
             CheRedirect.IsChecked = False
             CheInputBit.IsChecked = False
             OutputCount.Value = 0
             OutPutNo.Items.Clear()
+            curout = New ObservableCollection(Of OutPut)
             CheOutputStart.IsChecked = False
             NumOutputAnd.Value = 255
             CheOutputBit.IsChecked = False
@@ -138,7 +145,7 @@ Public Class PageMatrix2
             CSStart.Text = "1"
             CSEnd.Text = "1"
             CSAnd.Text = "255"
-            CSFixedValue.Text = ""
+            CSFixedValue.Text = "0"
             CsFixed.IsChecked = False
             CsTwoByte.IsChecked = False
             ShowMatrix.IsChecked = False
@@ -166,7 +173,7 @@ Public Class PageMatrix2
         curout = New ObservableCollection(Of OutPut)
         For i = 0 To OutputCount.Value - 1
             OutPutNo.Items.Add(i + 1)
-            curout.Add(curMatrixs.curMatrixs(selectindex).MatrixOutput(i))
+            curout.Add(New OutPut With {.OutType = curMatrixs.curMatrixs(selectindex).MatrixOutput(i).OutType, .OutChannal = curMatrixs.curMatrixs(selectindex).MatrixOutput(i).OutChannal, .Rcycle = curMatrixs.curMatrixs(selectindex).MatrixOutput(i).Rcycle, .MinInput = curMatrixs.curMatrixs(selectindex).MatrixOutput(i).MinInput, .MaxInput = curMatrixs.curMatrixs(selectindex).MatrixOutput(i).MaxInput})
         Next
         CheOutputStart.IsChecked = curMatrixs.curMatrixs(selectindex).MatrixOutputStart
         NumOutputAnd.Value = curMatrixs.curMatrixs(selectindex).MatrixOutputAnd
@@ -247,12 +254,12 @@ Public Class PageMatrix2
             .MatrixName = SwitchName.Text
             .MatrixID = MatrixID.Value
             .MatrixDefinedBySystem = FixedProtecol.IsChecked
-            .MatrixInput = curin
+            .MatrixInput = New ObservableCollection(Of Integer)(curin)
             .MatrixInputStart = CheInputStart.IsChecked
             .MatrixInputAnd = InputAndValue.Value
             .MatrixInputRedirect = CheRedirect.IsChecked
             .MatrixInputBit = CheInputBit.IsChecked
-            .MatrixOutput = curout
+            .MatrixOutput = New ObservableCollection(Of OutPut)(curout.Select(Function(o) New OutPut With {.OutType = o.OutType, .OutChannal = o.OutChannal, .Rcycle = o.Rcycle, .MinInput = o.MinInput, .MaxInput = o.MaxInput}))
             .MatrixOutputStart = CheOutputStart.IsChecked
             .MatrixOutputAnd = NumOutputAnd.Value
             .MatrixOutputBit = CheOutputBit.IsChecked
@@ -270,7 +277,7 @@ Public Class PageMatrix2
                 .MatrixCommandType = 1
             End If
             ' Every Integer.Parse here needs digits in its box. An empty box throws
-            ' FormatException, and CSFixedValue is emptied on reset.
+            ' FormatException.
             .MatrixLengthStart = Integer.Parse(CmdLenthStart.Text)
             .MatrixLengthEnd = Integer.Parse(CmdLenthEnd.Text)
             .MatrixFixSize = FixedCMDLenth.IsChecked
@@ -393,8 +400,9 @@ Public Class PageMatrix2
     Private Sub OutputReal_ValueChanged(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles OutputReal.ValueChanged
 
 
-        ' Needs an entry selected in OutPutNo and curout filled for it. An index of -1 or past the
-        ' end throws, and nothing catches it here.
+        ' Needs an entry selected in OutPutNo and curout filled for it; with none selected nothing
+        ' is stored.
+        If OutPutNo.SelectedIndex = -1 Then Exit Sub
         Dim curoutp As OutPut = curout(OutPutNo.SelectedIndex)
         curoutp.OutChannal = OutputReal.Value
         ' Writing back through the indexer keeps the change if OutPut is a structure, where
@@ -471,6 +479,7 @@ Public Class PageMatrix2
 
         ' Unlike OutputReal_ValueChanged, this stores both the type and the channel. It has the
         ' same need for a selected output.
+        If OutPutNo.SelectedIndex = -1 Then Exit Sub
         Dim curoutp As OutPut = curout(OutPutNo.SelectedIndex)
         curoutp.OutType = OutPutType.SelectedIndex
         curoutp.OutChannal = OutputReal.Value
