@@ -121,7 +121,7 @@ Partial Public Class WinLED
                         yuvData(Count) = vSum And &HFF
                     Else
 
-                        vRound = (128 + 0.439 * RGBData(KK + 2) - 0.339 * RGBData(KK + 1) - 0.04 * RGBData(KK))
+                        vRound = (128 + 0.439 * RGBData(KK + 2) - 0.399 * RGBData(KK + 1) - 0.04 * RGBData(KK))
                         yuvData(Count) = vRound And &HFF
                     End If
 
@@ -157,7 +157,7 @@ Partial Public Class WinLED
                                     0.183 * rVal)
         yuvU = (128 - 0.101 * rVal - 0.338 * gVal +
                                      0.439 * bVal)
-        yuvV = (128 + 0.439 * rVal - 0.339 * gVal - 0.04 * bVal)
+        yuvV = (128 + 0.439 * rVal - 0.399 * gVal - 0.04 * bVal)
         curExternal.SetLEDColor(yuvY, yuvU, yuvV)
         mTxtPre.Foreground = New SolidColorBrush(System.Windows.Media.Color.FromRgb(rVal, gVal, bVal))
     End Sub
@@ -175,9 +175,13 @@ Partial Public Class WinLED
             mTxtPre.Text = TxtContent.Text
             If (mFont.Bold) Then
                 mTxtPre.FontWeight = FontWeights.Bold
+            Else
+                mTxtPre.FontWeight = FontWeights.Normal
             End If
             If (mFont.Italic) Then
                 mTxtPre.FontStyle = FontStyles.Italic
+            Else
+                mTxtPre.FontStyle = FontStyles.Normal
             End If
 
             Dim SydBold As FontFamily = New FontFamily(mFont.FontFamily.Name)
@@ -228,6 +232,7 @@ Partial Public Class WinLED
         Try
             If curExternal.OutputPoints(0).Resolution = ClassOutputPoint.OutputResolutionType.Resolution_1366_768 AndAlso mCanvas.Width > (mPageMain.mCurPanelBack.Cols * 1366) Then
                 mCanvas.Width = mPageMain.mCurPanelBack.Cols * mPageMain.mCurPanelBack.Width
+                mCanvas.UpdateLayout()
             End If
             Dim PixelCount As Integer = mCanvas.ActualWidth * mCanvas.ActualHeight
             ' 2073600 is 1920 × 1080. Larger images are refused before anything is sent.
@@ -237,12 +242,13 @@ Partial Public Class WinLED
             End If
             mImageSizeX = CInt(mCanvas.ActualWidth)
             mImageSizeY = CInt(mCanvas.ActualHeight)
-            ' If the device refuses download mode or the size, the click ends with nothing
-            ' sent.
+            ' If the device refuses download mode or the size, the click ends with no image
+            ' sent; a refused size turns download mode off again.
             If Not curExternal.SetLEDDownloadOnOff(True) Then
                 Exit Sub
             End If
             If Not curExternal.SetLEDSize(mImageSizeX, mImageSizeY) Then
+                curExternal.SetLEDDownloadOnOff(False)
                 Exit Sub
             End If
 
@@ -579,9 +585,13 @@ Partial Public Class WinLED
             mTxtPre.Text = mLed.FontContent
             If mLed.FontBold Then
                 mTxtPre.FontWeight = FontWeights.Bold
+            Else
+                mTxtPre.FontWeight = FontWeights.Normal
             End If
             If mLed.FontItalic Then
                 mTxtPre.FontStyle = FontStyles.Italic
+            Else
+                mTxtPre.FontStyle = FontStyles.Normal
             End If
 
             Dim tmpFont As FontFamily = New FontFamily(mLed.FontFamily)
@@ -603,7 +613,7 @@ Partial Public Class WinLED
             mTxtPre.Foreground = New SolidColorBrush(ColorInputColor.Value.Value)
 
             ColorBackInputColor.Value = Color.FromArgb(mLed.FontBackColor.A, mLed.FontBackColor.R, mLed.FontBackColor.G, mLed.FontBackColor.B)
-            mTxtPre.Background = New SolidColorBrush(ColorBackInputColor.Value.Value)
+            mCanvas.Background = New SolidColorBrush(ColorBackInputColor.Value.Value)
             NumMargin.Value = mLed.FontSpaceCount
 
             NumTime.Value = mLed.FontTime

@@ -651,8 +651,8 @@ Class MainWindow
                             If (aWindow.Input = aInputPoint.Index) Then Exit For
                             aCount += 1
                         Next
-                        ' A missing input or an input of 0 leaves RecycleTick at zero, so that
-                        ' window is never advanced again.
+                        ' A missing input or an input of 0 is skipped: the next entry is tried on
+                        ' the next tick.
                         If (aCount < curExternal.InputPoints.Count AndAlso
                             aWindow.Input > 0) Then
                             ' List entries start at 1 and the window input starts at 0. For
@@ -671,6 +671,9 @@ Class MainWindow
                                 aPage.SetWinInput(aWindow.WinID, aWindow.Input)
                             End If
                             aWindow.RecycleTick = aWindow.RecycleInternal
+                        Else
+                            aWindow.RecycleIndex = (aWindow.RecycleIndex + 1) Mod aWindow.RecycleLists.Count
+                            aWindow.RecycleTick = 1
                         End If
                     End If
                 End If

@@ -13,9 +13,11 @@ Public Class MetroDlg
     End Sub
 
     ''' <summary>
-    ''' Closing without setting DialogResult makes ShowDialog return False, same as Cancel.
+    ''' OK sets DialogResult to True, so ShowDialog returns True. Cancel closes without it, so
+    ''' ShowDialog returns False.
     ''' </summary>
     Private Sub BtnOK_Click(sender As Object, e As RoutedEventArgs) Handles BtnOK.Click
+        DialogResult = True
         Close()
     End Sub
 

@@ -24,10 +24,11 @@ Partial Public Class WinIPC
         count = CInt(NumCount.Value)
         head = Trim(TxtIPAddr.Text)
         pos = InStrRev(head, ".")
-        ' Without a dot nothing is added and the window stays open.
+        ' Without a dot, or without a number after the last dot, nothing is added and the window
+        ' stays open.
         If pos <= 0 Then Exit Sub
 
-        ip = CInt(Mid(head, pos + 1))
+        If Not Integer.TryParse(Mid(head, pos + 1), ip) Then Exit Sub
         head = Mid(head, 1, pos)
 
         For port = 0 To count - 1

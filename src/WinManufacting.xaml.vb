@@ -68,7 +68,7 @@ Public Class WinManufacting
     End Sub
 
     Private Sub BtnStartQuickOpenWin_Click(sender As Object, e As RoutedEventArgs) Handles BtnStartQuickOpenWin.Click
-        If Not mStartAuto Then
+        If Not mStartAuto AndAlso curExternal IsNot Nothing Then
             BtnStartQuickOpenWin.IsEnabled = False
             BtnQuickOpenWin.IsEnabled = False
             BtnEndQuickOpenWin.IsEnabled = True

@@ -746,7 +746,7 @@ Private Const BGirdSizeY As Integer = 18
         mIWCanvas.Children.Add(CurImageWin)
         If CurImageWin.PartWindowVisible Then
 
-            ModuleGL.curExternal.SetOutputCardPartWindow(CurWin.WinID, CurWin.PartWindowLeftData, CurWin.PartWindowTopData, CurWin.PartWindowSizeXData, CurWin.PartWindowSizeYData)
+            ModuleGL.curExternal.SetOutputCardPartWindow(CurWinID, CurWin.PartWindowLeftData, CurWin.PartWindowTopData, CurWin.PartWindowSizeXData, CurWin.PartWindowSizeYData)
         End If
         ' Restores the saved stacking order from UserZIndex.
         Canvas.SetZIndex(CurImageWin, CurImageWin.UserZIndex)
@@ -783,7 +783,7 @@ Private Const BGirdSizeY As Integer = 18
                     ResultWindow.SetValue(Canvas.LeftProperty, TmpX)
                     ResultWindow.SetValue(Canvas.TopProperty, TmpY)
                     ResultWindow.VirtualRect = (New Int32Rect(CurWin.Left, CurWin.Top, CurWin.Width, CurWin.Height))
-                    mSelImageWindow = ResultWindow
+                    If mSelImageWindow Is Nothing Then mSelImageWindow = ResultWindow
                     If (Not (ResultWindow.WinID = mSelImageWindow.WinID) And (Not mSelImageWindow Is Nothing)) Then
                         mSelImageWindow.Active = False
                         mSelImageWindow = ResultWindow
@@ -1962,6 +1962,8 @@ Private Const BGirdSizeY As Integer = 18
                 If TypeOf (mIWCanvas.Children(i)) Is ImageWin Then
                     Dim curwindow As ImageWin = CType(mIWCanvas.Children(i), ImageWin)
                     If curwindow.InsideScene Then
+                        mWinIDs(CInt((curwindow.WinID - _StartWinID))) = WIN_FREE_ID
+                        If curwindow Is mSelImageWindow Then mSelImageWindow = Nothing
                         mIWCanvas.Children.RemoveAt(i)
                     Else
                         i += 1
@@ -2100,16 +2102,18 @@ Private Const BGirdSizeY As Integer = 18
 
     Private Sub mSelImageWindow_ContentMenu_Click(ByVal Sender As Object, ByVal WinID As Integer, ByVal MenuIndex As Integer) Handles mSelImageWindow.ContentMenu_Click
         Dim mImageWin As ImageWin
-        ' The sender takes Z 0, drawn beneath the rest, and every other window moves up by one.
+        ' The sender takes Z 0, drawn beneath the rest, and the windows that were below it move up
+        ' by one.
         If (MenuIndex = ImageWin.CMenuIndex.LayerTop) Then
             mImageWin = DirectCast(Sender, ImageWin)
+            Dim SenderZIndex As Integer = mImageWin.UserZIndex
             Canvas.SetZIndex(mImageWin, 0)
             mImageWin.UserZIndex = 0
             For Each Child As Object In mIWCanvas.Children
                 If TypeOf Child Is ImageWin Then
 
                     mImageWin = DirectCast(Child, ImageWin)
-                    If (mImageWin IsNot Sender) Then
+                    If (mImageWin IsNot Sender) AndAlso mImageWin.UserZIndex < SenderZIndex Then
                         mImageWin.UserZIndex = mImageWin.UserZIndex + 1
                         Canvas.SetZIndex(mImageWin, mImageWin.UserZIndex)
                     End If

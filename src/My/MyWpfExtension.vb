@@ -472,7 +472,11 @@ Namespace My
                     ' T is recorded before New T() runs, so a re-entrant read from inside the
                     ' constructor reaches the check above.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 End If
                 Return Instance
             End Function
