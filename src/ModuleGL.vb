@@ -1202,95 +1202,95 @@ Module ModuleGL
             itemPara += 2
             mwin.Input = curExternal.InputPoints(mwin.Index).Index - 1
             itemPara += 1
-                mCameraSourceLength = CType(mParas(itemPara), Integer)
-                If mCameraSourceLength > CamrierSource.Length Then
+            mCameraSourceLength = CType(mParas(itemPara), Integer)
+            If mCameraSourceLength > CamrierSource.Length Then
+                Return False
+            End If
+            itemPara += 1
+            For itemSource = 0 To mCameraSourceLength - 1
+                If itemPara >= mParas.Length Then
                     Return False
                 End If
-                itemPara += 1
-                For itemSource = 0 To mCameraSourceLength - 1
-                    If itemPara >= mParas.Length Then
-                        Return False
-                    End If
-                    DocLen = 0
-                    Do While itemPara + DocLen < mParas.Length AndAlso mParas(itemPara + DocLen) <> 0
-                        DocLen += 1
-                    Loop
-                    CamrierSource(itemSource) = System.Text.Encoding.UTF8.GetString(mParas, itemPara, DocLen)
-                    itemPara += (DocLen + 1)
-                Next
-                Do While itemPara < mParas.Length AndAlso mParas(itemPara) <> 0
-                    itemPara += 1
+                DocLen = 0
+                Do While itemPara + DocLen < mParas.Length AndAlso mParas(itemPara + DocLen) <> 0
+                    DocLen += 1
                 Loop
+                CamrierSource(itemSource) = System.Text.Encoding.UTF8.GetString(mParas, itemPara, DocLen)
+                itemPara += (DocLen + 1)
+            Next
+            Do While itemPara < mParas.Length AndAlso mParas(itemPara) <> 0
                 itemPara += 1
-                If itemPara + 13 >= mParas.Length Then
-                    Return False
+            Loop
+            itemPara += 1
+            If itemPara + 13 >= mParas.Length Then
+                Return False
+            End If
+            mwin.PanelGroupID = mParas(itemPara)
+            itemPara += 2
+            mwin.Left = mParas(itemPara + 1)
+            mwin.Left = (mwin.Left << 8) + mParas(itemPara)
+            itemPara += 2
+            mwin.Top = mParas(itemPara + 1)
+            mwin.Top = (mwin.Top << 8) + mParas(itemPara)
+            itemPara += 2
+            mwin.Width = mParas(itemPara + 1)
+            mwin.Width = (mwin.Width << 8) + mParas(itemPara)
+            itemPara += 2
+            mwin.Height = mParas(itemPara + 1)
+            mwin.Height = (mwin.Height << 8) + mParas(itemPara)
+            itemPara += 2
+            mwin.LeftTop = mParas(itemPara + 1)
+            mwin.LeftTop = (mwin.LeftTop << 8) + mParas(itemPara)
+            itemPara += 2
+            mwin.RightBottom = mParas(itemPara + 1)
+            mwin.RightBottom = (mwin.RightBottom << 8) + mParas(itemPara)
+            itemPara += 2
+            mwin.SubInput = 1
+            mwin.WinFixed = False
+            mwin.RecycleSarted = False
+            mwin.URL = ""
+            mwin.InsideScene = IsWinInsideScene(mwin)
+            mwin.RecycleLists = New List(Of Integer)
+            For itemWin = 0 To CurWindows.WindowList.Count - 1
+                If mwin.WinID = CurWindows.WindowList(itemWin).WinID Then
+                    Exit For
                 End If
-                mwin.PanelGroupID = mParas(itemPara)
-                itemPara += 2
-                mwin.Left = mParas(itemPara + 1)
-                mwin.Left = (mwin.Left << 8) + mParas(itemPara)
-                itemPara += 2
-                mwin.Top = mParas(itemPara + 1)
-                mwin.Top = (mwin.Top << 8) + mParas(itemPara)
-                itemPara += 2
-                mwin.Width = mParas(itemPara + 1)
-                mwin.Width = (mwin.Width << 8) + mParas(itemPara)
-                itemPara += 2
-                mwin.Height = mParas(itemPara + 1)
-                mwin.Height = (mwin.Height << 8) + mParas(itemPara)
-                itemPara += 2
-                mwin.LeftTop = mParas(itemPara + 1)
-                mwin.LeftTop = (mwin.LeftTop << 8) + mParas(itemPara)
-                itemPara += 2
-                mwin.RightBottom = mParas(itemPara + 1)
-                mwin.RightBottom = (mwin.RightBottom << 8) + mParas(itemPara)
-                itemPara += 2
-                mwin.SubInput = 1
-                mwin.WinFixed = False
-                mwin.RecycleSarted = False
-                mwin.URL = ""
-                mwin.InsideScene = IsWinInsideScene(mwin)
-                mwin.RecycleLists = New List(Of Integer)
-                For itemWin = 0 To CurWindows.WindowList.Count - 1
-                    If mwin.WinID = CurWindows.WindowList(itemWin).WinID Then
-                        Exit For
-                    End If
-                Next
-                If itemWin = CurWindows.WindowList.Count Then
-                    CurWindows.AddWindow(mwin)
-                    If mPageMain IsNot Nothing Then
-                        mImageWin = mPageMain.Dispatcher.Invoke(New Action(AddressOf mPageMain.Client_AddWindow))
-                    End If
+            Next
+            If itemWin = CurWindows.WindowList.Count Then
+                CurWindows.AddWindow(mwin)
+                If mPageMain IsNot Nothing Then
+                    mImageWin = mPageMain.Dispatcher.Invoke(New Action(AddressOf mPageMain.Client_AddWindow))
                 End If
-                If curExternal.InputPoints(mwin.Index).Type = ClassInputPoint.InputPortType.IP_CAMERA4 Then
-                    DecoderIndex = mwin.Index \ 4 + 1
-                    DecoderOffSet = mwin.Index Mod 4
-                    If curDecoder IsNot Nothing Then
-                        mDecoder = curDecoder.WSQDecoders.Count
-                        For itemDecoder = 0 To curDecoder.WSQDecoders.Count - 1
-                            If curDecoder.WSQDecoders(itemDecoder).Position = DecoderIndex Then
-                                mDecoder = itemDecoder
-                                Exit For
-                            End If
-                        Next
-                        If mDecoder < curDecoder.WSQDecoders.Count Then
-                            If curDecoder.SetSplitMode(mDecoder, mCameraSourceLength, DecoderOffSet) < 3000 Then
-                                Dim mIPCNode As ClassIPCNode
-                                curDecoder.WSQDecoders(mDecoder).SplitMode(DecoderOffSet) = mCameraSourceLength
-                                For itemSource = 0 To mCameraSourceLength - 1
-                                    bInputFound = True
-                                    If bInputFound Then
-                                        mIPCNode = CurIPCLists.GetIPCNodeByKey(CamrierSource(itemSource))
-                                        If mIPCNode IsNot Nothing Then
-                                            If curDecoder.SetDecoderInputByIPCNode(mDecoder, DecoderOffSet, itemSource, mIPCNode, CamrierSource(itemSource)) < 3000 Then
-                                            End If
+            End If
+            If curExternal.InputPoints(mwin.Index).Type = ClassInputPoint.InputPortType.IP_CAMERA4 Then
+                DecoderIndex = mwin.Index \ 4 + 1
+                DecoderOffSet = mwin.Index Mod 4
+                If curDecoder IsNot Nothing Then
+                    mDecoder = curDecoder.WSQDecoders.Count
+                    For itemDecoder = 0 To curDecoder.WSQDecoders.Count - 1
+                        If curDecoder.WSQDecoders(itemDecoder).Position = DecoderIndex Then
+                            mDecoder = itemDecoder
+                            Exit For
+                        End If
+                    Next
+                    If mDecoder < curDecoder.WSQDecoders.Count Then
+                        If curDecoder.SetSplitMode(mDecoder, mCameraSourceLength, DecoderOffSet) < 3000 Then
+                            Dim mIPCNode As ClassIPCNode
+                            curDecoder.WSQDecoders(mDecoder).SplitMode(DecoderOffSet) = mCameraSourceLength
+                            For itemSource = 0 To mCameraSourceLength - 1
+                                bInputFound = True
+                                If bInputFound Then
+                                    mIPCNode = CurIPCLists.GetIPCNodeByKey(CamrierSource(itemSource))
+                                    If mIPCNode IsNot Nothing Then
+                                        If curDecoder.SetDecoderInputByIPCNode(mDecoder, DecoderOffSet, itemSource, mIPCNode, CamrierSource(itemSource)) < 3000 Then
                                         End If
                                     End If
-                                Next
-                            End If
+                                End If
+                            Next
                         End If
                     End If
                 End If
+            End If
         End If
         Return True
     End Function

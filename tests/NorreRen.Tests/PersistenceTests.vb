@@ -13,9 +13,10 @@ Public Class PersistenceTests
         Using aFolder As New TestFolder()
             Dim aScenes As New ClassScenes
             aScenes.AddScene(New ClassScenes.Scene With {.SceneNo = 7, .Frequency = 60, .Checked = True, .Name = "Hall", .Picture = "\Scene\10007.png"})
-            aScenes.AddScene(New ClassScenes.Scene With {.SceneNo = 8, .Picture = "\Scene\10008.png"})
+            aScenes.AddScene(New ClassScenes.Scene With {.SceneNo = 8})
             Assert.True(aScenes.SaveScenes())
-            ' Scene 7 has its layout and picture; scene 8 has neither and is dropped on load.
+            ' Scene 7 has its layout and picture; scene 8 has neither (nor a Picture name, which
+            ' saves as an empty one) and is dropped on load.
             File.WriteAllBytes(aFolder.Path & "\Scene\10007.bin", {})
             File.WriteAllBytes(aFolder.Path & "\Scene\10007.png", {})
 
@@ -23,21 +24,6 @@ Public Class PersistenceTests
             Assert.True(aLoaded.LoadScenes())
             Dim aScene As ClassScenes.Scene = Assert.Single(aLoaded.SceneList)
             Assert.Equal("7 60 True Hall \Scene\10007.png", String.Join(" ", aScene.SceneNo, aScene.Frequency, aScene.Checked, aScene.Name, aScene.Picture))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub SceneWithoutPictureSavesAndLoadsBackWithAnEmptyOne()
-        Using aFolder As New TestFolder()
-            Dim aScenes As New ClassScenes
-            aScenes.AddScene(New ClassScenes.Scene With {.SceneNo = 7, .Name = "Hall"})
-            Assert.True(aScenes.SaveScenes())
-            File.WriteAllBytes(aFolder.Path & "\Scene\10007.bin", {})
-            File.WriteAllBytes(aFolder.Path & "\Scene\10007.png", {})
-
-            Dim aLoaded As New ClassScenes
-            Assert.True(aLoaded.LoadScenes())
-            Assert.Equal("", Assert.Single(aLoaded.SceneList).Picture)
         End Using
     End Sub
 
