@@ -204,7 +204,7 @@ Public Class ClassDecoder
             SightList.Clear()
             For i As Integer = 0 To CurWindows.WindowList.Count - 1 '将当前使用的解码卡 加入清单，其他不创建
                 Dim pos As Integer = CurWindows.WindowList(i).Input \ 4 + 1 '获取解码卡信号
-                If SightList.Contains(pos) Then
+                If SightList.Contains(pos) OrElse curExternal.InputPoints(CurWindows.WindowList(i).Index).Type <> ClassInputPoint.InputPortType.IP_CAMERA4 Then
                     Continue For
                 Else
                     SightList.Add(pos)
@@ -324,13 +324,17 @@ Public Class ClassDecoder
             ' logout check.
             If WSQDecoders(i).ID < 0 Or WSQDecoders(i).ID > 3000 Then
                 WSQDecoders(i).ID = mWSQDecoder.WSQLogin(WSQDecoders(i).IpAddr, WSQDecoders(i).Port, WSQDecoders(i).UserName, WSQDecoders(i).UserPassword)
-                ' Only IDs below 2000 go on to read the layouts. IDs from 2000 to 2999 are kept
-                ' but skip this step.
-                If WSQDecoders(i).ID < 2000 Then '2000 内登录成功
-                    Dim ac1 As ModuleWSQDecoder.DecoderChannelConfig = GetDecoderConfig(i, 0)
-                    Dim ac2 As ModuleWSQDecoder.DecoderChannelConfig = GetDecoderConfig(i, 1)
-                    Dim ac3 As ModuleWSQDecoder.DecoderChannelConfig = GetDecoderConfig(i, 2)
-                    Dim ac4 As ModuleWSQDecoder.DecoderChannelConfig = GetDecoderConfig(i, 3)
+                ' Only IDs from 0 to 1999 go on to read the layouts. IDs from 2000 to 2999 are
+                ' kept but skip this step.
+                If WSQDecoders(i).ID >= 0 And WSQDecoders(i).ID < 2000 Then '2000 内登录成功
+                    ' GetDecoderConfig flips the port of these cards, so port j is asked for as
+                    ' 3 Xor j, which is 3 - j.
+                    Dim t_Flip As Integer = 0
+                    If (curExternal.ExternalType = 0 AndAlso (WSQDecoders(i).Position < 18)) Then t_Flip = 3 '底层外部特殊处理
+                    Dim ac1 As ModuleWSQDecoder.DecoderChannelConfig = GetDecoderConfig(i, 0 Xor t_Flip)
+                    Dim ac2 As ModuleWSQDecoder.DecoderChannelConfig = GetDecoderConfig(i, 1 Xor t_Flip)
+                    Dim ac3 As ModuleWSQDecoder.DecoderChannelConfig = GetDecoderConfig(i, 2 Xor t_Flip)
+                    Dim ac4 As ModuleWSQDecoder.DecoderChannelConfig = GetDecoderConfig(i, 3 Xor t_Flip)
                     For j As Integer = 0 To 16 - 1
 
                         ' Only slots with both an address and an IP overwrite the cached name.
@@ -535,9 +539,7 @@ Public Class ClassDecoder
         Dim ret_val As Integer = -1
         Try
             If DecIndex < WSQDecoders.Count Then '窗口数超最大窗口数了。
-                ' Only a negative ID triggers login here. An ID already set to 3100 fails the next
-                ' check, so nothing is sent.
-                If WSQDecoders(DecIndex).ID < 0 Then
+                If WSQDecoders(DecIndex).ID < 0 Or WSQDecoders(DecIndex).ID > 3000 Then
                     WSQDecoders(DecIndex).ID = mWSQDecoder.WSQLogin(WSQDecoders(DecIndex).IpAddr, WSQDecoders(DecIndex).Port, WSQDecoders(DecIndex).UserName, WSQDecoders(DecIndex).UserPassword)
                 End If
                 If WSQDecoders(DecIndex).ID >= 0 And WSQDecoders(DecIndex).ID < 3000 Then '登录或掉电时的值
@@ -565,6 +567,10 @@ Public Class ClassDecoder
                                 m_ChannelConfig.ipcList(i) = GetIPCConfigByNode(mnode)
                             End If
                         Else
+                            If OutIndex = 0 Then WSQDecoders(DecIndex).Port1CameraSource(i) = ""
+                            If OutIndex = 1 Then WSQDecoders(DecIndex).Port2CameraSource(i) = ""
+                            If OutIndex = 2 Then WSQDecoders(DecIndex).Port3CameraSource(i) = ""
+                            If OutIndex > 2 Then WSQDecoders(DecIndex).Port4CameraSource(i) = ""
                             ' Same all-zero buffers as GetIPCConfigByNode(Nothing), so the card
                             ' sees an empty slot.
                             m_ChannelConfig.ipcList(i).device_addrs = New SByte(119) {}

@@ -211,14 +211,14 @@ Public Class ClassWinpCAP
     Public Property NIXInputCardQty(Index As Integer) As Integer
         Get
             If Index < MAX_INPUT_NETPORT Then
-                Return mInatranetWipCAPIndex(Index)
+                Return mIntranetCardCount(Index)
             Else
-                Return mInatranetWipCAPIndex(0)
+                Return mIntranetCardCount(0)
             End If
         End Get
         Set(value As Integer)
             If Index < MAX_INPUT_NETPORT Then
-                mInatranetWipCAPIndex(Index) = value
+                mIntranetCardCount(Index) = value
             End If
         End Set
     End Property
@@ -1146,38 +1146,45 @@ Public Class ClassWinpCAP
     End Sub
 
     ''' <summary>
-    ''' BGOff True asks every worker to cancel, and False starts them again. Any exception,
-    ''' including one from starting a worker that is still busy, makes the method return False.
+    ''' BGOff True asks every busy worker to cancel and puts an idle one in its place, and False
+    ''' starts them again. Any exception, including one from starting a worker that is still busy,
+    ''' makes the method return False.
     ''' </summary>
     Public Function ResetAllWinCapBGReceive(ByVal BGOff As Boolean) As Boolean
         Try
             If BGOff Then
                 If mWinpCapBGWorker.IsBusy Then
                     mWinpCapBGWorker.CancelAsync()
+                    mWinpCapBGWorker = New System.ComponentModel.BackgroundWorker With {.WorkerSupportsCancellation = True}
                 End If
                 If Not mWinpCapBGWorker1 Is Nothing Then
                     If mWinpCapBGWorker1.IsBusy Then
                         mWinpCapBGWorker1.CancelAsync()
+                        mWinpCapBGWorker1 = New System.ComponentModel.BackgroundWorker With {.WorkerSupportsCancellation = True}
                     End If
                 End If
                 If Not mWinpCapBGWorker2 Is Nothing Then
                     If mWinpCapBGWorker2.IsBusy Then
                         mWinpCapBGWorker2.CancelAsync()
+                        mWinpCapBGWorker2 = New System.ComponentModel.BackgroundWorker With {.WorkerSupportsCancellation = True}
                     End If
                 End If
                 If Not mWinpCapBGWorker3 Is Nothing Then
                     If mWinpCapBGWorker3.IsBusy Then
                         mWinpCapBGWorker3.CancelAsync()
+                        mWinpCapBGWorker3 = New System.ComponentModel.BackgroundWorker With {.WorkerSupportsCancellation = True}
                     End If
                 End If
                 If Not mWinpCapBGWorker4 Is Nothing Then
                     If mWinpCapBGWorker4.IsBusy Then
                         mWinpCapBGWorker4.CancelAsync()
+                        mWinpCapBGWorker4 = New System.ComponentModel.BackgroundWorker With {.WorkerSupportsCancellation = True}
                     End If
                 End If
                 If Not mWinpCapBGWorker5 Is Nothing Then
                     If mWinpCapBGWorker5.IsBusy Then
                         mWinpCapBGWorker5.CancelAsync()
+                        mWinpCapBGWorker5 = New System.ComponentModel.BackgroundWorker With {.WorkerSupportsCancellation = True}
                     End If
                 End If
 
@@ -1230,8 +1237,8 @@ Public Class ClassWinpCAP
         ' example, give worker 1 the inputs 8 to 15. The counts are read once here, so a later
         ' change only takes effect when the worker starts again.
         cntEndIndex = mIntranetCardCount(0) - 1
-        If (cntEndIndex > InputPoints.Count) Then
-            cntEndIndex = InputPoints.Count
+        If (cntEndIndex >= InputPoints.Count) Then
+            cntEndIndex = InputPoints.Count - 1
         End If
 
         ' Nothing is decoded until UpdateBitap is set True. This worker checks once a second; the
@@ -1241,7 +1248,7 @@ Public Class ClassWinpCAP
         End While
 
         MaxX = 0
-        Do While mWinpCapBGWorker.IsBusy
+        Do Until CType(sender, System.ComponentModel.BackgroundWorker).CancellationPending
             If mWinCapReceiveData Then
                 Try
                     ' An exception from the capture call counts as no packet.
@@ -1285,10 +1292,9 @@ Public Class ClassWinpCAP
                                 If HHC_Index = (InputPoints(i).FeedBackSizeY - 1) Then
 
                                     mReceivedImage(0) = i
-                                    ' The zone path refreshes only when the last row lands. It
-                                    ' calls UpdateWriteBitmap on this worker thread, not through
-                                    ' the Dispatcher as the camera paths do.
-                                    UpdateWriteBitmap()
+                                    ' The zone path refreshes only when the last row lands,
+                                    ' through the Dispatcher as the camera paths do.
+                                    InputPoints(i).mWriteableBitmaps.Dispatcher.Invoke(myAction)
                                 End If
                                 Exit Do
                             Else
@@ -1410,6 +1416,7 @@ Public Class ClassWinpCAP
             End If
 
         Loop
+        e.Cancel = True
 
     End Sub
     Private Sub UpdateWriteBitmap1()
@@ -1445,7 +1452,7 @@ Public Class ClassWinpCAP
         End While
 
 
-        Do While mWinpCapBGWorker1.IsBusy
+        Do Until CType(sender, System.ComponentModel.BackgroundWorker).CancellationPending
             If mWinCapReceiveData Then
                 ret = WinpCap.get_data1(abyYUV420)
                 If (ret = 976) Then
@@ -1469,7 +1476,7 @@ Public Class ClassWinpCAP
 
                                     mReceivedImage(1) = i
 
-                                    UpdateWriteBitmap1()
+                                    InputPoints(i).mWriteableBitmaps.Dispatcher.Invoke(myAction)
 
                                 End If
                                 Exit Do
@@ -1597,6 +1604,7 @@ Public Class ClassWinpCAP
             End If
 
         Loop
+        e.Cancel = True
     End Sub
     Private Sub UpdateWriteBitmap2()
         Dim BufferStride As Integer
@@ -1629,7 +1637,7 @@ Public Class ClassWinpCAP
         While Not mUpdateBitmap
             System.Threading.Thread.Sleep(100)
         End While
-        Do While mWinpCapBGWorker2.IsBusy
+        Do Until CType(sender, System.ComponentModel.BackgroundWorker).CancellationPending
             If mWinCapReceiveData Then
                 ret = WinpCap.get_data2(abyYUV420)
                 If (ret = 976) Then
@@ -1652,7 +1660,7 @@ Public Class ClassWinpCAP
                                 If HHC_Index = (InputPoints(i).FeedBackSizeY - 1) Then
 
                                     mReceivedImage(2) = i
-                                    UpdateWriteBitmap2()
+                                    InputPoints(i).mWriteableBitmaps.Dispatcher.Invoke(myAction)
                                 End If
                                 Exit Do
                             Else
@@ -1725,7 +1733,6 @@ Public Class ClassWinpCAP
                                 Else
                                     mReceivedImage(2) = i + 3 - VHC_Index
                                 End If
-                                mReceivedImage(2) = i + VHC_Index
 
                                 If Not LineFitsImage(mReceivedImage(2), HHC_Index) Then Exit Do
                                 WinpCap.YUV2RGB2(abyYUV420, InputPoints(mReceivedImage(2)).ImageBuffer, InputPoints(mReceivedImage(2)).FeedBackSizeY, InputPoints(mReceivedImage(2)).FeedBackSizeX, HHC_Index)
@@ -1763,6 +1770,7 @@ Public Class ClassWinpCAP
             End If
 
         Loop
+        e.Cancel = True
     End Sub
     ''' <summary>
     ''' Unlike UpdateWriteBitmap, UpdateWriteBitmap1 and UpdateWriteBitmap2, this method does not
@@ -1794,7 +1802,7 @@ Public Class ClassWinpCAP
         While Not mUpdateBitmap
             System.Threading.Thread.Sleep(100)
         End While
-        Do While mWinpCapBGWorker3.IsBusy
+        Do Until CType(sender, System.ComponentModel.BackgroundWorker).CancellationPending
             If mWinCapReceiveData Then
                 ret = WinpCap.get_data3(abyYUV420)
                 If (ret = 976) Then
@@ -1817,7 +1825,7 @@ Public Class ClassWinpCAP
                                 If HHC_Index = (InputPoints(i).FeedBackSizeY - 1) Then
 
                                     mReceivedImage(3) = i
-                                    UpdateWriteBitmap3()
+                                    InputPoints(i).mWriteableBitmaps.Dispatcher.Invoke(myAction)
                                 End If
                                 Exit Do
                             Else
@@ -1929,6 +1937,7 @@ Public Class ClassWinpCAP
             End If
 
         Loop
+        e.Cancel = True
     End Sub
     ''' <summary>
     ''' This method does not set mJpegReceived, so drawing here does not queue a JPEG snapshot.
@@ -1960,7 +1969,7 @@ Public Class ClassWinpCAP
         While Not mUpdateBitmap
             System.Threading.Thread.Sleep(100)
         End While
-        Do While mWinpCapBGWorker4.IsBusy
+        Do Until CType(sender, System.ComponentModel.BackgroundWorker).CancellationPending
             If mWinCapReceiveData Then
                 ret = WinpCap.get_data4(abyYUV420)
                 If (ret = 976) Then
@@ -1983,7 +1992,7 @@ Public Class ClassWinpCAP
                                 If HHC_Index = (InputPoints(i).FeedBackSizeY - 1) Then
 
                                     mReceivedImage(4) = i
-                                    UpdateWriteBitmap4()
+                                    InputPoints(i).mWriteableBitmaps.Dispatcher.Invoke(myAction)
                                 End If
                                 Exit Do
                             Else
@@ -2073,6 +2082,7 @@ Public Class ClassWinpCAP
             End If
 
         Loop
+        e.Cancel = True
     End Sub
 
     ''' <summary>
@@ -2105,7 +2115,7 @@ Public Class ClassWinpCAP
         While Not mUpdateBitmap
             System.Threading.Thread.Sleep(100)
         End While
-        Do While mWinpCapBGWorker5.IsBusy
+        Do Until CType(sender, System.ComponentModel.BackgroundWorker).CancellationPending
             If mWinCapReceiveData Then
                 ret = WinpCap.get_data5(abyYUV420)
                 If (ret = 976) Then
@@ -2128,7 +2138,7 @@ Public Class ClassWinpCAP
                                 If HHC_Index = (InputPoints(i).FeedBackSizeY - 1) Then
 
                                     mReceivedImage(5) = i
-                                    UpdateWriteBitmap5()
+                                    InputPoints(i).mWriteableBitmaps.Dispatcher.Invoke(myAction)
                                 End If
                                 Exit Do
                             Else
@@ -2218,6 +2228,7 @@ Public Class ClassWinpCAP
             End If
 
         Loop
+        e.Cancel = True
     End Sub
 
     ''' <summary>

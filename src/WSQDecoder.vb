@@ -130,7 +130,7 @@ Public Module ModuleWSQDecoder
     Structure DecoderMessage
         Dim CameraCount As Integer
         Dim Split As Integer
-        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=256, ArraySubType:=System.Runtime.InteropServices.UnmanagedType.U4)>
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=256, ArraySubType:=System.Runtime.InteropServices.UnmanagedType.I1)>
         Dim IP() As SByte
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=256, ArraySubType:=System.Runtime.InteropServices.UnmanagedType.U4)>
         Dim Port() As Integer
