@@ -762,7 +762,7 @@ Partial Public Class ImageWin
                     For selDecoderNum = 0 To curDecoder.WSQDecoders.Count - 1
                         If curDecoder.WSQDecoders(selDecoderNum).IpAddr = curExternal.InputPoints(selIPCInter).DecoderIPAddr Then
                             ' Channel within the group, 0 to 3, from the 1-based Index, e.g. Index
-                            ' 7 gives 2; CloseDecoderInput receives it plus one.
+                            ' 7 gives 2; CloseDecoderInput receives it as it is.
                             Dim selVideoChannel As Integer = (curExternal.InputPoints(selInputNum).Index - 1) Mod 4
                             Dim selConfig As ModuleWSQDecoder.DecoderChannelConfig
                             selConfig = curDecoder.GetDecoderConfig(selDecoderNum, selVideoChannel)
@@ -771,7 +771,7 @@ Partial Public Class ImageWin
                             ' the decoder search.
                             If selConfig.SplitMode = 1 Then
                                 ' A single picture has only sub-window 0.
-                                curDecoder.CloseDecoderInput(selDecoderNum, selVideoChannel + 1, 0)
+                                curDecoder.CloseDecoderInput(selDecoderNum, selVideoChannel, 0)
                             ElseIf selConfig.SplitMode = 4 Then
                                 ' The tile is split into a 2×2 grid and the cell is picked from
                                 ' the last press; e.g. a 400×300 tile pressed at (250,
@@ -783,7 +783,7 @@ Partial Public Class ImageWin
 
                                 ' Cells are numbered row by row from 0: row × 2 + column.
                                 Dim selSubNum As Integer = (selSubHstSrc_Y) * 2 + selSubWstSCR_X
-                                curDecoder.CloseDecoderInput(selDecoderNum, selVideoChannel + 1, selSubNum)
+                                curDecoder.CloseDecoderInput(selDecoderNum, selVideoChannel, selSubNum)
                             ElseIf selConfig.SplitMode = 9 Then
                                 ' Same mapping on a 3×3 grid; a 600×450 tile pressed at (450, 320)
                                 ' gives column 2, row 2, sub-window 8.
@@ -793,7 +793,7 @@ Partial Public Class ImageWin
                                 Dim selSubHstSrc_Y As Integer = (mouseDownY) \ selSubHstOFFSET_Y
 
                                 Dim selSubNum As Integer = (selSubHstSrc_Y) * 3 + selSubWstSCR_X
-                                curDecoder.CloseDecoderInput(selDecoderNum, selVideoChannel + 1, selSubNum)
+                                curDecoder.CloseDecoderInput(selDecoderNum, selVideoChannel, selSubNum)
                             ElseIf selConfig.SplitMode = 16 Then
                                 ' Same mapping on a 4×4 grid, numbered row × 4 + column, 0 to 15.
                                 Dim selSubWstOFFSET_X As Integer = Me.ActualWidth / 4
@@ -802,7 +802,7 @@ Partial Public Class ImageWin
                                 Dim selSubHstSrc_Y As Integer = (mouseDownY) \ selSubHstOFFSET_Y
 
                                 Dim selSubNum As Integer = (selSubHstSrc_Y) * 4 + selSubWstSCR_X
-                                curDecoder.CloseDecoderInput(selDecoderNum, selVideoChannel + 1, selSubNum)
+                                curDecoder.CloseDecoderInput(selDecoderNum, selVideoChannel, selSubNum)
                             End If
                             ' Only the first decoder with a matching address is used.
                             Exit For
