@@ -37,6 +37,13 @@ Namespace Global.OdinMatrix
             Public Property Rcycle As Boolean
             Public Property MinInput As Integer
             Public Property MaxInput As Integer
+
+            ''' <summary>
+            ''' A separate output with the same values, so a page can edit it apart from the stored one.
+            ''' </summary>
+            Public Function Copy() As OutPut
+                Return DirectCast(MemberwiseClone(), OutPut)
+            End Function
         End Class
 
         ''' <summary>

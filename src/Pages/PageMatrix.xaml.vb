@@ -173,7 +173,7 @@ Public Class PageMatrix2
         curout = New ObservableCollection(Of OutPut)
         For i = 0 To OutputCount.Value - 1
             OutPutNo.Items.Add(i + 1)
-            curout.Add(New OutPut With {.OutType = curMatrixs.curMatrixs(selectindex).MatrixOutput(i).OutType, .OutChannal = curMatrixs.curMatrixs(selectindex).MatrixOutput(i).OutChannal, .Rcycle = curMatrixs.curMatrixs(selectindex).MatrixOutput(i).Rcycle, .MinInput = curMatrixs.curMatrixs(selectindex).MatrixOutput(i).MinInput, .MaxInput = curMatrixs.curMatrixs(selectindex).MatrixOutput(i).MaxInput})
+            curout.Add(curMatrixs.curMatrixs(selectindex).MatrixOutput(i).Copy())
         Next
         CheOutputStart.IsChecked = curMatrixs.curMatrixs(selectindex).MatrixOutputStart
         NumOutputAnd.Value = curMatrixs.curMatrixs(selectindex).MatrixOutputAnd
@@ -259,7 +259,7 @@ Public Class PageMatrix2
             .MatrixInputAnd = InputAndValue.Value
             .MatrixInputRedirect = CheRedirect.IsChecked
             .MatrixInputBit = CheInputBit.IsChecked
-            .MatrixOutput = New ObservableCollection(Of OutPut)(curout.Select(Function(o) New OutPut With {.OutType = o.OutType, .OutChannal = o.OutChannal, .Rcycle = o.Rcycle, .MinInput = o.MinInput, .MaxInput = o.MaxInput}))
+            .MatrixOutput = New ObservableCollection(Of OutPut)(curout.Select(Function(o) o.Copy()))
             .MatrixOutputStart = CheOutputStart.IsChecked
             .MatrixOutputAnd = NumOutputAnd.Value
             .MatrixOutputBit = CheOutputBit.IsChecked
