@@ -131,7 +131,7 @@ Public Class ClassExternal
     Public Event DataSended(ByVal strMessage As String)
 
     ''' <summary>
-    ''' The controller socket in PORT_Intranet mode, Nothing otherwise. PageMain.CallScene sends on it
+    ''' The controller socket in PORT_Intranet mode, Nothing otherwise. PageMain.ProcessBatch sends on it
     ''' directly.
     ''' </summary>
     Public mSocket As Socket
