@@ -1079,8 +1079,8 @@ Public Class ClassWinpCAP
     ''' <summary>
     ''' Copies the decoded RGB rows of input mReceivedImage(0) into its WriteableBitmap. It then
     ''' clears the no-data count so the timer does not paint a lost-signal image, and flags a JPEG
-    ''' snapshot when one is wanted. It must run on the bitmap's thread. Worker 0's camera path
-    ''' calls it through Dispatcher.Invoke; the zone path calls it directly.
+    ''' snapshot when one is wanted. It must run on the bitmap's thread, so worker 0's camera and
+    ''' zone paths both call it through Dispatcher.Invoke.
     ''' </summary>
     Private Sub UpdateWriteBitmap()
         Dim BufferStride As Integer
@@ -1122,7 +1122,7 @@ Public Class ClassWinpCAP
     ''' working directory. The name holds only the date and milliseconds; when a file of that name
     ''' already exists, nothing is written. Errors are swallowed.
     ''' </summary>
-    Public Sub SaveXXX(wtbBmp As System.Windows.Media.Imaging.WriteableBitmap)
+    Public Sub SaveBitmapAsJpeg(wtbBmp As System.Windows.Media.Imaging.WriteableBitmap)
         If Not wtbBmp Is Nothing Then
             Try
                 Dim tempJPEG As System.Windows.Media.Imaging.JpegBitmapEncoder
