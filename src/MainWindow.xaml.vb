@@ -367,7 +367,7 @@ Class MainWindow
                     curExternal.PowerOnOff(PowerOn)
 
                     If PowerOn Then
-                        SystemPowerTick = 20
+                        SystemPowerTick = SYSTEM_POWER_ONTIME
                     End If
                     If curDecoder IsNot Nothing Then
                         If PowerOn = False Then
