@@ -122,10 +122,8 @@ Public Class classPanelGroup
                 Else
                     rowIndex <<= 5
                 End If
-                Dim result As Integer
-                result = StartCode + rowIndex + colIndex
 
-                Return result
+                Return StartCode + rowIndex + colIndex
             Else
                 ' Any Index at or past PanelCount gets 65535. With Col 0, PanelCount is 0, so the
                 ' Mod by zero is never reached.
