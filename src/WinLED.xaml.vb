@@ -28,13 +28,13 @@ Partial Public Class WinLED
                 ListPanelGroup.SelectedIndex = 0
             End If
             mTxtPre.UpdateLayout()
-            Dim dbl As Integer = mTxtPre.ActualWidth + NumMargin.Value * 2
+            Dim canvasWidth As Integer = mTxtPre.ActualWidth + NumMargin.Value * 2
 
-            mCanvas.Width = dbl
+            mCanvas.Width = canvasWidth
             ' Rounds the width up to a multiple of 16, for example 203 → 203 + 16 - 11 = 208.
-            ' dbl is an Integer, so the width is first rounded to a whole pixel.
-            If dbl Mod 16 <> 0 Then
-                mCanvas.Width = dbl + 16 - dbl Mod 16
+            ' canvasWidth is an Integer, so the width is first rounded to a whole pixel.
+            If canvasWidth Mod 16 <> 0 Then
+                mCanvas.Width = canvasWidth + 16 - canvasWidth Mod 16
             End If
 
             SetTxtPrePosH()
@@ -67,8 +67,8 @@ Partial Public Class WinLED
             Dim jj As Integer
             Dim InterLace As Boolean
             Dim ySum As Integer
+            Dim uSum As Integer
             Dim vSum As Integer
-            Dim vRound As Integer
             Dim Count As Integer
 
             ii = 0
@@ -116,13 +116,13 @@ Partial Public Class WinLED
                     ' yuvV one; even rows swap them. Each pixel sends one Y byte and one
                     ' chroma byte.
                     If InterLace Xor jj Mod 2 = 1 Then
-                        vSum = (128 - 0.101 * RGBData(KK + 2) - 0.338 * RGBData(KK + 1) +
+                        uSum = (128 - 0.101 * RGBData(KK + 2) - 0.338 * RGBData(KK + 1) +
                                  0.439 * RGBData(KK))
-                        yuvData(Count) = vSum And &HFF
+                        yuvData(Count) = uSum And &HFF
                     Else
 
-                        vRound = (128 + 0.439 * RGBData(KK + 2) - 0.399 * RGBData(KK + 1) - 0.04 * RGBData(KK))
-                        yuvData(Count) = vRound And &HFF
+                        vSum = (128 + 0.439 * RGBData(KK + 2) - 0.399 * RGBData(KK + 1) - 0.04 * RGBData(KK))
+                        yuvData(Count) = vSum And &HFF
                     End If
 
                     Count += 1
@@ -184,19 +184,18 @@ Partial Public Class WinLED
                 mTxtPre.FontStyle = FontStyles.Normal
             End If
 
-            Dim SydBold As FontFamily = New FontFamily(mFont.FontFamily.Name)
-            mTxtPre.FontFamily = SydBold
+            mTxtPre.FontFamily = New FontFamily(mFont.FontFamily.Name)
 
             mTxtPre.UpdateLayout()
             ' Canvas.Top is 2 in the XAML, so adding 4 leaves 2 pixels above and below the
             ' text.
             mCanvas.Height = mTxtPre.ActualHeight + 4
 
-            Dim dbl As Integer = mTxtPre.ActualWidth + NumMargin.Value * 2
-            mCanvas.Width = dbl
+            Dim canvasWidth As Integer = mTxtPre.ActualWidth + NumMargin.Value * 2
+            mCanvas.Width = canvasWidth
 
-            If dbl Mod 16 <> 0 Then
-                mCanvas.Width = dbl + 16 - dbl Mod 16
+            If canvasWidth Mod 16 <> 0 Then
+                mCanvas.Width = canvasWidth + 16 - canvasWidth Mod 16
             End If
 
             SetTxtPrePosH()
@@ -211,10 +210,10 @@ Partial Public Class WinLED
             mTxtPre.Text = TxtContent.Text
             mTxtPre.UpdateLayout()
             mCanvas.Width = mTxtPre.ActualWidth + NumMargin.Value * 2
-            Dim dbl As Integer = mTxtPre.ActualWidth + NumMargin.Value * 2
-            mCanvas.Width = dbl
-            If dbl Mod 16 <> 0 Then
-                mCanvas.Width = dbl + 16 - dbl Mod 16
+            Dim canvasWidth As Integer = mTxtPre.ActualWidth + NumMargin.Value * 2
+            mCanvas.Width = canvasWidth
+            If canvasWidth Mod 16 <> 0 Then
+                mCanvas.Width = canvasWidth + 16 - canvasWidth Mod 16
             End If
 
             SetTxtPrePosH()
@@ -430,10 +429,10 @@ Partial Public Class WinLED
     ''' Margin edits take effect only here; NumMargin_ValueChanged does nothing.
     ''' </summary>
     Private Sub BtnSetMargin_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles BtnSetMargin.Click
-        Dim dbl As Integer = mTxtPre.ActualWidth + NumMargin.Value * 2
-        mCanvas.Width = dbl
-        If dbl Mod 16 <> 0 Then
-            mCanvas.Width = dbl + 16 - dbl Mod 16
+        Dim canvasWidth As Integer = mTxtPre.ActualWidth + NumMargin.Value * 2
+        mCanvas.Width = canvasWidth
+        If canvasWidth Mod 16 <> 0 Then
+            mCanvas.Width = canvasWidth + 16 - canvasWidth Mod 16
         End If
         SetTxtPrePosH()
     End Sub
