@@ -193,13 +193,13 @@ Public Class ClassDecoder
             ' With no cards configured, the file holds only a zero count and the method returns
             ' False.
             If WSQDecoders.Count = 0 Then
-                mFt.Write(CInt(0))
+                mFt.Write(0)
                 mFt.Close()
                 LoadCompeleted = True
                 Return False
             End If
 
-            mFt.Write(CInt(SightList.Count))
+            mFt.Write(SightList.Count)
             ' Cleared so the second pass can use the same list to skip cards already written.
             SightList.Clear()
             For i As Integer = 0 To CurWindows.WindowList.Count - 1 '将当前使用的解码卡 加入清单，其他不创建
