@@ -298,7 +298,7 @@ Public Class ClassDecoder
         If CurIPCLists Is Nothing Then Return strName
         If CurIPCLists.IPCLists.Count = 0 Then Return strName
         For i As Integer = 0 To CurIPCLists.IPCLists.Count - 1
-            If protocol = 5 Then
+            If protocol = ModuleWSQDecoder.IPC_Type.RTSP Then
                 If CurIPCLists.IPCLists(i).StreamAddr = addr Then
                     strName = CurIPCLists.IPCLists(i).Key
                 ElseIf addr.Contains(",") Then
