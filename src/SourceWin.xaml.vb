@@ -137,7 +137,7 @@ Partial Public Class SourceWin
 
     End Sub
     Public InputIndex As Integer
-    Private Sub SourceWin_Prev(sender As Object, e As DragEventArgs) Handles Me.Drop
+    Private Sub SourceWin_Drop(sender As Object, e As DragEventArgs) Handles Me.Drop
         WriteLog("拖放提前结束")
     End Sub
 

@@ -931,7 +931,7 @@ Private Const BGirdSizeY As Integer = 18
     Public Sub SwitchMatrix(ByVal output() As Integer, ByVal type As Integer)
         Dim matrixType As Integer
         Dim selNode As AdvTreeNode
-        Dim outputIndex As Integer
+        Dim inputNumber As Integer
         ' After the 2-byte header at most 254 output bytes fit. Positions above 255 do not fit a
         ' byte, and CByte throws.
         Dim tem(255) As Byte
@@ -950,9 +950,9 @@ Private Const BGirdSizeY As Integer = 18
 
         countIndex = 2
 
-        outputIndex = tem(1)
-        outputIndex <<= 8
-        outputIndex += tem(0)
+        inputNumber = tem(1)
+        inputNumber <<= 8
+        inputNumber += tem(0)
         For i As Integer = 0 To output.Length - 1
             For j As Integer = 0 To curMatrixs.curMatrixs(curMatrixIndex).MatrixOutput.Count - 1
                 If curMatrixs.curMatrixs(curMatrixIndex).MatrixOutput(j).OutType = type AndAlso curMatrixs.curMatrixs(curMatrixIndex).MatrixOutput(j).OutChannal = output(i) Then
