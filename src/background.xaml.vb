@@ -913,13 +913,13 @@ Private Const BGirdSizeY As Integer = 18
         If (Source Is Nothing) Then
             ' Keeps the preview centred on the pointer. The plain rectangle is used when no
             ' thumbnail Source is set.
-            mFocusRect.SetValue(Canvas.LeftProperty, CDbl((e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusRect.Width / 2))))
-            mFocusRect.SetValue(Canvas.TopProperty, CDbl((e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusRect.Height / 2))))
+            mFocusRect.SetValue(Canvas.LeftProperty, (e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusRect.Width / 2)))
+            mFocusRect.SetValue(Canvas.TopProperty, (e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusRect.Height / 2)))
             Return
         End If
 
-        mFocusImage.SetValue(Canvas.LeftProperty, CDbl((e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusImage.Width / 2))))
-        mFocusImage.SetValue(Canvas.TopProperty, CDbl((e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusImage.Height / 2))))
+        mFocusImage.SetValue(Canvas.LeftProperty, (e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusImage.Width / 2)))
+        mFocusImage.SetValue(Canvas.TopProperty, (e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusImage.Height / 2)))
     End Sub
 
 
@@ -931,7 +931,7 @@ Private Const BGirdSizeY As Integer = 18
     Public Sub SwitchMatrix(ByVal output() As Integer, ByVal type As Integer)
         Dim matrixType As Integer
         Dim selNode As AdvTreeNode
-        Dim outputIndex As Integer
+        Dim inputNumber As Integer
         ' After the 2-byte header at most 254 output bytes fit. Positions above 255 do not fit a
         ' byte, and CByte throws.
         Dim tem(255) As Byte
@@ -950,9 +950,9 @@ Private Const BGirdSizeY As Integer = 18
 
         countIndex = 2
 
-        outputIndex = tem(1)
-        outputIndex <<= 8
-        outputIndex += tem(0)
+        inputNumber = tem(1)
+        inputNumber <<= 8
+        inputNumber += tem(0)
         For i As Integer = 0 To output.Length - 1
             For j As Integer = 0 To curMatrixs.curMatrixs(curMatrixIndex).MatrixOutput.Count - 1
                 If curMatrixs.curMatrixs(curMatrixIndex).MatrixOutput(j).OutType = type AndAlso curMatrixs.curMatrixs(curMatrixIndex).MatrixOutput(j).OutChannal = output(i) Then
@@ -1025,13 +1025,13 @@ Private Const BGirdSizeY As Integer = 18
                     If Source Is Nothing Then
                         mLeft = CDbl(mFocusRect.GetValue(Canvas.LeftProperty))
                         mTop = CDbl(mFocusRect.GetValue(Canvas.TopProperty))
-                        mWidth = CDbl(mFocusRect.Width)
-                        mHeight = CDbl(mFocusRect.Height)
+                        mWidth = mFocusRect.Width
+                        mHeight = mFocusRect.Height
                     Else
                         mLeft = CDbl(mFocusImage.GetValue(Canvas.LeftProperty))
                         mTop = CDbl(mFocusImage.GetValue(Canvas.TopProperty))
-                        mWidth = CDbl(mFocusImage.Width)
-                        mHeight = CDbl(mFocusImage.Height)
+                        mWidth = mFocusImage.Width
+                        mHeight = mFocusImage.Height
                     End If
 
                     ' The end is pulled 4 px inside the canvas so a preview hanging off the right
@@ -2081,12 +2081,12 @@ Private Const BGirdSizeY As Integer = 18
 
 
                     If (Source Is Nothing) Then
-                        mFocusRect.SetValue(Canvas.LeftProperty, CDbl((e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusRect.Width / 2))))
-                        mFocusRect.SetValue(Canvas.TopProperty, CDbl((e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusRect.Height / 2))))
+                        mFocusRect.SetValue(Canvas.LeftProperty, (e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusRect.Width / 2)))
+                        mFocusRect.SetValue(Canvas.TopProperty, (e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusRect.Height / 2)))
                         mFocusRect.Visibility = Visibility.Visible
                     Else
-                        mFocusImage.SetValue(Canvas.LeftProperty, CDbl((e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusImage.Width / 2))))
-                        mFocusImage.SetValue(Canvas.TopProperty, CDbl((e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusImage.Height / 2))))
+                        mFocusImage.SetValue(Canvas.LeftProperty, (e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusImage.Width / 2)))
+                        mFocusImage.SetValue(Canvas.TopProperty, (e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusImage.Height / 2)))
                         mFocusImage.Visibility = Visibility.Visible
                     End If
 
