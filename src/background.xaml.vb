@@ -913,13 +913,13 @@ Private Const BGirdSizeY As Integer = 18
         If (Source Is Nothing) Then
             ' Keeps the preview centred on the pointer. The plain rectangle is used when no
             ' thumbnail Source is set.
-            mFocusRect.SetValue(Canvas.LeftProperty, (e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusRect.Width / 2)))
-            mFocusRect.SetValue(Canvas.TopProperty, (e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusRect.Height / 2)))
+            mFocusRect.SetValue(Canvas.LeftProperty, e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusRect.Width / 2))
+            mFocusRect.SetValue(Canvas.TopProperty, e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusRect.Height / 2))
             Return
         End If
 
-        mFocusImage.SetValue(Canvas.LeftProperty, (e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusImage.Width / 2)))
-        mFocusImage.SetValue(Canvas.TopProperty, (e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusImage.Height / 2)))
+        mFocusImage.SetValue(Canvas.LeftProperty, e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusImage.Width / 2))
+        mFocusImage.SetValue(Canvas.TopProperty, e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusImage.Height / 2))
     End Sub
 
 
@@ -2081,12 +2081,12 @@ Private Const BGirdSizeY As Integer = 18
 
 
                     If (Source Is Nothing) Then
-                        mFocusRect.SetValue(Canvas.LeftProperty, (e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusRect.Width / 2)))
-                        mFocusRect.SetValue(Canvas.TopProperty, (e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusRect.Height / 2)))
+                        mFocusRect.SetValue(Canvas.LeftProperty, e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusRect.Width / 2))
+                        mFocusRect.SetValue(Canvas.TopProperty, e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusRect.Height / 2))
                         mFocusRect.Visibility = Visibility.Visible
                     Else
-                        mFocusImage.SetValue(Canvas.LeftProperty, (e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusImage.Width / 2)))
-                        mFocusImage.SetValue(Canvas.TopProperty, (e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusImage.Height / 2)))
+                        mFocusImage.SetValue(Canvas.LeftProperty, e.GetPosition(DirectCast(sender, IInputElement)).X - (mFocusImage.Width / 2))
+                        mFocusImage.SetValue(Canvas.TopProperty, e.GetPosition(DirectCast(sender, IInputElement)).Y - (mFocusImage.Height / 2))
                         mFocusImage.Visibility = Visibility.Visible
                     End If
 
