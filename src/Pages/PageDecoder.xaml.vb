@@ -30,10 +30,10 @@ Partial Public Class PageDecoder
             For i As Integer = 0 To mXMLNode.ChildNodes.Count - 1
                 Dim mNode = New AdvTreeNode()
                 Dim inode = mNode
-                mNode.Header = (CType(mXMLNode.ChildNodes(i).Attributes("Description").Value, String))
-                inode.Tag = CType(mXMLNode.ChildNodes(i).Attributes("Type").Value, String)
+                mNode.Header = mXMLNode.ChildNodes(i).Attributes("Description").Value
+                inode.Tag = mXMLNode.ChildNodes(i).Attributes("Type").Value
 
-                inode.Name = CType(mXMLNode.ChildNodes(i).Attributes("Name").Value, String)
+                inode.Name = mXMLNode.ChildNodes(i).Attributes("Name").Value
 
                 ParentNode.Items.Add(mNode)
                 FillIPCList( inode, mXMLNode.ChildNodes(i))
@@ -51,10 +51,10 @@ Partial Public Class PageDecoder
                 For i As Integer = 0 To CurIPCLists.IPCRootNode.ChildNodes.Count - 1
                     Dim mNode = New AdvTreeNode()
                     Dim inode = mNode
-                    mNode.Header = (CType(CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Description").Value, String))
-                    inode.Tag = CType(CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Type").Value, String)
+                    mNode.Header = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Description").Value
+                    inode.Tag = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Type").Value
 
-                    inode.Name = CType(CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Name").Value, String)
+                    inode.Name = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Name").Value
 
                     AdvTreeIPC.Items.Add(mNode)
                     FillIPCList(inode, CurIPCLists.IPCRootNode.ChildNodes(i))
