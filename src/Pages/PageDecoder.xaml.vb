@@ -29,14 +29,13 @@ Partial Public Class PageDecoder
         If (mXMLNode.HasChildNodes) Then
             For i As Integer = 0 To mXMLNode.ChildNodes.Count - 1
                 Dim mNode = New AdvTreeNode()
-                Dim inode = mNode
                 mNode.Header = mXMLNode.ChildNodes(i).Attributes("Description").Value
-                inode.Tag = mXMLNode.ChildNodes(i).Attributes("Type").Value
+                mNode.Tag = mXMLNode.ChildNodes(i).Attributes("Type").Value
 
-                inode.Name = mXMLNode.ChildNodes(i).Attributes("Name").Value
+                mNode.Name = mXMLNode.ChildNodes(i).Attributes("Name").Value
 
                 ParentNode.Items.Add(mNode)
-                FillIPCList( inode, mXMLNode.ChildNodes(i))
+                FillIPCList( mNode, mXMLNode.ChildNodes(i))
             Next
         End If
     End Sub
@@ -50,14 +49,13 @@ Partial Public Class PageDecoder
             If (CurIPCLists.IPCRootNode IsNot Nothing)
                 For i As Integer = 0 To CurIPCLists.IPCRootNode.ChildNodes.Count - 1
                     Dim mNode = New AdvTreeNode()
-                    Dim inode = mNode
                     mNode.Header = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Description").Value
-                    inode.Tag = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Type").Value
+                    mNode.Tag = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Type").Value
 
-                    inode.Name = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Name").Value
+                    mNode.Name = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Name").Value
 
                     AdvTreeIPC.Items.Add(mNode)
-                    FillIPCList(inode, CurIPCLists.IPCRootNode.ChildNodes(i))
+                    FillIPCList(mNode, CurIPCLists.IPCRootNode.ChildNodes(i))
                 Next
             End If
         End If
