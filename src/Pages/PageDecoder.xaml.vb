@@ -355,14 +355,14 @@ Partial Public Class PageDecoder
 
 
         mInputDlg.ShowDialog()
-        Dim sUser = Trim(mInputDlg.Text)
+        Dim sPassword = Trim(mInputDlg.Text)
         ' Blank or all-space input leaves the selected cameras unchanged.
-        If  (sUser <> "") then
+        If  (sPassword <> "") then
             Dim iStart = AdvGridIPC.IndexFromItem(AdvGridIPC.SelectedItems.First)
             Dim iStop = AdvGridIPC.IndexFromItem(AdvGridIPC.SelectedItems.Last)
             For k As Integer = iStart  To iStop
                 If (k < CurIPCLists.IPCLists.Count) Then
-                    CurIPCLists.IPCLists.Item(k).UserPassword = sUser
+                    CurIPCLists.IPCLists.Item(k).UserPassword = sPassword
                 End If
             Next
             BindingOperations.ClearBinding(Me.AdvGridIPC, DevComponents.WPF.Controls.AdvTabularControl.ItemsSourceProperty)
