@@ -95,15 +95,15 @@ Class PagePoints
     ''' Gives output points their PanelIDs in group, row, column order.
     ''' </summary>
     Private Sub RefreshOutputPoints()
-        Dim iPanelX, iPanelY, index, iReal, iPanelID As Integer
+        Dim iPanelX, iPanelY, index, iGroup, iPanelID As Integer
 
         index = 0
-        For iReal = 0 To CurPanelGroup.PanelGroup.Count - 1
-            For iPanelY = 0 To CurPanelGroup.PanelGroup(iReal).Row - 1
-                For iPanelX = 0 To CurPanelGroup.PanelGroup(iReal).Col - 1
-                    iPanelID = CurPanelGroup.PanelGroup(iReal).StartCode
+        For iGroup = 0 To CurPanelGroup.PanelGroup.Count - 1
+            For iPanelY = 0 To CurPanelGroup.PanelGroup(iGroup).Row - 1
+                For iPanelX = 0 To CurPanelGroup.PanelGroup(iGroup).Col - 1
+                    iPanelID = CurPanelGroup.PanelGroup(iGroup).StartCode
 
-                    If CurPanelGroup.PanelGroup(iReal).HorAddress4 Then
+                    If CurPanelGroup.PanelGroup(iGroup).HorAddress4 Then
                         ' With StartCode 0, row 2, column 3: 4-bit mode gives 0 + 32 + 3 = 35,
                         ' otherwise 0 + 64 + 3 = 67. Columns past 15 (or 31) wrap, e.g. column 17
                         ' adds 1 in 4-bit mode.
@@ -127,19 +127,19 @@ Class PagePoints
     End Sub
 
     ''' <summary>
-    ''' Bubble sort by Index, ascending. It stops early after a pass with no swap, since finished is
+    ''' Bubble sort by Index, ascending. It stops early after a pass with no swap, since swapped is
     ''' set only when a swap happens.
     ''' </summary>
     Private Sub SortInputPointsByInput()
 
         Dim i, j As Integer
         Dim iInput As ClassInputPoint
-        Dim finished As Boolean = False
+        Dim swapped As Boolean = False
 
         If curExternal.InputPoints.Count > 0 Then
 
             For i = 0 To curExternal.InputPoints.Count - 1
-                finished = False
+                swapped = False
                 j = 0
 
                 For j = 0 To curExternal.InputPoints.Count - 1
@@ -148,11 +148,11 @@ Class PagePoints
                         iInput = curExternal.InputPoints(j)
                         curExternal.InputPoints(j) = curExternal.InputPoints(j + 1)
                         curExternal.InputPoints(j + 1) = iInput
-                        finished = True
+                        swapped = True
                     End If
                 Next
 
-                If finished = False Then Exit For
+                If swapped = False Then Exit For
 
             Next
         End If
