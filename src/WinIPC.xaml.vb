@@ -15,7 +15,7 @@ Partial Public Class WinIPC
 
     Private Sub BtnAdd_Click(sender As Object, e As RoutedEventArgs) Handles BtnAdd.Click
         Dim count As Integer
-        Dim port As Integer
+        Dim i As Integer
         Dim ip As Integer
         Dim pos As Integer
         Dim head As String
@@ -31,7 +31,7 @@ Partial Public Class WinIPC
         If Not Integer.TryParse(Mid(head, pos + 1), ip) Then Exit Sub
         head = Mid(head, 1, pos)
 
-        For port = 0 To count - 1
+        For i = 0 To count - 1
             unitnode = New ClassIPCNode
             unitnode.Port = CInt(NumPort.Value)
             unitnode.UserName = TxtIPName.Text
@@ -47,11 +47,11 @@ Partial Public Class WinIPC
             End If
             unitnode.XPos = 0.0
             unitnode.YPos = 0.0
-            If ip + port < 256 Then
+            If ip + i < 256 Then
                 ' Pause so each key taken from the clock differs from the one before.
                 System.Threading.Thread.Sleep(1)
                 unitnode.Key = "T" & Now.ToFileTime.ToString
-                unitnode.IPAddr = head & (ip + port).ToString
+                unitnode.IPAddr = head & (ip + i).ToString
 
                 unitnode.Name = "IP_" & unitnode.IPAddr
 
@@ -66,7 +66,7 @@ Partial Public Class WinIPC
                 If count = 1 Then unitnode.Name = TxtName.Text
                 CurIPCLists.IPCLists.Add(unitnode)
             End If
-        Next port
+        Next i
 
         Me.Close()
 
