@@ -146,11 +146,11 @@ Public Class WinPanelImage
                     yuvData(Count) = ySum And &HFF
                     Count += 1
                     If InterLace Xor jj Mod 2 = 1 Then
-                        Dim vSum As Integer = (128 - 0.101 * RGBData(KK + 2) - 0.338 * RGBData(KK + 1) + 0.439 * RGBData(KK))
-                        yuvData(Count) = vSum And &HFF
+                        Dim uSum As Integer = (128 - 0.101 * RGBData(KK + 2) - 0.338 * RGBData(KK + 1) + 0.439 * RGBData(KK))
+                        yuvData(Count) = uSum And &HFF
                     Else
-                        Dim vRound As Integer = (128 + 0.439 * RGBData(KK + 2) - 0.339 * RGBData(KK + 1) - 0.04 * RGBData(KK))
-                        yuvData(Count) = vRound And &HFF
+                        Dim vSum As Integer = (128 + 0.439 * RGBData(KK + 2) - 0.339 * RGBData(KK + 1) - 0.04 * RGBData(KK))
+                        yuvData(Count) = vSum And &HFF
                     End If
                     Count += 1
                     jj += 1
