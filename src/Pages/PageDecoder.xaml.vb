@@ -29,14 +29,13 @@ Partial Public Class PageDecoder
         If (mXMLNode.HasChildNodes) Then
             For i As Integer = 0 To mXMLNode.ChildNodes.Count - 1
                 Dim mNode = New AdvTreeNode()
-                Dim inode = mNode
-                mNode.Header = (CType(mXMLNode.ChildNodes(i).Attributes("Description").Value, String))
-                inode.Tag = CType(mXMLNode.ChildNodes(i).Attributes("Type").Value, String)
+                mNode.Header = mXMLNode.ChildNodes(i).Attributes("Description").Value
+                mNode.Tag = mXMLNode.ChildNodes(i).Attributes("Type").Value
 
-                inode.Name = CType(mXMLNode.ChildNodes(i).Attributes("Name").Value, String)
+                mNode.Name = mXMLNode.ChildNodes(i).Attributes("Name").Value
 
                 ParentNode.Items.Add(mNode)
-                FillIPCList( inode, mXMLNode.ChildNodes(i))
+                FillIPCList( mNode, mXMLNode.ChildNodes(i))
             Next
         End If
     End Sub
@@ -50,14 +49,13 @@ Partial Public Class PageDecoder
             If (CurIPCLists.IPCRootNode IsNot Nothing)
                 For i As Integer = 0 To CurIPCLists.IPCRootNode.ChildNodes.Count - 1
                     Dim mNode = New AdvTreeNode()
-                    Dim inode = mNode
-                    mNode.Header = (CType(CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Description").Value, String))
-                    inode.Tag = CType(CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Type").Value, String)
+                    mNode.Header = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Description").Value
+                    mNode.Tag = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Type").Value
 
-                    inode.Name = CType(CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Name").Value, String)
+                    mNode.Name = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Name").Value
 
                     AdvTreeIPC.Items.Add(mNode)
-                    FillIPCList(inode, CurIPCLists.IPCRootNode.ChildNodes(i))
+                    FillIPCList(mNode, CurIPCLists.IPCRootNode.ChildNodes(i))
                 Next
             End If
         End If
@@ -357,14 +355,14 @@ Partial Public Class PageDecoder
 
 
         mInputDlg.ShowDialog()
-        Dim sUser = Trim(mInputDlg.Text)
+        Dim sPassword = Trim(mInputDlg.Text)
         ' Blank or all-space input leaves the selected cameras unchanged.
-        If  (sUser <> "") then
+        If  (sPassword <> "") then
             Dim iStart = AdvGridIPC.IndexFromItem(AdvGridIPC.SelectedItems.First)
             Dim iStop = AdvGridIPC.IndexFromItem(AdvGridIPC.SelectedItems.Last)
             For k As Integer = iStart  To iStop
                 If (k < CurIPCLists.IPCLists.Count) Then
-                    CurIPCLists.IPCLists.Item(k).UserPassword = sUser
+                    CurIPCLists.IPCLists.Item(k).UserPassword = sPassword
                 End If
             Next
             BindingOperations.ClearBinding(Me.AdvGridIPC, DevComponents.WPF.Controls.AdvTabularControl.ItemsSourceProperty)
