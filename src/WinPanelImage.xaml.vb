@@ -149,7 +149,7 @@ Public Class WinPanelImage
                         Dim uSum As Integer = (128 - 0.101 * RGBData(KK + 2) - 0.338 * RGBData(KK + 1) + 0.439 * RGBData(KK))
                         yuvData(Count) = uSum And &HFF
                     Else
-                        Dim vSum As Integer = (128 + 0.439 * RGBData(KK + 2) - 0.339 * RGBData(KK + 1) - 0.04 * RGBData(KK))
+                        Dim vSum As Integer = (128 + 0.439 * RGBData(KK + 2) - 0.399 * RGBData(KK + 1) - 0.04 * RGBData(KK))
                         yuvData(Count) = vSum And &HFF
                     End If
                     Count += 1
