@@ -22,7 +22,7 @@ Class PagePoints
     Dim mDecodeTypeCheck As Boolean = False
 
     Dim mIpCardAddrCheck As Boolean = False
-    Dim mStartInputTick As Integer = 0
+    Dim mInputIndex As Integer = 0
 
 
     ''' <summary>
@@ -75,7 +75,7 @@ Class PagePoints
         mIpCardAddrCheck = False
         curExternal.ExternalBusy = True
         curExternal.DataReceived = False
-        mStartInputTick = 0
+        mInputIndex = 0
         mDispatchTimer.Start()
 
         ' Re-enabled only when detection ends: offline, timeout, or the final device-type stage.
@@ -257,22 +257,22 @@ Class PagePoints
                 AdvGridOutputPoint.SetBinding(DevComponents.WPF.Controls.AdvTabularControl.ItemsSourceProperty, mOutBinding)
 
                 curExternal.ExternalExist = True
-                mStartInputTick = 0
+                mInputIndex = 0
                 ' Finds the first IP_CAMERA4 point and asks for its card's address. If there is
                 ' none, detection goes straight to the device type.
-                While mStartInputTick < curExternal.InputPoints.Count
-                    If curExternal.InputPoints(mStartInputTick).Type = ClassInputPoint.InputPortType.IP_CAMERA4 Then
+                While mInputIndex < curExternal.InputPoints.Count
+                    If curExternal.InputPoints(mInputIndex).Type = ClassInputPoint.InputPortType.IP_CAMERA4 Then
 
                         curExternal.DataReceived = False
                         ' Integer division: Index 8 gives card 2.
-                        curExternal.GetIPCardIPAddr(curExternal.InputPoints(mStartInputTick).Index \ 4)
+                        curExternal.GetIPCardIPAddr(curExternal.InputPoints(mInputIndex).Index \ 4)
                         mCheckTick = 0
                         mIpCardAddrCheck = True
                         ' Jumps past the rest of this card's input points, four per card.
-                        mStartInputTick = mStartInputTick + 4
+                        mInputIndex = mInputIndex + 4
                         Exit Sub
                     End If
-                    mStartInputTick = mStartInputTick + 1
+                    mInputIndex = mInputIndex + 1
                 End While
 
                 mExternalTypeCheck = True
@@ -281,19 +281,19 @@ Class PagePoints
                 mCheckTick = 0
             ElseIf mIpCardAddrCheck Then
                 ' Carries on from where the last address request stopped and sends the next one.
-                While mStartInputTick < curExternal.InputPoints.Count
-                    If mStartInputTick < curExternal.InputPoints.Count Then
-                        If curExternal.InputPoints(mStartInputTick).Type = ClassInputPoint.InputPortType.IP_CAMERA4 Then
+                While mInputIndex < curExternal.InputPoints.Count
+                    If mInputIndex < curExternal.InputPoints.Count Then
+                        If curExternal.InputPoints(mInputIndex).Type = ClassInputPoint.InputPortType.IP_CAMERA4 Then
                             curExternal.DataReceived = False
-                            curExternal.GetIPCardIPAddr(curExternal.InputPoints(mStartInputTick).Index \ 4)
+                            curExternal.GetIPCardIPAddr(curExternal.InputPoints(mInputIndex).Index \ 4)
                             mCheckTick = 0
-                            mStartInputTick = mStartInputTick + 4
+                            mInputIndex = mInputIndex + 4
                             Exit Sub
                         End If
-                        mStartInputTick = mStartInputTick + 1
+                        mInputIndex = mInputIndex + 1
                     End If
                 End While
-                If mStartInputTick >= curExternal.InputPoints.Count Then
+                If mInputIndex >= curExternal.InputPoints.Count Then
 
                     mIpCardAddrCheck = False
                     mExternalTypeCheck = True

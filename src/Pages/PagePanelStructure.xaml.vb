@@ -84,8 +84,8 @@ Public Class PagePanelStructure
     End Sub
 
     Private Sub PagePanelStructure_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
-        Dim varMin As Integer = 1
-        Dim varMax As Integer = 1
+        Dim varCol As Integer = 1
+        Dim varRow As Integer = 1
         Dim CurCode As Integer
 
         For i As Integer = 0 To CurPanelGroup.PanelGroup.Count - 1
@@ -93,9 +93,9 @@ Public Class PagePanelStructure
                 ' The start code packs the row into the high bits and the column into the low 5
                 ' (or 4) bits. For example, row 1, column 1 in 4-bit mode gives (1 << 4) + 1 =
                 ' &H11.
-                CurCode = (varMax << 5) + varMin
+                CurCode = (varRow << 5) + varCol
             Else
-                CurCode = (varMax << 4) + varMin
+                CurCode = (varRow << 4) + varCol
             End If
             CurPanelGroup.PanelGroup(i).StartCode = CurCode
             If mChe5Addr.IsChecked Then
@@ -103,14 +103,14 @@ Public Class PagePanelStructure
                 ' 31 does the row move down by this group's Row and the column reset to 1. For
                 ' example, a start of column 11 plus 8 columns gives 19, which is past 15 in 4-bit
                 ' mode.
-                varMin = (CurCode And &H1F) + CurPanelGroup.PanelGroup(i).Col
-                If varMin > 31 Then
-                    varMax = (CurCode >> 5) + CurPanelGroup.PanelGroup(i).Row
+                varCol = (CurCode And &H1F) + CurPanelGroup.PanelGroup(i).Col
+                If varCol > 31 Then
+                    varRow = (CurCode >> 5) + CurPanelGroup.PanelGroup(i).Row
                     ' Rows must stay below 8 in 5-bit mode and below 16 in 4-bit mode. Otherwise a
                     ' warning is shown and the loop stops, so later groups keep the start codes
                     ' they already had.
-                    If varMax < 8 Then
-                        varMin = 1
+                    If varRow < 8 Then
+                        varCol = 1
                     Else
                         If classServer.LanguageChiness Then
                             ShowMetroDlg("信息", "超过最大屏幕，请和您的供应商联系", "确定", Nothing)
@@ -121,11 +121,11 @@ Public Class PagePanelStructure
                     End If
                 End If
             Else
-                varMin = (CurCode And &HF) + CurPanelGroup.PanelGroup(i).Col
-                If varMin > 15 Then
-                    varMax = (CurCode >> 4) + CurPanelGroup.PanelGroup(i).Row
-                    If varMax < 16 Then
-                        varMin = 1
+                varCol = (CurCode And &HF) + CurPanelGroup.PanelGroup(i).Col
+                If varCol > 15 Then
+                    varRow = (CurCode >> 4) + CurPanelGroup.PanelGroup(i).Row
+                    If varRow < 16 Then
+                        varCol = 1
                     Else
                         If classServer.LanguageChiness Then
                             ShowMetroDlg("信息", "超过最大屏幕，请和您的供应商联系", "确定", Nothing)
