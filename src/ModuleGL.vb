@@ -910,7 +910,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = &H14
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_GET_SCENELIST
         SendTCPData(7) = 1
         SendTCPData(8) = 1
         SendTCPData(9) = 0
@@ -953,7 +953,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = &H15
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_GET_SCENEWIN
         Dim strAppPath As String = System.Environment.CurrentDirectory
         Dim SceneFilePath As String = "\Scene\"
         Dim strFileName As String = strAppPath & SceneFilePath & (ScenoNo + 10000).ToString & ".bin"
@@ -972,10 +972,10 @@ Module ModuleGL
                 lenthFile = binReader.ReadInt32
                 SendTCPData(8) = 0
                 SendTCPData(9) = lenthFile
-                If SendTCPData(9) Mod 5 = 0 Then
-                    SendTCPData(7) = SendTCPData(9) \ 5
+                If SendTCPData(9) Mod MAX_WIN_PER_PACKAGE = 0 Then
+                    SendTCPData(7) = SendTCPData(9) \ MAX_WIN_PER_PACKAGE
                 Else
-                    SendTCPData(7) = SendTCPData(9) \ 5 + 1
+                    SendTCPData(7) = SendTCPData(9) \ MAX_WIN_PER_PACKAGE + 1
                 End If
                 SendTCPData(10) = ScenoNo
                 SendTCPData(11) = 1
@@ -1016,7 +1016,7 @@ Module ModuleGL
                         Next
                         FillNum = FillWindowBuffer(SendTCPData, itemSend, mWin)
                         itemSend += FillNum
-                        If (itemData + 1) Mod 5 = 0 Then
+                        If (itemData + 1) Mod MAX_WIN_PER_PACKAGE = 0 Then
                             FillNum = itemSend + 1                  'Decoder Feedback Number,0
                             SendTCPData(itemSend) = 0
                             SendTCPData(4) = FillNum And &HFF
@@ -1074,7 +1074,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = &H50
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_SCENE_ADD
         SendTCPData(7) = mCurScene.SceneNo And &HFF
         Dim mByte() As Byte = System.Text.Encoding.UTF8.GetBytes(mCurScene.Name)
         Dim itemData As Integer
@@ -1095,7 +1095,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = &H51
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_SCENE_DEL
         SendTCPData(7) = mSceneNo And &HFF
         SendTCPData(4) = 9
         SendTCPData(5) = 0
@@ -1108,7 +1108,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = &H53
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_SCENE_RUN
         SendTCPData(7) = mSceneNo And &HFF
         SendTCPData(4) = 9
         SendTCPData(5) = 0
@@ -1120,7 +1120,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = 82
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_SCENE_RENAME
         SendTCPData(7) = mSceneNo And &HFF
         SendTCPData(8) = 0
 
@@ -1302,7 +1302,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = 64
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_WINDOW_ADD
         itempara = 7
         FillNum = FillWindowBuffer(SendTCPData, itempara, CurWin)
         itempara += FillNum
@@ -1377,7 +1377,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = 65
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_WINDOW_MOVE
         SendTCPData(7) = CurWin.WinID And &HFF
         SendTCPData(8) = CurWin.WinID >> 8
         SendTCPData(9) = CurWin.UserZIndex And &HFF
@@ -1456,7 +1456,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = 66
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_WINDOW_DEL
         SendTCPData(7) = WinID And &HFF
         SendTCPData(8) = WinID >> 8
         SendTCPData(9) = 0
