@@ -763,20 +763,20 @@ Module ModuleGL
         If CurWin.Index < curExternal.InputPoints.Count Then
             If curExternal.InputPoints(CurWin.Index).Type = ClassInputPoint.InputPortType.IP_CAMERA4 Then
                 itemCamera = CurWin.Input \ 4 + 1
-                itemDecoder = CurWin.Index Mod 4
+                itemSplit = CurWin.Index Mod 4
                 bFound = False
-                For itemSplit = 0 To curDecoder.WSQDecoders.Count - 1
-                    If curDecoder.WSQDecoders(itemSplit).Position = itemCamera Then
-                        mSplitMode = curDecoder.WSQDecoders(itemSplit).SplitMode(itemDecoder)
+                For itemDecoder = 0 To curDecoder.WSQDecoders.Count - 1
+                    If curDecoder.WSQDecoders(itemDecoder).Position = itemCamera Then
+                        mSplitMode = curDecoder.WSQDecoders(itemDecoder).SplitMode(itemSplit)
                         Buff(itemInput) = mSplitMode
                         itemInput += 1
                         For itemSource = 0 To mSplitMode - 1
                             Dim BytesSend As Byte()
                             Dim itemByte As Integer
-                            Select Case itemDecoder
+                            Select Case itemSplit
                                 Case 0
-                                    If curDecoder.WSQDecoders(itemSplit).Port1CameraSource(itemSource) <> "" Then
-                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemSplit).Port1CameraSource(itemSource))
+                                    If curDecoder.WSQDecoders(itemDecoder).Port1CameraSource(itemSource) <> "" Then
+                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemDecoder).Port1CameraSource(itemSource))
                                         For itemByte = 0 To BytesSend.Length - 1
                                             If BytesSend(itemByte) > 0 Then
                                                 SendTCPData(itemInput) = BytesSend(itemByte)
@@ -787,8 +787,8 @@ Module ModuleGL
                                     SendTCPData(itemInput) = 0
                                     itemInput += 1
                                 Case 1
-                                    If curDecoder.WSQDecoders(itemSplit).Port2CameraSource(itemSource) <> "" Then
-                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemSplit).Port2CameraSource(itemSource))
+                                    If curDecoder.WSQDecoders(itemDecoder).Port2CameraSource(itemSource) <> "" Then
+                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemDecoder).Port2CameraSource(itemSource))
                                         For itemByte = 0 To BytesSend.Length - 1
                                             If BytesSend(itemByte) > 0 Then
                                                 SendTCPData(itemInput) = BytesSend(itemByte)
@@ -799,8 +799,8 @@ Module ModuleGL
                                     SendTCPData(itemInput) = 0
                                     itemInput += 1
                                 Case 2
-                                    If curDecoder.WSQDecoders(itemSplit).Port3CameraSource(itemSource) <> "" Then
-                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemSplit).Port3CameraSource(itemSource))
+                                    If curDecoder.WSQDecoders(itemDecoder).Port3CameraSource(itemSource) <> "" Then
+                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemDecoder).Port3CameraSource(itemSource))
                                         For itemByte = 0 To BytesSend.Length - 1
                                             If BytesSend(itemByte) > 0 Then
                                                 SendTCPData(itemInput) = BytesSend(itemByte)
@@ -811,8 +811,8 @@ Module ModuleGL
                                     SendTCPData(itemInput) = 0
                                     itemInput += 1
                                 Case 3
-                                    If curDecoder.WSQDecoders(itemSplit).Port4CameraSource(itemSource) <> "" Then
-                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemSplit).Port4CameraSource(itemSource))
+                                    If curDecoder.WSQDecoders(itemDecoder).Port4CameraSource(itemSource) <> "" Then
+                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemDecoder).Port4CameraSource(itemSource))
                                         For itemByte = 0 To BytesSend.Length - 1
                                             If BytesSend(itemByte) > 0 Then
                                                 SendTCPData(itemInput) = BytesSend(itemByte)
@@ -1609,53 +1609,53 @@ Module ModuleGL
             Dim itemBuf As Integer
             Dim SendArray(1024) As Byte
             Dim itemSend As Integer
-            Dim SendCmds As Integer
+            Dim PackLength As Integer
             Dim itemPack As Integer
-            Dim strLength As String
+            Dim strLog As String
             Dim itemData As Integer
-            strLength = "Client:"
+            strLog = "Client:"
             itemPack = 0
 
             Do While itemPack < Length
                 If itemPack + 5 >= mParas.Length Then
                     Return
                 End If
-                SendCmds = mParas(itemPack + 5)
-                SendCmds = SendCmds << 8
-                SendCmds = SendCmds + mParas(itemPack + 4)
-                If SendCmds > Length Then
+                PackLength = mParas(itemPack + 5)
+                PackLength = PackLength << 8
+                PackLength = PackLength + mParas(itemPack + 4)
+                If PackLength > Length Then
                     Return
                 End If
-                If SendCmds > ReceiveBuf.Length OrElse itemPack + SendCmds > mParas.Length Then
+                If PackLength > ReceiveBuf.Length OrElse itemPack + PackLength > mParas.Length Then
                     Return
                 End If
-                If (SendCmds = 0) Then
+                If (PackLength = 0) Then
                     Return
                 End If
-                For itemBuf = 0 To SendCmds - 1
+                For itemBuf = 0 To PackLength - 1
                     ReceiveBuf(itemBuf) = mParas(itemPack + itemBuf)
                     If ReceiveBuf(itemBuf) < &H10 Then
-                        strLength &= "0" & Hex(ReceiveBuf(itemBuf)) & " "
+                        strLog &= "0" & Hex(ReceiveBuf(itemBuf)) & " "
                     Else
-                        strLength &= Hex(ReceiveBuf(itemBuf)) & " "
+                        strLog &= Hex(ReceiveBuf(itemBuf)) & " "
                     End If
                 Next
-                strMg = strLength
+                strMg = strLog
                 mListMessage.Dispatcher.Invoke(New Action(AddressOf AddListMessage))
-                itemPack += SendCmds
+                itemPack += PackLength
                 If ReceiveBuf(0) = Asc("O") And ReceiveBuf(1) = Asc("d") And ReceiveBuf(2) = Asc("i") And ReceiveBuf(3) = Asc("n") Then
-                    SendCmds = ReceiveBuf(5)
-                    SendCmds = SendCmds << 8
-                    SendCmds = SendCmds + ReceiveBuf(4)
-                    If SendCmds <> itemBuf Then
+                    PackLength = ReceiveBuf(5)
+                    PackLength = PackLength << 8
+                    PackLength = PackLength + ReceiveBuf(4)
+                    If PackLength <> itemBuf Then
                         Continue Do
                     End If
                     Select Case CType(ReceiveBuf(6), ENUM_RALNEBEX_CS_CMDS)
                         Case ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_DIRECT_CMD
-                            For itemData = 0 To SendCmds - 9
+                            For itemData = 0 To PackLength - 9
                                 SendArray(itemData) = ReceiveBuf((7 + itemData))
                             Next
-                            If curExternal.SendBytesByPass(SendArray, SendCmds - 8) Then
+                            If curExternal.SendBytesByPass(SendArray, PackLength - 8) Then
                             Else
                             End If
                         Case ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_GET_INPUT
