@@ -475,9 +475,7 @@ Public Module ModuleWSQDecoder
         ''' as -1.
         ''' </summary>
         Public Function WSQLogout(ByVal UserID As Integer) As Integer
-            Dim result As Integer
-            result = WSQ_Logout(UserID)
-            Return result
+            Return WSQ_Logout(UserID)
         End Function
 
         Public Sub WSQClean()
@@ -489,9 +487,7 @@ Public Module ModuleWSQDecoder
         ''' OverflowException.
         ''' </summary>
         Public Function WSQGetNetPara(ByVal UserID As Integer) As Integer
-            Dim result As Integer
-            result = WSQ_GetNetPara(UserID)
-            Return result
+            Return WSQ_GetNetPara(UserID)
         End Function
 
         ''' <summary>
