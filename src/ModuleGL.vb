@@ -763,20 +763,20 @@ Module ModuleGL
         If CurWin.Index < curExternal.InputPoints.Count Then
             If curExternal.InputPoints(CurWin.Index).Type = ClassInputPoint.InputPortType.IP_CAMERA4 Then
                 itemCamera = CurWin.Input \ 4 + 1
-                itemDecoder = CurWin.Index Mod 4
+                itemSplit = CurWin.Index Mod 4
                 bFound = False
-                For itemSplit = 0 To curDecoder.WSQDecoders.Count - 1
-                    If curDecoder.WSQDecoders(itemSplit).Position = itemCamera Then
-                        mSplitMode = curDecoder.WSQDecoders(itemSplit).SplitMode(itemDecoder)
+                For itemDecoder = 0 To curDecoder.WSQDecoders.Count - 1
+                    If curDecoder.WSQDecoders(itemDecoder).Position = itemCamera Then
+                        mSplitMode = curDecoder.WSQDecoders(itemDecoder).SplitMode(itemSplit)
                         Buff(itemInput) = mSplitMode
                         itemInput += 1
                         For itemSource = 0 To mSplitMode - 1
                             Dim BytesSend As Byte()
                             Dim itemByte As Integer
-                            Select Case itemDecoder
+                            Select Case itemSplit
                                 Case 0
-                                    If curDecoder.WSQDecoders(itemSplit).Port1CameraSource(itemSource) <> "" Then
-                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemSplit).Port1CameraSource(itemSource))
+                                    If curDecoder.WSQDecoders(itemDecoder).Port1CameraSource(itemSource) <> "" Then
+                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemDecoder).Port1CameraSource(itemSource))
                                         For itemByte = 0 To BytesSend.Length - 1
                                             If BytesSend(itemByte) > 0 Then
                                                 SendTCPData(itemInput) = BytesSend(itemByte)
@@ -787,8 +787,8 @@ Module ModuleGL
                                     SendTCPData(itemInput) = 0
                                     itemInput += 1
                                 Case 1
-                                    If curDecoder.WSQDecoders(itemSplit).Port2CameraSource(itemSource) <> "" Then
-                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemSplit).Port2CameraSource(itemSource))
+                                    If curDecoder.WSQDecoders(itemDecoder).Port2CameraSource(itemSource) <> "" Then
+                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemDecoder).Port2CameraSource(itemSource))
                                         For itemByte = 0 To BytesSend.Length - 1
                                             If BytesSend(itemByte) > 0 Then
                                                 SendTCPData(itemInput) = BytesSend(itemByte)
@@ -799,8 +799,8 @@ Module ModuleGL
                                     SendTCPData(itemInput) = 0
                                     itemInput += 1
                                 Case 2
-                                    If curDecoder.WSQDecoders(itemSplit).Port3CameraSource(itemSource) <> "" Then
-                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemSplit).Port3CameraSource(itemSource))
+                                    If curDecoder.WSQDecoders(itemDecoder).Port3CameraSource(itemSource) <> "" Then
+                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemDecoder).Port3CameraSource(itemSource))
                                         For itemByte = 0 To BytesSend.Length - 1
                                             If BytesSend(itemByte) > 0 Then
                                                 SendTCPData(itemInput) = BytesSend(itemByte)
@@ -811,8 +811,8 @@ Module ModuleGL
                                     SendTCPData(itemInput) = 0
                                     itemInput += 1
                                 Case 3
-                                    If curDecoder.WSQDecoders(itemSplit).Port4CameraSource(itemSource) <> "" Then
-                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemSplit).Port4CameraSource(itemSource))
+                                    If curDecoder.WSQDecoders(itemDecoder).Port4CameraSource(itemSource) <> "" Then
+                                        BytesSend = System.Text.Encoding.UTF8.GetBytes(curDecoder.WSQDecoders(itemDecoder).Port4CameraSource(itemSource))
                                         For itemByte = 0 To BytesSend.Length - 1
                                             If BytesSend(itemByte) > 0 Then
                                                 SendTCPData(itemInput) = BytesSend(itemByte)
@@ -910,7 +910,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = &H14
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_GET_SCENELIST
         SendTCPData(7) = 1
         SendTCPData(8) = 1
         SendTCPData(9) = 0
@@ -953,7 +953,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = &H15
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_GET_SCENEWIN
         Dim strAppPath As String = System.Environment.CurrentDirectory
         Dim SceneFilePath As String = "\Scene\"
         Dim strFileName As String = strAppPath & SceneFilePath & (ScenoNo + 10000).ToString & ".bin"
@@ -972,10 +972,10 @@ Module ModuleGL
                 lenthFile = binReader.ReadInt32
                 SendTCPData(8) = 0
                 SendTCPData(9) = lenthFile
-                If SendTCPData(9) Mod 5 = 0 Then
-                    SendTCPData(7) = SendTCPData(9) \ 5
+                If SendTCPData(9) Mod MAX_WIN_PER_PACKAGE = 0 Then
+                    SendTCPData(7) = SendTCPData(9) \ MAX_WIN_PER_PACKAGE
                 Else
-                    SendTCPData(7) = SendTCPData(9) \ 5 + 1
+                    SendTCPData(7) = SendTCPData(9) \ MAX_WIN_PER_PACKAGE + 1
                 End If
                 SendTCPData(10) = ScenoNo
                 SendTCPData(11) = 1
@@ -1016,7 +1016,7 @@ Module ModuleGL
                         Next
                         FillNum = FillWindowBuffer(SendTCPData, itemSend, mWin)
                         itemSend += FillNum
-                        If (itemData + 1) Mod 5 = 0 Then
+                        If (itemData + 1) Mod MAX_WIN_PER_PACKAGE = 0 Then
                             FillNum = itemSend + 1                  'Decoder Feedback Number,0
                             SendTCPData(itemSend) = 0
                             SendTCPData(4) = FillNum And &HFF
@@ -1074,7 +1074,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = &H50
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_SCENE_ADD
         SendTCPData(7) = mCurScene.SceneNo And &HFF
         Dim mByte() As Byte = System.Text.Encoding.UTF8.GetBytes(mCurScene.Name)
         Dim itemData As Integer
@@ -1095,7 +1095,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = &H51
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_SCENE_DEL
         SendTCPData(7) = mSceneNo And &HFF
         SendTCPData(4) = 9
         SendTCPData(5) = 0
@@ -1108,7 +1108,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = &H53
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_SCENE_RUN
         SendTCPData(7) = mSceneNo And &HFF
         SendTCPData(4) = 9
         SendTCPData(5) = 0
@@ -1120,7 +1120,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = 82
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_SCENE_RENAME
         SendTCPData(7) = mSceneNo And &HFF
         SendTCPData(8) = 0
 
@@ -1302,7 +1302,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = 64
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_WINDOW_ADD
         itempara = 7
         FillNum = FillWindowBuffer(SendTCPData, itempara, CurWin)
         itempara += FillNum
@@ -1377,7 +1377,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = 65
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_WINDOW_MOVE
         SendTCPData(7) = CurWin.WinID And &HFF
         SendTCPData(8) = CurWin.WinID >> 8
         SendTCPData(9) = CurWin.UserZIndex And &HFF
@@ -1456,7 +1456,7 @@ Module ModuleGL
         SendTCPData(1) = Asc("d")
         SendTCPData(2) = Asc("i")
         SendTCPData(3) = Asc("n")
-        SendTCPData(6) = 66
+        SendTCPData(6) = ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_WINDOW_DEL
         SendTCPData(7) = WinID And &HFF
         SendTCPData(8) = WinID >> 8
         SendTCPData(9) = 0
@@ -1609,53 +1609,53 @@ Module ModuleGL
             Dim itemBuf As Integer
             Dim SendArray(1024) As Byte
             Dim itemSend As Integer
-            Dim SendCmds As Integer
+            Dim PackLength As Integer
             Dim itemPack As Integer
-            Dim strLength As String
+            Dim strLog As String
             Dim itemData As Integer
-            strLength = "Client:"
+            strLog = "Client:"
             itemPack = 0
 
             Do While itemPack < Length
                 If itemPack + 5 >= mParas.Length Then
                     Return
                 End If
-                SendCmds = mParas(itemPack + 5)
-                SendCmds = SendCmds << 8
-                SendCmds = SendCmds + mParas(itemPack + 4)
-                If SendCmds > Length Then
+                PackLength = mParas(itemPack + 5)
+                PackLength = PackLength << 8
+                PackLength = PackLength + mParas(itemPack + 4)
+                If PackLength > Length Then
                     Return
                 End If
-                If SendCmds > ReceiveBuf.Length OrElse itemPack + SendCmds > mParas.Length Then
+                If PackLength > ReceiveBuf.Length OrElse itemPack + PackLength > mParas.Length Then
                     Return
                 End If
-                If (SendCmds = 0) Then
+                If (PackLength = 0) Then
                     Return
                 End If
-                For itemBuf = 0 To SendCmds - 1
+                For itemBuf = 0 To PackLength - 1
                     ReceiveBuf(itemBuf) = mParas(itemPack + itemBuf)
                     If ReceiveBuf(itemBuf) < &H10 Then
-                        strLength &= "0" & Hex(ReceiveBuf(itemBuf)) & " "
+                        strLog &= "0" & Hex(ReceiveBuf(itemBuf)) & " "
                     Else
-                        strLength &= Hex(ReceiveBuf(itemBuf)) & " "
+                        strLog &= Hex(ReceiveBuf(itemBuf)) & " "
                     End If
                 Next
-                strMg = strLength
+                strMg = strLog
                 mListMessage.Dispatcher.Invoke(New Action(AddressOf AddListMessage))
-                itemPack += SendCmds
+                itemPack += PackLength
                 If ReceiveBuf(0) = Asc("O") And ReceiveBuf(1) = Asc("d") And ReceiveBuf(2) = Asc("i") And ReceiveBuf(3) = Asc("n") Then
-                    SendCmds = ReceiveBuf(5)
-                    SendCmds = SendCmds << 8
-                    SendCmds = SendCmds + ReceiveBuf(4)
-                    If SendCmds <> itemBuf Then
+                    PackLength = ReceiveBuf(5)
+                    PackLength = PackLength << 8
+                    PackLength = PackLength + ReceiveBuf(4)
+                    If PackLength <> itemBuf Then
                         Continue Do
                     End If
                     Select Case CType(ReceiveBuf(6), ENUM_RALNEBEX_CS_CMDS)
                         Case ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_DIRECT_CMD
-                            For itemData = 0 To SendCmds - 9
+                            For itemData = 0 To PackLength - 9
                                 SendArray(itemData) = ReceiveBuf((7 + itemData))
                             Next
-                            If curExternal.SendBytesByPass(SendArray, SendCmds - 8) Then
+                            If curExternal.SendBytesByPass(SendArray, PackLength - 8) Then
                             Else
                             End If
                         Case ENUM_RALNEBEX_CS_CMDS.RALNEBEX_CS_GET_INPUT
