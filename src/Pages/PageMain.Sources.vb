@@ -167,7 +167,7 @@ Partial Public Class PageMain
                 mNetSignal.Items.Add(mLocalRootNode)
             End If
 
-            For tmp As Integer = 0 To CInt(ModuleGL.curExternal.InputPortCount - 1)
+            For tmp As Integer = 0 To ModuleGL.curExternal.InputPortCount - 1
                 If GetInputType(tmp) = InputType.Input_IP Then
                     ' The last two hex digits of an IP input's MAC decide visibility. For
                     ' "…:3B", 0x3B = 59 is odd, so the input is skipped. For "…:3A", 58 is
