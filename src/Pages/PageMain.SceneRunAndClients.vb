@@ -347,11 +347,10 @@ Partial Public Class PageMain
                             ' Example: SceneNo 5 maps to Scene\Dec10005.bin under the current
                             ' working directory, so the path depends on where the process was
                             ' started.
-                            Dim decoderscenePath = Environment.CurrentDirectory & "\Scene\Dec" & (10000 + mControlScene.SceneNo).ToString & ".bin"
-                            ' The local above shadows this field. The worker thread reads the
-                            ' field, so it is assigned before Start; the flag is cleared here so a
-                            ' second run is refused before the worker has started.
-                            Me.decoderscenePath = decoderscenePath
+                            decoderscenePath = Environment.CurrentDirectory & "\Scene\Dec" & (10000 + mControlScene.SceneNo).ToString & ".bin"
+                            ' The worker thread reads this field, so it is assigned before Start;
+                            ' the flag is cleared here so a second run is refused before the
+                            ' worker has started.
                             ClassDecoder.LoadCompeleted = False
                             Dim t1 As New Thread(AddressOf CallDecodeScene)
                             t1.Start()

@@ -229,17 +229,9 @@ Partial Public Class PageMain
 
     End Sub
     Private Sub mGridSplitter_MouseEnter(sender As Object, e As MouseEventArgs)
-        Dim tColor As Color = New Color()
-        Dim tBrush As SolidColorBrush = New SolidColorBrush()
-
-        tColor = Color.FromArgb(239, 250, 189, 27)
-        mGridSplitter.Background = New SolidColorBrush(tColor)
+        mGridSplitter.Background = New SolidColorBrush(Color.FromArgb(239, 250, 189, 27))
     End Sub
     Private Sub mGridSplitter_MouseLeave(sender As Object, e As MouseEventArgs)
-        Dim tColor As Color = New Color()
-        Dim tBrush As SolidColorBrush = New SolidColorBrush()
-
-        tColor = Color.FromArgb(239, 250, 189, 27)
         mGridSplitter.Background = mBackGround
     End Sub
     ''' <summary>
@@ -249,7 +241,6 @@ Partial Public Class PageMain
     Private Sub LoadWindows()
         Dim i, j As Integer
         Dim tImageWin As ImageWin = Nothing
-        Dim tImageWin1 As ImageWin = Nothing
         Dim MaxZindex As Integer
         Dim BestGroupID As New List(Of Integer)
 
@@ -339,7 +330,6 @@ Partial Public Class PageMain
                     tImageWin.Source = CurWinpCAP.GetWriteableBitmap(j)
 
                 End If
-                tImageWin1 = tImageWin
             End If
 
         Next

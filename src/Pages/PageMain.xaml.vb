@@ -402,7 +402,6 @@ Partial Public Class PageMain
         Dim PartBytes(300) As Int32
         Dim index As Integer = -1
         Dim mCurImage As ImageWin = sender
-        Dim mRet As Boolean = True
         ' InputPoints Index is 1-based while InputIndex is 0-based; if no port matches, index ends
         ' at InputPortCount, a create is dropped and the device step further down is skipped.
         For index = 0 To curExternal.InputPortCount - 1
