@@ -557,7 +557,7 @@ Partial Public Class PageMain
             Return ""
         End If
         For i = 0 To CurIPCLists.IPCLists.Count - 1
-            If protocol = 5 Then
+            If protocol = IPC_Type.RTSP Then
                 If CurIPCLists.IPCLists(i).StreamAddr = addr Then
                     GetIPCNameByAddr = CurIPCLists.IPCLists(i).Key
                 Else

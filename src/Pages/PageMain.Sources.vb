@@ -179,9 +179,8 @@ Partial Public Class PageMain
                 End If
 
                 Dim signalSourceWin As New SourceWin
-                ' 240 x 54 matches LIST_SOURCE_WIDTH and LIST_SOURCE_HEIGHT.
-                signalSourceWin.Width = 240
-                signalSourceWin.Height = 54
+                signalSourceWin.Width = LIST_SOURCE_WIDTH
+                signalSourceWin.Height = LIST_SOURCE_HEIGHT
                 signalSourceWin.WinIndex = CUInt(tmp)
                 signalSourceWin.MainText = ModuleGL.curExternal.InputPoints(tmp).Name
                 signalSourceWin.ContentText = ModuleGL.curExternal.InputPoints(tmp).OverLapText
@@ -322,8 +321,8 @@ Partial Public Class PageMain
                     camerasourcewin.ContentText = mXMLNode.ChildNodes(tmp).Attributes("IpAddr").Value
 
                     ' Same tile size as local signals, 240 x 54.
-                    camerasourcewin.Width = 240
-                    camerasourcewin.Height = 54
+                    camerasourcewin.Width = LIST_SOURCE_WIDTH
+                    camerasourcewin.Height = LIST_SOURCE_HEIGHT
                     camerasourcewin.Tag = "IPC"
                     Dim bgbmi As New BitmapImage
                     bgbmi.BeginInit()
@@ -377,8 +376,8 @@ Partial Public Class PageMain
             For inputIndex As Integer = 0 To aMatrix.MatrixInput.Count - 1
                 Dim matrixInputIndex As Integer = inputIndex
                 Dim matrixSourceWin As New SourceWin
-                matrixSourceWin.Width = 240
-                matrixSourceWin.Height = 54
+                matrixSourceWin.Width = LIST_SOURCE_WIDTH
+                matrixSourceWin.Height = LIST_SOURCE_HEIGHT
                 If ModuleGL.classServer.LanguageChiness Then
                     matrixSourceWin.MainText = "输入" & (inputIndex + 1).ToString()
                 Else

@@ -176,7 +176,7 @@ Partial Public Class PageMain
                     SystemPowerOn = PowerOn
                     PowerOnOffPanels(PowerOn)
                     curExternal.PowerOnOff(PowerOn)
-                    If PowerOn Then SystemPowerTick = 20
+                    If PowerOn Then SystemPowerTick = SYSTEM_POWER_ONTIME
                     If curDecoder IsNot Nothing AndAlso PowerOn = False Then curDecoder.PowerOffDecoder()
             End Select
         End If
@@ -736,7 +736,7 @@ Partial Public Class PageMain
         Dim SizeX As Integer = 1920
         Dim SizeY As Integer = 1080
         Dim FirstRow, FirstCol, Shift As Integer
-        If mCurPanelBack.PanelResolution = 0 Then
+        If mCurPanelBack.PanelResolution = ClassOutputPoint.OutputResolutionType.Resolution_1366_768 Then
             SizeX = 1366
             SizeY = 768
         End If

@@ -62,8 +62,8 @@ Partial Public Class PageMain
                     Dim mCurImage As New SourceWin()
                     mCurImage.MainText = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("Description").Value
                     mCurImage.ContentText = CurIPCLists.IPCRootNode.ChildNodes(i).Attributes("IpAddr").Value
-                    mCurImage.Width = 240
-                    mCurImage.Height = 54
+                    mCurImage.Width = LIST_SOURCE_WIDTH
+                    mCurImage.Height = LIST_SOURCE_HEIGHT
                     mCurImage.Tag = "IPC"
                     Dim mbitmapimg As New BitmapImage()
                     mbitmapimg.BeginInit()
@@ -128,7 +128,7 @@ Partial Public Class PageMain
                 StartIndex += CurPanelGroup.PanelGroup(i).PanelCount
                 mScrollView.Content = mPanelBack
                 ' Each group gets its own block of 500 window IDs: 0, 500, 1000 and so on.
-                mPanelBack.StartWinID = i * 500
+                mPanelBack.StartWinID = i * PanelBackground.MAX_WIN_COUNT
                 AddHandler mPanelBack.WinSizePosChanged, AddressOf mPanelBack_WinSizePosChanged
                 AddHandler mPanelBack.WinUserZIndexRefreshed, AddressOf mPanelBack_WinUserZIndexRefreshed
                 AddHandler mPanelBack.ImageContentMenuClick, AddressOf mPanelBack_ImageContentMenuClick
