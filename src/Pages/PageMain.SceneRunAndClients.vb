@@ -38,23 +38,23 @@ Partial Public Class PageMain
                     ClientDate.GateWay = fps.ReadString
                     ClientDate.UserName = fps.ReadString
                     ClientDate.UserPassword = fps.ReadString
-                    Dim _SplitMode As Integer = fps.ReadInt32
-                    ClientDate.SplitMode(0) = _SplitMode
+                    Dim Port1SplitMode As Integer = fps.ReadInt32
+                    ClientDate.SplitMode(0) = Port1SplitMode
                     For j = 0 To 15
                         ClientDate.Port1CameraSource(j) = fps.ReadString
                     Next
-                    Dim _SplitMode_ As Integer = fps.ReadInt32
-                    ClientDate.SplitMode(1) = _SplitMode_
+                    Dim Port2SplitMode As Integer = fps.ReadInt32
+                    ClientDate.SplitMode(1) = Port2SplitMode
                     For j = 0 To 15
                         ClientDate.Port2CameraSource(j) = fps.ReadString
                     Next
-                    Dim _SplitMode1 As Integer = fps.ReadInt32
-                    ClientDate.SplitMode(2) = _SplitMode1
+                    Dim Port3SplitMode As Integer = fps.ReadInt32
+                    ClientDate.SplitMode(2) = Port3SplitMode
                     For j = 0 To 15
                         ClientDate.Port3CameraSource(j) = fps.ReadString
                     Next
-                    Dim _SplitMode2 As Integer = fps.ReadInt32
-                    ClientDate.SplitMode(3) = _SplitMode2
+                    Dim Port4SplitMode As Integer = fps.ReadInt32
+                    ClientDate.SplitMode(3) = Port4SplitMode
                     For j = 0 To 15
                         ClientDate.Port4CameraSource(j) = fps.ReadString
                     Next
@@ -67,32 +67,32 @@ Partial Public Class PageMain
                             ReDim mconfig2.ipcList(15)
                             ReDim mconfig3.ipcList(15)
                             ReDim mconfig4.ipcList(15)
-                            mconfig1.SplitMode = _SplitMode
-                            mconfig2.SplitMode = _SplitMode_
-                            mconfig3.SplitMode = _SplitMode1
-                            mconfig4.SplitMode = _SplitMode2
+                            mconfig1.SplitMode = Port1SplitMode
+                            mconfig2.SplitMode = Port2SplitMode
+                            mconfig3.SplitMode = Port3SplitMode
+                            mconfig4.SplitMode = Port4SplitMode
                             ' Each port's 16 camera keys are copied into the decoder before that
                             ' port's split mode is set (port index 0 to 3).
                             For j = 0 To 15
                                 mconfig1.ipcList(j) = GetIPCByKey(ClientDate.Port1CameraSource(j))
                                 ModuleGL.curDecoder.WSQDecoders(a).Port1CameraSource(j) = ClientDate.Port1CameraSource(j)
                             Next
-                            ModuleGL.curDecoder.SetSplitMode(a, _SplitMode, 0)
+                            ModuleGL.curDecoder.SetSplitMode(a, Port1SplitMode, 0)
                             For j = 0 To 15
                                 mconfig2.ipcList(j) = GetIPCByKey(ClientDate.Port2CameraSource(j))
                                 ModuleGL.curDecoder.WSQDecoders(a).Port2CameraSource(j) = ClientDate.Port2CameraSource(j)
                             Next
-                            ModuleGL.curDecoder.SetSplitMode(a, _SplitMode_, 1)
+                            ModuleGL.curDecoder.SetSplitMode(a, Port2SplitMode, 1)
                             For j = 0 To 15
                                 mconfig3.ipcList(j) = GetIPCByKey(ClientDate.Port3CameraSource(j))
                                 ModuleGL.curDecoder.WSQDecoders(a).Port3CameraSource(j) = ClientDate.Port3CameraSource(j)
                             Next
-                            ModuleGL.curDecoder.SetSplitMode(a, _SplitMode1, 2)
+                            ModuleGL.curDecoder.SetSplitMode(a, Port3SplitMode, 2)
                             For j = 0 To 15
                                 mconfig4.ipcList(j) = GetIPCByKey(ClientDate.Port4CameraSource(j))
                                 ModuleGL.curDecoder.WSQDecoders(a).Port4CameraSource(j) = ClientDate.Port4CameraSource(j)
                             Next
-                            ModuleGL.curDecoder.SetSplitMode(a, _SplitMode2, 3)
+                            ModuleGL.curDecoder.SetSplitMode(a, Port4SplitMode, 3)
                         End If
                     Next
 
@@ -134,23 +134,23 @@ Partial Public Class PageMain
                         ClientDate.GateWay = fps.ReadString
                         ClientDate.UserName = fps.ReadString
                         ClientDate.UserPassword = fps.ReadString
-                        Dim _SplitMode As Integer = fps.ReadInt32
-                        ClientDate.SplitMode(0) = _SplitMode
+                        Dim Port1SplitMode As Integer = fps.ReadInt32
+                        ClientDate.SplitMode(0) = Port1SplitMode
                         For j = 0 To 15
                             ClientDate.Port1CameraSource(j) = fps.ReadString
                         Next
-                        Dim _SplitMode_ As Integer = fps.ReadInt32
-                        ClientDate.SplitMode(1) = _SplitMode_
+                        Dim Port2SplitMode As Integer = fps.ReadInt32
+                        ClientDate.SplitMode(1) = Port2SplitMode
                         For j = 0 To 15
                             ClientDate.Port2CameraSource(j) = fps.ReadString
                         Next
-                        Dim _SplitMode1 As Integer = fps.ReadInt32
-                        ClientDate.SplitMode(2) = _SplitMode1
+                        Dim Port3SplitMode As Integer = fps.ReadInt32
+                        ClientDate.SplitMode(2) = Port3SplitMode
                         For j = 0 To 15
                             ClientDate.Port3CameraSource(j) = fps.ReadString
                         Next
-                        Dim _SplitMode2 As Integer = fps.ReadInt32
-                        ClientDate.SplitMode(3) = _SplitMode2
+                        Dim Port4SplitMode As Integer = fps.ReadInt32
+                        ClientDate.SplitMode(3) = Port4SplitMode
                         For j = 0 To 15
                             ClientDate.Port4CameraSource(j) = fps.ReadString
                         Next
@@ -162,30 +162,30 @@ Partial Public Class PageMain
                                 ReDim mconfig2.ipcList(15)
                                 ReDim mconfig3.ipcList(15)
                                 ReDim mconfig4.ipcList(15)
-                                mconfig1.SplitMode = _SplitMode
-                                mconfig2.SplitMode = _SplitMode_
-                                mconfig3.SplitMode = _SplitMode1
-                                mconfig4.SplitMode = _SplitMode2
+                                mconfig1.SplitMode = Port1SplitMode
+                                mconfig2.SplitMode = Port2SplitMode
+                                mconfig3.SplitMode = Port3SplitMode
+                                mconfig4.SplitMode = Port4SplitMode
                                 For j = 0 To 15
                                     mconfig1.ipcList(j) = GetIPCByKey(ClientDate.Port1CameraSource(j))
                                     ModuleGL.curDecoder.WSQDecoders(a).Port1CameraSource(j) = ClientDate.Port1CameraSource(j)
                                 Next
-                                ModuleGL.curDecoder.SetSplitMode(a, _SplitMode, 0)
+                                ModuleGL.curDecoder.SetSplitMode(a, Port1SplitMode, 0)
                                 For j = 0 To 15
                                     mconfig2.ipcList(j) = GetIPCByKey(ClientDate.Port2CameraSource(j))
                                     ModuleGL.curDecoder.WSQDecoders(a).Port2CameraSource(j) = ClientDate.Port2CameraSource(j)
                                 Next
-                                ModuleGL.curDecoder.SetSplitMode(a, _SplitMode_, 1)
+                                ModuleGL.curDecoder.SetSplitMode(a, Port2SplitMode, 1)
                                 For j = 0 To 15
                                     mconfig3.ipcList(j) = GetIPCByKey(ClientDate.Port3CameraSource(j))
                                     ModuleGL.curDecoder.WSQDecoders(a).Port3CameraSource(j) = ClientDate.Port3CameraSource(j)
                                 Next
-                                ModuleGL.curDecoder.SetSplitMode(a, _SplitMode1, 2)
+                                ModuleGL.curDecoder.SetSplitMode(a, Port3SplitMode, 2)
                                 For j = 0 To 15
                                     mconfig4.ipcList(j) = GetIPCByKey(ClientDate.Port4CameraSource(j))
                                     ModuleGL.curDecoder.WSQDecoders(a).Port4CameraSource(j) = ClientDate.Port4CameraSource(j)
                                 Next
-                                ModuleGL.curDecoder.SetSplitMode(a, _SplitMode2, 3)
+                                ModuleGL.curDecoder.SetSplitMode(a, Port4SplitMode, 3)
                                 Exit For
                             End If
                         Next

@@ -530,7 +530,7 @@ Partial Public Class PageMain
         Dim tWindow As Window
         Dim tInputPoint As ClassInputPoint
 
-        Dim SkipWin As Integer
+        Dim SplitMode As Integer
         Dim tWindow1 As Window
         Dim tInputPoint1 As ClassInputPoint
 
@@ -553,28 +553,28 @@ Partial Public Class PageMain
                         ' If no decoder has a matching Position, DecoderIndex ends equal to Count
                         ' and nothing is changed.
                         If DecoderIndex < curDecoder.WSQDecoders.Count Then
-                            SkipWin = 1
+                            SplitMode = 1
                             IsLocal = False
                             tDecoderConfig = curDecoder.GetDecoderConfig(DecoderIndex, DecodeChannel)
-                            SkipWin = tDecoderConfig.SplitMode
+                            SplitMode = tDecoderConfig.SplitMode
                             ' A SplitMode of 0 is treated as one undivided window.
-                            If SkipWin = 0 Then SkipWin = 1
+                            If SplitMode = 0 Then SplitMode = 1
                             WinWith = Sender.ActualWidth
                             WinHeight = Sender.ActualHeight
                             ' NewSource carries the drop point: y in the high 16 bits, x in the
                             ' low 16 bits. For example, &H006400C8 gives y = 100 and x = 200.
                             y = NewSource >> 16
                             x = NewSource And &HFFFF
-                            If SkipWin = 1 Then
+                            If SplitMode = 1 Then
                                 SubWinPos = 0
-                            ElseIf SkipWin = 4 Then
+                            ElseIf SplitMode = 4 Then
                                 SubWidth = WinWith \ 2
                                 SubHeight = WinHeight \ 2
                                 ' Row-major sub-window index. For an 800x600 window, x = 500 and y
                                 ' = 100 give SubWidth 400 and SubHeight 300, so the index is 0 * 2
                                 ' + 1 = 1.
                                 SubWinPos = (y \ SubHeight) * 2 + (x \ SubWidth)
-                            ElseIf SkipWin = 9 Then
+                            ElseIf SplitMode = 9 Then
                                 SubWidth = WinWith \ 3
                                 SubHeight = WinHeight \ 3
                                 SubWinPos = (y \ SubHeight) * 3 + (x \ SubWidth)

@@ -86,9 +86,9 @@ Partial Public Class PageMain
 
     Private Sub LoadPanelBacks()
         Dim converter As New BrushConverter()
-        Dim str3 As String
+        Dim BackgroundFile As String
         Dim StartIndex As Int32 = 0
-        str3 = Environment.CurrentDirectory & "\Background.png"
+        BackgroundFile = Environment.CurrentDirectory & "\Background.png"
         If CurPanelGroup.PanelGroup.Count > 1 Then
             Dim mAnimator As New SwingingDoorFading3DAnimator()
             mPanelContain = New TransitioningSelector()
@@ -139,8 +139,8 @@ Partial Public Class PageMain
             mPanelContain.Items(0).IsSelected = True
             mCurPanelBack = mPanelBacks(0)
             ' The background image is optional; without the file the default background stays.
-            If System.IO.File.Exists(str3) Then
-                mPanelContain.Background = New ImageBrush(New BitmapImage(New Uri(str3, UriKind.Absolute)))
+            If System.IO.File.Exists(BackgroundFile) Then
+                mPanelContain.Background = New ImageBrush(New BitmapImage(New Uri(BackgroundFile, UriKind.Absolute)))
             End If
             Exit Sub
         End If
@@ -156,8 +156,8 @@ Partial Public Class PageMain
         mScrollView1.Margin = New Thickness(1, 1, 1, 1)
         mScrollView1.Width = Double.NaN
         mScrollView1.Height = Double.NaN
-        If System.IO.File.Exists(str3) Then
-            mScrollView1.Background = New ImageBrush(New BitmapImage(New Uri(str3, UriKind.Absolute)))
+        If System.IO.File.Exists(BackgroundFile) Then
+            mScrollView1.Background = New ImageBrush(New BitmapImage(New Uri(BackgroundFile, UriKind.Absolute)))
         End If
         mScrollView1.Content = mCurPanelBack
         mCurPanelBack.Rows = CurPanelGroup.PanelGroup(0).Row
@@ -379,15 +379,15 @@ Partial Public Class PageMain
                 ' Scales the part-window rectangle from control pixels to a 1920x1080 frame, e.g.
                 ' PartWindowLeft 100 in a 400-wide window gives 100 / 400 * 1920 = 480; CInt
                 ' rounds to the nearest whole number.
-                Dim XSize As Int32 = CInt(sender.PartWindowLeft / sender.Width * 1920)
-                Dim YSize As Int32 = CInt(sender.PartWindowTop / sender.Height * 1080)
+                Dim XPos As Int32 = CInt(sender.PartWindowLeft / sender.Width * 1920)
+                Dim YPos As Int32 = CInt(sender.PartWindowTop / sender.Height * 1080)
                 Dim XLength As Int32 = CInt(sender.PartWindowSizeX / sender.Width * 1920)
                 Dim YLength As Int32 = CInt(sender.PartWindowSizeY / sender.Height * 1080)
                 ' The four boxes are written only when a value differs, so an unchanged rectangle
                 ' leaves them alone.
-                If XSize <> NumPartHPos.Value Or YSize <> NumPartVPos.Value Or XLength <> NumPartHSize.Value Or YLength <> NumPartVSize.Value Then
-                    NumPartHPos.Value = XSize
-                    NumPartVPos.Value = YSize
+                If XPos <> NumPartHPos.Value Or YPos <> NumPartVPos.Value Or XLength <> NumPartHSize.Value Or YLength <> NumPartVSize.Value Then
+                    NumPartHPos.Value = XPos
+                    NumPartVPos.Value = YPos
                     NumPartHSize.Value = XLength
                     NumPartVSize.Value = YLength
                 End If
