@@ -119,7 +119,7 @@ Public Class ClassScenes
     ''' Returns the lowest number from 0 up not used as a SceneNo. Example: SceneNos 0, 1, 3 give 2;
     ''' 0, 1, 2 give 3; an empty list gives 0.
     ''' </summary>
-    Public Function GetSceneByIndex() As Integer
+    Public Function GetFreeSceneNo() As Integer
         Dim minIndex As Integer = UShort.MaxValue
         Dim i, j As Integer
 

@@ -58,7 +58,7 @@ Partial Public Class PageMain
             If CurWindows.WindowList.Count > 0 Then
                 ' The files for a scene are named from 10000 + SceneNo. Scene 7 gets "10007.png",
                 ' "10007.bin" and "Dec10007.bin" under "\Scene".
-                mScene.SceneNo = CurScenes.GetSceneByIndex
+                mScene.SceneNo = CurScenes.GetFreeSceneNo
                 Dim PicFile As String = "\Scene\" & (10000 + mScene.SceneNo).ToString & ".png"
                 Dim CompoundName As String
                 If classServer.LanguageChiness Then
