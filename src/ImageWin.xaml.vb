@@ -776,32 +776,32 @@ Partial Public Class ImageWin
                                 ' The tile is split into a 2×2 grid and the cell is picked from
                                 ' the last press; e.g. a 400×300 tile pressed at (250,
                                 ' 100) gives cells of 200×150, column 1, row 0, sub-window 1.
-                                Dim selSubWstOFFSET_X As Integer = Me.ActualWidth / 2
-                                Dim selSubHstOFFSET_Y As Integer = Me.ActualHeight / 2
-                                Dim selSubWstSCR_X As Integer = (mouseDownX) \ selSubWstOFFSET_X
-                                Dim selSubHstSrc_Y As Integer = (mouseDownY) \ selSubHstOFFSET_Y
+                                Dim selSubWidth As Integer = Me.ActualWidth / 2
+                                Dim selSubHeight As Integer = Me.ActualHeight / 2
+                                Dim selSubCol As Integer = (mouseDownX) \ selSubWidth
+                                Dim selSubRow As Integer = (mouseDownY) \ selSubHeight
 
                                 ' Cells are numbered row by row from 0: row × 2 + column.
-                                Dim selSubNum As Integer = (selSubHstSrc_Y) * 2 + selSubWstSCR_X
+                                Dim selSubNum As Integer = (selSubRow) * 2 + selSubCol
                                 curDecoder.CloseDecoderInput(selDecoderNum, selVideoChannel, selSubNum)
                             ElseIf selConfig.SplitMode = 9 Then
                                 ' Same mapping on a 3×3 grid; a 600×450 tile pressed at (450, 320)
                                 ' gives column 2, row 2, sub-window 8.
-                                Dim selSubWstOFFSET_X As Integer = Me.ActualWidth / 3
-                                Dim selSubHstOFFSET_Y As Integer = Me.ActualHeight / 3
-                                Dim selSubWstSCR_X As Integer = (mouseDownX) \ selSubWstOFFSET_X
-                                Dim selSubHstSrc_Y As Integer = (mouseDownY) \ selSubHstOFFSET_Y
+                                Dim selSubWidth As Integer = Me.ActualWidth / 3
+                                Dim selSubHeight As Integer = Me.ActualHeight / 3
+                                Dim selSubCol As Integer = (mouseDownX) \ selSubWidth
+                                Dim selSubRow As Integer = (mouseDownY) \ selSubHeight
 
-                                Dim selSubNum As Integer = (selSubHstSrc_Y) * 3 + selSubWstSCR_X
+                                Dim selSubNum As Integer = (selSubRow) * 3 + selSubCol
                                 curDecoder.CloseDecoderInput(selDecoderNum, selVideoChannel, selSubNum)
                             ElseIf selConfig.SplitMode = 16 Then
                                 ' Same mapping on a 4×4 grid, numbered row × 4 + column, 0 to 15.
-                                Dim selSubWstOFFSET_X As Integer = Me.ActualWidth / 4
-                                Dim selSubHstOFFSET_Y As Integer = Me.ActualHeight / 4
-                                Dim selSubWstSCR_X As Integer = (mouseDownX) \ selSubWstOFFSET_X
-                                Dim selSubHstSrc_Y As Integer = (mouseDownY) \ selSubHstOFFSET_Y
+                                Dim selSubWidth As Integer = Me.ActualWidth / 4
+                                Dim selSubHeight As Integer = Me.ActualHeight / 4
+                                Dim selSubCol As Integer = (mouseDownX) \ selSubWidth
+                                Dim selSubRow As Integer = (mouseDownY) \ selSubHeight
 
-                                Dim selSubNum As Integer = (selSubHstSrc_Y) * 4 + selSubWstSCR_X
+                                Dim selSubNum As Integer = (selSubRow) * 4 + selSubCol
                                 curDecoder.CloseDecoderInput(selDecoderNum, selVideoChannel, selSubNum)
                             End If
                             ' Only the first decoder with a matching address is used.
