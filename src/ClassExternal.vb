@@ -131,8 +131,8 @@ Public Class ClassExternal
     Public Event DataSended(ByVal strMessage As String)
 
     ''' <summary>
-    ''' The controller socket in PORT_Intranet mode, Nothing otherwise. PageMain.ProcessBatch sends on it
-    ''' directly.
+    ''' The controller socket in PORT_Intranet mode, Nothing otherwise. PageMain.ProcessBatch sends
+    ''' on it directly.
     ''' </summary>
     Public mSocket As Socket
     Private mSerialLink As Object
